@@ -3,6 +3,7 @@ Option Explicit On
 Imports Classes
 
 Public Class Logs
+    Inherits dalBase
 
     Private Shared MinhaInstancia As Logs
 

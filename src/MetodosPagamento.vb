@@ -2,6 +2,7 @@ Option Explicit On
 
 
 Public Class MetodosPagamento
+    Inherits dalBase
 
     Private Shared MinhaInstancia As MetodosPagamento
     Shared Function GetInstance() As MetodosPagamento

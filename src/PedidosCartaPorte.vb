@@ -7,6 +7,7 @@ Imports System.Data.SqlClient
 ''' dalMoradas.
 ''' </summary>
 Public Class PedidosCartaPorte
+    Inherits dalBase
 
     Private Shared MinhaInstancia As PedidosCartaPorte = Nothing
 

@@ -115,9 +115,9 @@ Public Class Recolhas
                     cmd.CommandType = CommandType.StoredProcedure
                     cmd.Parameters.AddWithValue("@Pedido_Expedicao", umPedido_Expedicao.Pedido_Expedicao)
                     cmd.Parameters.AddWithValue("@Cliente", NullValueDB(umPedido_Expedicao.Cliente.Username))
-                    cmd.Parameters.AddWithValue("@Cliente_Final", DAL.NullValueDB(umPedido_Expedicao.Cliente_Final))
+                    cmd.Parameters.AddWithValue("@Cliente_Final", DALConn.NullValueDB(umPedido_Expedicao.Cliente_Final))
                     cmd.Parameters.AddWithValue("@Morada", NullValueDB(umPedido_Expedicao.Morada.Morada))
-                    cmd.Parameters.AddWithValue("@Referencia", DAL.NullValueDB(umPedido_Expedicao.Referencia))
+                    cmd.Parameters.AddWithValue("@Referencia", DALConn.NullValueDB(umPedido_Expedicao.Referencia))
                     cmd.ExecuteNonQuery()
                 End Using
                 ' Each entry calls an insert procedure; with an empty LocalizadorNCaixas list no
@@ -128,7 +128,7 @@ Public Class Recolhas
                         cmLocalizadorNCaixas.Parameters.AddWithValue("@Pedido_Expedicao", umPedido_Expedicao.Pedido_Expedicao)
                         cmLocalizadorNCaixas.Parameters.AddWithValue("@Cliente", NullValueDB(umPedido_Expedicao.Cliente.Username))
                         cmLocalizadorNCaixas.Parameters.AddWithValue("@Localizador", NullValueDB(umLocalizadorNCaixa.Localizador))
-                        cmLocalizadorNCaixas.Parameters.AddWithValue("@NCaixas", DAL.NullValueDB(umLocalizadorNCaixa.NCaixas))
+                        cmLocalizadorNCaixas.Parameters.AddWithValue("@NCaixas", DALConn.NullValueDB(umLocalizadorNCaixa.NCaixas))
                         ' In VB a string compared with Nothing is also equal to "", so both a
                         ' missing and an empty PedidoCliente are sent as "".
                         cmLocalizadorNCaixas.Parameters.AddWithValue("@PedidoCliente", If(umLocalizadorNCaixa.PedidoCliente = Nothing, "", umLocalizadorNCaixa.PedidoCliente))

@@ -2,6 +2,7 @@
 ''' Base class of the DAL classes. It holds the payment-type lookup that they all inherit.
 ''' </summary>
 Public Class dalBase
+    Inherits DALConn
 
     Private Shared MinhaInstancia As dalBase
 

@@ -215,4 +215,23 @@ Partial Public Class dalCartas_Porte
         Return cartas_
     End Function
 
+    ''' <summary>
+    ''' The guides of one note: the first column of each row that the procedure Lista_Guias returns.
+    ''' </summary>
+    Public Function Lista_Guias(ByVal Cliente As String, ByVal Carta_Porte As Integer, ByVal Serie As String) As List(Of String)
+        Using dt As New DataTable
+            Using connection As New SqlConnection(DALConn.StringCnn)
+                connection.Open()
+                Using da As New SqlDataAdapter("Lista_Guias", connection)
+                    da.SelectCommand.CommandType = CommandType.StoredProcedure
+                    da.SelectCommand.Parameters.AddWithValue("@Cliente", Cliente)
+                    da.SelectCommand.Parameters.AddWithValue("@Carta_Porte", Carta_Porte)
+                    da.SelectCommand.Parameters.AddWithValue("@Serie", Serie)
+                    da.Fill(dt)
+                End Using
+            End Using
+            Return dt.AsEnumerable().Select(Function(r) r(0).ToString()).ToList()
+        End Using
+    End Function
+
 End Class

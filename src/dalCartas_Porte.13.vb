@@ -142,7 +142,7 @@ Partial Public Class dalCartas_Porte
                         ' These three fields go through the shared helpers instead of IIf.
                         c.CodigoAT = NullValueString(rowCartaPorte("CodigoAT"))
                         c.CentroCustos = NullValueString(rowCartaPorte("CentroCustos"))
-                        c.PesoAuditado = NullValue(Of Decimal)(rowCartaPorte("PesoAuditado"))
+                        c.PesoAuditado = NullValue(rowCartaPorte("PesoAuditado"))
 
                         d.Add(c)
 

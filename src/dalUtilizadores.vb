@@ -1385,12 +1385,12 @@ Public Class dalUtilizadores
             End Using
             If Not cmdTable Is Nothing AndAlso cmdTable.Rows.Count > 0 Then
                 tmpCustosAdicionais = New clsCustosAdicionais
-                tmpCustosAdicionais.CustoAdicional = IIf(cmdTable(0)("CustoAdicional") Is DBNull.Value, 0, cmdTable(0)("CustoAdicional"))
-                tmpCustosAdicionais.ValorMaximo = IIf(cmdTable(0)("ValorMaximo") Is DBNull.Value, 0, cmdTable(0)("ValorMaximo"))
+                tmpCustosAdicionais.CustoAdicional = IIf(cmdTable.Rows(0)("CustoAdicional") Is DBNull.Value, 0, cmdTable.Rows(0)("CustoAdicional"))
+                tmpCustosAdicionais.ValorMaximo = IIf(cmdTable.Rows(0)("ValorMaximo") Is DBNull.Value, 0, cmdTable.Rows(0)("ValorMaximo"))
                 ' The column ValorMinimo goes into the property ValorMinino.
-                tmpCustosAdicionais.ValorMinino = IIf(cmdTable(0)("ValorMinimo") Is DBNull.Value, 0, cmdTable(0)("ValorMinimo"))
-                tmpCustosAdicionais.ValorGeral = IIf(cmdTable(0)("ValorGeral") Is DBNull.Value, 0, cmdTable(0)("ValorGeral"))
-                tmpCustosAdicionais.ValorKg = IIf(cmdTable(0)("ValorKg") Is DBNull.Value, 0, cmdTable(0)("ValorKg"))
+                tmpCustosAdicionais.ValorMinino = IIf(cmdTable.Rows(0)("ValorMinimo") Is DBNull.Value, 0, cmdTable.Rows(0)("ValorMinimo"))
+                tmpCustosAdicionais.ValorGeral = IIf(cmdTable.Rows(0)("ValorGeral") Is DBNull.Value, 0, cmdTable.Rows(0)("ValorGeral"))
+                tmpCustosAdicionais.ValorKg = IIf(cmdTable.Rows(0)("ValorKg") Is DBNull.Value, 0, cmdTable.Rows(0)("ValorKg"))
             End If
         End Using
         Return tmpCustosAdicionais

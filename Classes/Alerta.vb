@@ -1,0 +1,2 @@
+Public Class Alerta
+End Class

@@ -1,0 +1,3 @@
+Public Class CTTExpressoCentroDistribuicao
+    Public Property Morada As Object
+End Class

@@ -1,0 +1,2 @@
+Public Class CartaPorteLog
+End Class

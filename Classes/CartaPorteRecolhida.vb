@@ -1,0 +1,2 @@
+Public Class CartaPorteRecolhida
+End Class

@@ -1,0 +1,2 @@
+Public Class CartaPorteRecolhidaErros
+End Class

@@ -1,0 +1,3 @@
+Public Class CartaPorteRecolhidaPacote
+    Public Property ID As Object
+End Class

@@ -1,0 +1,2 @@
+Public Class CodigoPostalInterno
+End Class

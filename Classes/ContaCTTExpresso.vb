@@ -1,0 +1,2 @@
+Public Class ContaCTTExpresso
+End Class

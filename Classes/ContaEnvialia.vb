@@ -1,0 +1,2 @@
+Public Class ContaEnvialia
+End Class

@@ -1,0 +1,2 @@
+Public Class ContaGoExpress
+End Class

@@ -1,0 +1,2 @@
+Public Class ContaRedur
+End Class

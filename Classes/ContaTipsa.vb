@@ -1,0 +1,2 @@
+Public Class ContaTipsa
+End Class

@@ -1,0 +1,3 @@
+Public Class CotacaoValorCustoExtra
+    Public Property Servico As Object
+End Class

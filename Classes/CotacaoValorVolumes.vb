@@ -1,0 +1,3 @@
+Public Class CotacaoValorVolumes
+    Public Property Servico As Object
+End Class

@@ -1,0 +1,3 @@
+Public Class CustoAdicionalPreco
+    Public Property Servico As Object
+End Class

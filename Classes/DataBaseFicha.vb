@@ -1,0 +1,29 @@
+Public Class DataBaseFicha
+    Public Property ID As Object
+    Public Property Nome As Object
+    Public Property Morada2 As Object
+    Public Property ECliente As Object
+    Public Property Contacto As Object
+    Public Property CodigoPostal As Object
+    Public Property Telefone As Object
+    Public Property EFornecedor As Object
+    Public Property Notas As Object
+    Public Property WEB As Object
+    Public Property Morada1 As Object
+    Public Property TelefoneContacto As Object
+    Public Property Localidade As Object
+    Public Property EmailContacto As Object
+    Public Property Pais As Object
+    Public Property Fax As Object
+    Public Property Email As Object
+    Public Property Mercado As Object
+    Public Property Servicos As Object
+    Public Property Tabelas As Object
+    Public Property NIF As Object
+    Public Property Numero As Object
+    Public Property ZonaNota1 As Object
+    Public Property ZonaNota2 As Object
+    Public Property ZonaCentro As Object
+    Public Property ZonaOutros As Object
+    Public Property Links As Object
+End Class

@@ -1,0 +1,4 @@
+Public Class DiaReunioes
+    Public Property Dia As Object
+    Public Property Reunioes As Object
+End Class

@@ -1,0 +1,2 @@
+Public Class Email
+End Class

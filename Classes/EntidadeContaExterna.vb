@@ -1,0 +1,2 @@
+Public Class EntidadeContaExterna
+End Class

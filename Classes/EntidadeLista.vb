@@ -1,0 +1,2 @@
+Public Class EntidadeLista
+End Class

@@ -1,0 +1,2 @@
+Public Class EntradaCaixaErro
+End Class

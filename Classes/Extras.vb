@@ -1,0 +1,2 @@
+Public Class Extras
+End Class

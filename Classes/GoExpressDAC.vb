@@ -1,0 +1,2 @@
+Public Class GoExpressDAC
+End Class

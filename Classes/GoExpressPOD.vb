@@ -1,0 +1,2 @@
+Public Class GoExpressPOD
+End Class

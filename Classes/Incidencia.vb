@@ -1,0 +1,2 @@
+Public Class Incidencia
+End Class

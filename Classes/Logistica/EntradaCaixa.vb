@@ -1,0 +1,4 @@
+Namespace Logistica
+    Public Class EntradaCaixa
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Logistica
+    Public Class LogisticaModeloFicheiro
+    End Class
+End Namespace

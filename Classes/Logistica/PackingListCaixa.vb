@@ -1,0 +1,4 @@
+Namespace Logistica
+    Public Class PackingListCaixa
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Logistica
+    Public Class PedidoExpedicaoAutomatico
+    End Class
+End Namespace

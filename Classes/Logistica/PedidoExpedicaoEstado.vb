@@ -1,0 +1,5 @@
+Namespace Logistica
+    Public Class PedidoExpedicaoEstado
+        Public Property ID As Object
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Logistica
+    Public Class PedidosExpedicaoCartaPorteCaixas
+    End Class
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Logistica
+    Public Enum TiposModelosLogistica
+        EntradaCaixas
+    End Enum
+End Namespace

@@ -1,0 +1,3 @@
+Public Class MetodoPagamento
+    Public Property Metodo As Object
+End Class

@@ -1,0 +1,2 @@
+Public Class ModoFaturacao
+End Class

@@ -1,0 +1,2 @@
+Public Class NotificacaoTracking
+End Class

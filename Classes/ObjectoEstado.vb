@@ -1,0 +1,2 @@
+Public Class ObjectoEstado
+End Class

@@ -1,0 +1,2 @@
+Public Class Opcao
+End Class

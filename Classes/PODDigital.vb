@@ -1,0 +1,2 @@
+Public Class PODDigital
+End Class

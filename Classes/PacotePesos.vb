@@ -1,0 +1,4 @@
+Public Class PacotePesos
+    Public Property Pacote As Object
+    Public Property Nome As Object
+End Class

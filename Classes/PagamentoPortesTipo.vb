@@ -1,0 +1,4 @@
+Public Enum PagamentoPortesTipo
+    Origem
+    RemetentePaga
+End Enum

@@ -1,0 +1,2 @@
+Public Class PedidoExpedicaoAutomaticoErros
+End Class

@@ -1,0 +1,3 @@
+Public Enum PerimetroFormulasCalculo
+    Nenhuma = 0
+End Enum

@@ -1,0 +1,4 @@
+Public Class PesoPreco
+    Public Property Peso As Object
+    Public Property Valor As Object
+End Class

@@ -1,0 +1,3 @@
+Public Class PesquisaCartasPorte
+    Public Property Paginacao As Object
+End Class

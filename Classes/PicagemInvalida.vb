@@ -1,0 +1,2 @@
+Public Class PicagemInvalida
+End Class

@@ -1,0 +1,6 @@
+Public Enum RecolhaEstados
+    Pendente
+    Atribuida
+    Efetuada
+    Anulada
+End Enum

@@ -1,0 +1,5 @@
+Public Enum RecolhaTipos
+    Pendentes
+    Atribuidas
+    Efetuadas
+End Enum

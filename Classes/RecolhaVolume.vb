@@ -1,0 +1,3 @@
+Public Class RecolhaVolume
+    Public Property Recolha As Object
+End Class

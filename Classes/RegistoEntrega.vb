@@ -1,0 +1,2 @@
+Public Class RegistoEntrega
+End Class

@@ -1,0 +1,5 @@
+Public Class RegistoPicagens
+    Public Property CartasPorte As Object
+    Public Property Invalidas As Object
+    Public Property Erros As Object
+End Class

@@ -1,0 +1,2 @@
+Public Class RegistoRecolha
+End Class

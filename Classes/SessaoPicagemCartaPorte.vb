@@ -1,0 +1,2 @@
+Public Class SessaoPicagemCartaPorte
+End Class

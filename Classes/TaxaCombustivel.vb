@@ -1,0 +1,2 @@
+Public Class TaxaCombustivel
+End Class

@@ -1,0 +1,2 @@
+Public Class TaxaCombustivelData
+End Class

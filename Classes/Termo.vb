@@ -1,0 +1,2 @@
+Public Class Termo
+End Class

@@ -1,0 +1,2 @@
+Public Class TipoReclamacao
+End Class

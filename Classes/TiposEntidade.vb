@@ -1,0 +1,4 @@
+Public Enum TiposEntidade
+    Prospeto = 1
+    Cliente = 2
+End Enum

@@ -1,0 +1,4 @@
+Public Enum TiposIncidencia
+    Produto
+    Recolha
+End Enum

@@ -1,0 +1,2 @@
+Public Class TiposMorada
+End Class

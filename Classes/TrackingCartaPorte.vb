@@ -1,0 +1,3 @@
+Public Class TrackingCartaPorte
+    Public Property Estados As Object
+End Class

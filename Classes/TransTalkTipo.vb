@@ -1,0 +1,2 @@
+Public Class TransTalkTipo
+End Class

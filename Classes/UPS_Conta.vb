@@ -1,0 +1,2 @@
+Public Class UPS_Conta
+End Class

@@ -1,0 +1,2 @@
+Public Class UtilizadorContacto
+End Class

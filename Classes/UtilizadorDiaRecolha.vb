@@ -1,0 +1,2 @@
+Public Class UtilizadorDiaRecolha
+End Class

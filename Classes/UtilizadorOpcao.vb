@@ -1,0 +1,2 @@
+Public Class UtilizadorOpcao
+End Class

@@ -1,0 +1,2 @@
+Public Class UtilizadorTermoEAlerta
+End Class

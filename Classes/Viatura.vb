@@ -1,0 +1,2 @@
+Public Class Viatura
+End Class

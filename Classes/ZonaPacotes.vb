@@ -1,0 +1,4 @@
+Public Class ZonaPacotes
+    Public Property Zona As Object
+    Public Property Nome As Object
+End Class

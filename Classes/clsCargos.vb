@@ -1,0 +1,3 @@
+Public Class clsCargos
+    Public Property Cargo As Object
+End Class

@@ -1,0 +1,2 @@
+Public Class clsClienteServico
+End Class

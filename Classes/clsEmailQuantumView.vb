@@ -1,0 +1,2 @@
+Public Class clsEmailQuantumView
+End Class

@@ -1,0 +1,3 @@
+Public Class clsEstados
+    Public Property Estado As Object
+End Class

@@ -1,0 +1,2 @@
+Public Class clsEtiquetaDevolucao
+End Class

@@ -1,0 +1,2 @@
+Public Class clsTaxaCombustivelServico
+End Class

@@ -1,0 +1,2 @@
+Public Class clsTiposPagamentoUPS
+End Class

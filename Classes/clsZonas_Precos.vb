@@ -1,0 +1,9 @@
+Public Class clsZonas_Precos
+    Public Property Servico As Object
+    Public Property Zona As Object
+    Public Property Cliente As Object
+    Public Property Pacote As Object
+    Public Property Peso As Object
+    Public Property Preco_E As Object
+    Public Property Preco_R As Object
+End Class

@@ -1,0 +1,5 @@
+Public Enum enumPedidoExpedicaoEstado
+    Registado
+    SemExpedicao
+    Expedida
+End Enum
