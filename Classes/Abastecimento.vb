@@ -1,11 +1,11 @@
 Public Class Abastecimento
-    Public Property Viatura As Object
-    Public Property Operador As Object
-    Public Property Data As Object
-    Public Property KMs As Object
-    Public Property Valor As Object
-    Public Property Litros As Object
-    Public Property ValorAdBlue As Object
-    Public Property LitrosAdBlue As Object
-    Public Property Posto As Object
+    Public Property Viatura As String
+    Public Property Operador As String
+    Public Property Data As Date
+    Public Property KMs As Integer
+    Public Property Valor As Decimal
+    Public Property Litros As Decimal
+    Public Property ValorAdBlue As Decimal
+    Public Property LitrosAdBlue As Decimal
+    Public Property Posto As String
 End Class

@@ -1,8 +1,8 @@
 Public Class AtribuirRecolhaEstafeta
-    Public Property Recolha As Object
-    Public Property Estafeta As Object
-    Public Property Rota As Object
-    Public Property PorDefeito As Object
-    Public Property Lido As Object
-    Public Property Operador As Object
+    Public Property Recolha As Guid
+    Public Property Estafeta As String
+    Public Property Rota As String
+    Public Property PorDefeito As Boolean
+    Public Property Lido As Boolean
+    Public Property Operador As String
 End Class

@@ -1,8 +1,8 @@
 Public Class AuditoriaVolume
-    Public Property Operador As Object
-    Public Property Barcode As Object
-    Public Property Peso As Object
-    Public Property Comprimento As Object
-    Public Property Largura As Object
-    Public Property Altura As Object
+    Public Property Operador As String
+    Public Property Barcode As String
+    Public Property Peso As Decimal
+    Public Property Comprimento As Decimal
+    Public Property Largura As Decimal
+    Public Property Altura As Decimal
 End Class

@@ -1,3 +1,3 @@
 Public Class CTTExpressoCentroDistribuicao
-    Public Property Morada As Object
+    Public Property Morada As clsMorada
 End Class

@@ -1,6 +1,6 @@
 Public Class CartaPorteAlertaFaturacao
-    Public Property CartaPorte As Object
-    Public Property Alerta As Object
-    Public Property Operador As Object
-    Public Property Observacoes As Object
+    Public Property CartaPorte As Guid
+    Public Property Alerta As Byte
+    Public Property Operador As String
+    Public Property Observacoes As String
 End Class

@@ -1,7 +1,7 @@
 Public Class CartaPorteEmpresa
-    Public Property CartaPorte As Object
-    Public Property Empresa As Object
-    Public Property Servico As Object
-    Public Property NumeroExterno As Object
-    Public Property Recolha As Object
+    Public Property CartaPorte As Guid
+    Public Property Empresa As String
+    Public Property Servico As String
+    Public Property NumeroExterno As String
+    Public Property Recolha As Boolean
 End Class

@@ -1,8 +1,8 @@
 Public Class CartaPorteExtra
-    Public Property CartaPorte As Object
-    Public Property Extra As Object
-    Public Property Descricao As Object
-    Public Property Valor As Object
-    Public Property ValorFornecedor As Object
-    Public Property TaxaCombustivel As Object
+    Public Property CartaPorte As Guid
+    Public Property Extra As String
+    Public Property Descricao As String
+    Public Property Valor As Decimal?
+    Public Property ValorFornecedor As Decimal?
+    Public Property TaxaCombustivel As Decimal?
 End Class

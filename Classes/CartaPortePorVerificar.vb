@@ -1,6 +1,6 @@
 Public Class CartaPortePorVerificar
-    Public Property CartaPorte As Object
-    Public Property Data As Object
-    Public Property TotalKgs As Object
-    Public Property TotalPacotes As Object
+    Public Property CartaPorte As String
+    Public Property Data As Date
+    Public Property TotalKgs As Decimal
+    Public Property TotalPacotes As Short
 End Class

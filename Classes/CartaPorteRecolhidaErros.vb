@@ -1,2 +1,4 @@
 Public Class CartaPorteRecolhidaErros
+    Public Property Carta_Porte As Integer
+    Public Property Serie As String
 End Class

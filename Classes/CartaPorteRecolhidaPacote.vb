@@ -1,3 +1,3 @@
 Public Class CartaPorteRecolhidaPacote
-    Public Property ID As Object
+    Public Property ID As Guid
 End Class

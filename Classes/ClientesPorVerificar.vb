@@ -1,4 +1,4 @@
 Public Class ClientesPorVerificar
-    Public Property Cliente As Object
-    Public Property CartasPorte As Object
+    Public Property Cliente As String
+    Public Property CartasPorte As List(Of CartaPortePorVerificar)
 End Class

@@ -1,5 +1,5 @@
 Public Class CotacaoValor
-    Public Property Extras As Object
-    Public Property Servico As Object
-    Public Property Volumes As Object
+    Public Property Servico As String
+    Public Property Extras As List(Of CotacaoValorCustoExtra)
+    Public Property Volumes As List(Of CotacaoValorVolumes)
 End Class

@@ -1,3 +1,3 @@
 Public Class CotacaoValorCustoExtra
-    Public Property Servico As Object
+    Public Property Servico As String
 End Class

@@ -1,3 +1,3 @@
 Public Class CotacaoValorVolumes
-    Public Property Servico As Object
+    Public Property Servico As String
 End Class

@@ -1,3 +1,3 @@
 Public Class CustoAdicionalPreco
-    Public Property Servico As Object
+    Public Property Servico As String
 End Class

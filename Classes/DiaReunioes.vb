@@ -1,4 +1,4 @@
 Public Class DiaReunioes
-    Public Property Dia As Object
-    Public Property Reunioes As Object
+    Public Property Dia As Date
+    Public Property Reunioes As Integer
 End Class

@@ -1,16 +1,16 @@
 Public Class Entidade
-    Public Property Servicos As Object
-    Public Property ContasExternas As Object
-    Public Property Utilizadores As Object
-    Public Property FichaDataBase As Object
-    Public Property LinksDataBase As Object
-    Public Property DiasRecolha As Object
-    Public Property Nome As Object
-    Public Property Morada As Object
-    Public Property NIF As Object
-    Public Property Particular As Object
-    Public Property AreasNegocio As Object
-    Public Property Moradas As Object
-    Public Property Reunioes As Object
-    Public Property Tabelas As Object
+    Public Property Nome As String
+    Public Property NIF As String
+    Public Property Particular As Boolean
+    Public Property Morada As EntidadeMorada
+    Public Property Moradas As List(Of EntidadeMorada)
+    Public Property AreasNegocio As List(Of String)
+    Public Property Reunioes As List(Of Reuniao)
+    Public Property Tabelas As List(Of EntidadeAnexo)
+    Public Property Servicos As List(Of clsClienteServico)
+    Public Property ContasExternas As EntidadeContaExterna
+    Public Property Utilizadores As List(Of clsUtilizadores)
+    Public Property FichaDataBase As DataBaseFicha
+    Public Property LinksDataBase As List(Of String)
+    Public Property DiasRecolha As List(Of UtilizadorDiaRecolha)
 End Class

@@ -1,7 +1,7 @@
 Public Class EntidadeAnexo
-    Public Property Anexo As Object
-    Public Property Entidade As Object
-    Public Property Tipo As Object
-    Public Property Nome As Object
-    Public Property Caminho As Object
+    Public Property Anexo As Guid?
+    Public Property Entidade As Guid
+    Public Property Tipo As String
+    Public Property Nome As String
+    Public Property Caminho As String
 End Class

@@ -1,7 +1,7 @@
 Public Class EntidadeMorada
-    Public Property Entidade As Object
-    Public Property Tipo As Object
-    Public Property Morada As Object
-    Public Property Descricao As Object
-    Public Property Novo As Object
+    Public Property Entidade As Guid?
+    Public Property Tipo As TiposMorada
+    Public Property Descricao As String
+    Public Property Morada As clsMorada
+    Public Property Novo As Boolean
 End Class

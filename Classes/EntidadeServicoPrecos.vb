@@ -1,9 +1,9 @@
 Public Class EntidadeServicoPrecos
-    Public Property Tipos As Object
-    Public Property CustosAdicionais As Object
-    Public Property Volumetria As Object
-    Public Property TaxaCombustivel As Object
-    Public Property TipoVolumesExtras As Object
-    Public Property Servico As Object
-    Public Property ServicoNome As Object
+    Public Property Servico As String
+    Public Property ServicoNome As String
+    Public Property Tipos As List(Of TipoZona)
+    Public Property CustosAdicionais As List(Of CustoAdicionalPreco)
+    Public Property Volumetria As Decimal?
+    Public Property TaxaCombustivel As Decimal?
+    Public Property TipoVolumesExtras As List(Of ServicoTipoVolumeExtra)
 End Class

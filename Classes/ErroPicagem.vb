@@ -1,4 +1,4 @@
 Public Class ErroPicagem
-    Public Property BarCode As Object
-    Public Property Erro As Object
+    Public Property BarCode As String
+    Public Property Erro As String
 End Class

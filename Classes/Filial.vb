@@ -1,6 +1,6 @@
 Public Class Filial
-    Public Property Morada As Object
-    Public Property Centro As Object
-    Public Property Filial As Object
-    Public Property Nome As Object
+    Public Property Filial As String
+    Public Property Nome As String
+    Public Property Morada As clsMorada
+    Public Property Centro As clsMorada
 End Class

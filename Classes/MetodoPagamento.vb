@@ -1,3 +1,3 @@
 Public Class MetodoPagamento
-    Public Property Metodo As Object
+    Public Property Metodo As String
 End Class

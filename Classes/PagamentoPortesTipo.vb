@@ -1,4 +1,4 @@
 Public Enum PagamentoPortesTipo
-    Origem
-    RemetentePaga
+    Origem = 1
+    RemetentePaga = 2
 End Enum

@@ -1,6 +1,6 @@
 Public Class PedidoAprovacaoAlerta
-    Public Property CartaPorte As Object
-    Public Property Alerta As Object
-    Public Property OperadorAprovacao As Object
-    Public Property Aprovado As Object
+    Public Property CartaPorte As Guid
+    Public Property Alerta As Byte
+    Public Property OperadorAprovacao As String
+    Public Property Aprovado As Boolean
 End Class

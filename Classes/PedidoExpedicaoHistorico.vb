@@ -1,4 +1,4 @@
 Public Class PedidoExpedicaoHistorico
-    Public Property Pedido_Expedicao As Object
-    Public Property Caixas As Object
+    Public Property Pedido_Expedicao As Guid
+    Public Property Caixas As List(Of Logistica.clsCaixa)
 End Class

@@ -1,8 +1,8 @@
 Public Class PedidoExportacao
-    Public Property PedidoExportacao As Object
-    Public Property CartasPorte As Object
-    Public Property ErrosExportacao As Object
-    Public Property Modelo As Object
-    Public Property Nome As Object
-    Public Property Operador As Object
+    Public Property PedidoExportacao As Long
+    Public Property CartasPorte As New List(Of clsCartas_Porte)
+    Public Property ErrosExportacao As String
+    Public Property Modelo As String
+    Public Property Nome As String
+    Public Property Operador As String
 End Class

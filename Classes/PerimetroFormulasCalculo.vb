@@ -1,3 +1,3 @@
-Public Enum PerimetroFormulasCalculo
+Public Enum PerimetroFormulasCalculo As Short
     Nenhuma = 0
 End Enum

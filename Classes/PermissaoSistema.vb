@@ -1,2 +1,3 @@
 Public Class PermissaoSistema
+    Public Property Permissao As Integer
 End Class

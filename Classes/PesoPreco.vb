@@ -1,4 +1,4 @@
 Public Class PesoPreco
-    Public Property Peso As Object
-    Public Property Valor As Object
+    Public Property Peso As Decimal
+    Public Property Valor As Decimal
 End Class

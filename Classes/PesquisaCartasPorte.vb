@@ -1,3 +1,8 @@
 Public Class PesquisaCartasPorte
-    Public Property Paginacao As Object
+    Public Property Paginacao As New Paginacao
+End Class
+
+Public Class Paginacao
+    Public Property TotalItems As Integer
+    Public Property PageNumber As Integer
 End Class

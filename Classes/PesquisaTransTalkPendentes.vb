@@ -1,5 +1,5 @@
 Public Class PesquisaTransTalkPendentes
-    Public Property Dia As Object
-    Public Property Estado As Object
-    Public Property Tipo As Object
+    Public Property Dia As Date
+    Public Property Estado As Integer?
+    Public Property Tipo As String
 End Class

@@ -1,8 +1,8 @@
 Public Class Picagem
-    Public Property Barcode As Object
-    Public Property Operador As Object
-    Public Property Estado As Object
-    Public Property Data As Object
-    Public Property Localizacao As Object
-    Public Property SessaoPicagem As Object
+    Public Property Barcode As String
+    Public Property Operador As String
+    Public Property Estado As String
+    Public Property Data As Date
+    Public Property Localizacao As String
+    Public Property SessaoPicagem As String
 End Class

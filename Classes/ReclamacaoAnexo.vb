@@ -1,7 +1,7 @@
 Public Class ReclamacaoAnexo
-    Public Property Anexo As Object
-    Public Property Operador As Object
-    Public Property Reclamacao As Object
-    Public Property Nome As Object
-    Public Property Caminho As Object
+    Public Property Anexo As Guid?
+    Public Property Operador As String
+    Public Property Reclamacao As Guid
+    Public Property Nome As String
+    Public Property Caminho As String
 End Class

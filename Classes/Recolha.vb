@@ -1,14 +1,14 @@
 Public Class Recolha
-    Public Property MoradaEntrega As Object
-    Public Property MoradaRecolha As Object
-    Public Property Volumes As Object
-    Public Property Estados As Object
-    Public Property ID As Object
-    Public Property ServicoMarcado As Object
-    Public Property CartaPorteExt As Object
-    Public Property RecolhaExt As Object
-    Public Property Operador As Object
-    Public Property NCaixasMarcadas As Object
-    Public Property Recolha As Object
-    Public Property Novo As Object
+    Public Property MoradaEntrega As clsMorada
+    Public Property MoradaRecolha As clsMorada
+    Public Property Volumes As List(Of RecolhaVolume)
+    Public Property Estados As List(Of ObjectoEstado)
+    Public Property ID As Guid
+    Public Property ServicoMarcado As String
+    Public Property CartaPorteExt As String
+    Public Property RecolhaExt As String
+    Public Property Operador As String
+    Public Property NCaixasMarcadas As Integer?
+    Public Property Recolha As String
+    Public Property Novo As Boolean
 End Class

@@ -1,6 +1,6 @@
 Public Enum RecolhaEstados
-    Pendente
-    Atribuida
-    Efetuada
-    Anulada
+    Pendente = 0
+    Atribuida = 1
+    Efetuada = 2
+    Anulada = 3
 End Enum

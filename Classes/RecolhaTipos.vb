@@ -1,5 +1,5 @@
 Public Enum RecolhaTipos
-    Pendentes
-    Atribuidas
-    Efetuadas
+    Pendentes = 0
+    Atribuidas = 1
+    Efetuadas = 2
 End Enum

@@ -1,3 +1,3 @@
 Public Class RecolhaVolume
-    Public Property Recolha As Object
+    Public Property Recolha As Guid
 End Class

@@ -1,5 +1,5 @@
 Public Class RegistoPicagens
-    Public Property CartasPorte As Object
-    Public Property Invalidas As Object
-    Public Property Erros As Object
+    Public Property CartasPorte As List(Of CartaPorteRecolhida)
+    Public Property Invalidas As List(Of PicagemInvalida)
+    Public Property Erros As List(Of CartaPorteRecolhidaErros)
 End Class

@@ -1,7 +1,7 @@
 Public Class RegistoUsoViatura
-    Public Property Viatura As Object
-    Public Property Operador As Object
-    Public Property Data As Object
-    Public Property KMs As Object
-    Public Property Inicio As Object
+    Public Property Viatura As String
+    Public Property Operador As String
+    Public Property Data As Date
+    Public Property KMs As Integer
+    Public Property Inicio As Boolean
 End Class

@@ -1,5 +1,5 @@
 Public Class Reuniao
-    Public Property Reuniao As Object
-    Public Property DataReuniao As Object
-    Public Property Novo As Object
+    Public Property Reuniao As Guid
+    Public Property DataReuniao As Date
+    Public Property Novo As Boolean
 End Class

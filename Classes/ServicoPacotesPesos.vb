@@ -1,4 +1,4 @@
 Public Class ServicoPacotesPesos
-    Public Property ServicoPacote As Object
-    Public Property Pesos As Object
+    Public Property ServicoPacote As Long?
+    Public Property Pesos As List(Of Decimal)
 End Class

@@ -1,8 +1,8 @@
 Public Class ServicoTipoVolumeExtra
-    Public Property Servico As Object
-    Public Property Novo As Object
-    Public Property TipoVolume As Object
-    Public Property TipoVolumeBase As Object
-    Public Property Valor As Object
-    Public Property TipoVolumeNome As Object
+    Public Property Servico As String
+    Public Property TipoVolume As String
+    Public Property TipoVolumeNome As String
+    Public Property TipoVolumeBase As String
+    Public Property Valor As Decimal
+    Public Property Novo As Boolean
 End Class

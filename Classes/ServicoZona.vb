@@ -1,5 +1,5 @@
 Public Class ServicoZona
-    Public Property ServicoZona As Object
-    Public Property Paises As Object
-    Public Property CodigosPostais As Object
+    Public Property ServicoZona As Long?
+    Public Property Paises As List(Of clsPaises)
+    Public Property CodigosPostais As List(Of String)
 End Class

@@ -1,16 +1,16 @@
 Public Class ServicoZonaPacotePesos
-    Public Property Tipo As Object
-    Public Property TipoNome As Object
-    Public Property Zona As Object
-    Public Property ZonaNome As Object
-    Public Property ServicoZona As Object
-    Public Property Pacote As Object
-    Public Property PacoteNome As Object
-    Public Property ServicoPacote As Object
-    Public Property PrecoAdicional As Object
-    Public Property ValorMinimoVolume As Object
-    Public Property Peso As Object
-    Public Property Valor As Object
-    Public Property Servico As Object
-    Public Property ServicoNome As Object
+    Public Property Servico As String
+    Public Property ServicoNome As String
+    Public Property Tipo As String
+    Public Property TipoNome As String
+    Public Property Zona As String
+    Public Property ZonaNome As String
+    Public Property ServicoZona As Long?
+    Public Property Pacote As String
+    Public Property PacoteNome As String
+    Public Property ServicoPacote As Long?
+    Public Property PrecoAdicional As Decimal?
+    Public Property ValorMinimoVolume As Decimal?
+    Public Property Peso As Decimal
+    Public Property Valor As Decimal
 End Class

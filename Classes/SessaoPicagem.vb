@@ -1,7 +1,7 @@
 Public Class SessaoPicagem
-    Public Property Erros As Object
-    Public Property CartasPorte As Object
-    Public Property Operador As Object
-    Public Property Empresa As Object
-    Public Property Sessao As Object
+    Public Property Erros As List(Of SessaoPicagemErro)
+    Public Property CartasPorte As List(Of SessaoPicagemCartaPorte)
+    Public Property Operador As String
+    Public Property Empresa As String
+    Public Property Sessao As String
 End Class

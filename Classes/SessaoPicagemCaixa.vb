@@ -1,6 +1,6 @@
 Public Class SessaoPicagemCaixa
-    Public Property Sessao As Object
-    Public Property Serie As Object
-    Public Property Carta_Porte As Object
-    Public Property Pacote As Object
+    Public Property Sessao As String
+    Public Property Serie As String
+    Public Property Carta_Porte As Integer
+    Public Property Pacote As Short
 End Class

@@ -1,5 +1,5 @@
 Public Class SessaoPicagemErro
-    Public Property Sessao As Object
-    Public Property Tipo As Object
-    Public Property Erro As Object
+    Public Property Sessao As String
+    Public Property Tipo As String
+    Public Property Erro As String
 End Class

@@ -1,4 +1,4 @@
 Public Class Task
-    Public Property Id As Object
-    Public Property Erro As Object
+    Public Property Id As Guid
+    Public Property Erro As String
 End Class

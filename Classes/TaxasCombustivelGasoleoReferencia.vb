@@ -1,5 +1,5 @@
 Public Class TaxasCombustivelGasoleoReferencia
-    Public Property Data As Object
-    Public Property Taxas As Object
-    Public Property ValorGasoleoReferencia As Object
+    Public Property Data As Date
+    Public Property Taxas As List(Of TaxaCombustivel)
+    Public Property ValorGasoleoReferencia As Decimal
 End Class

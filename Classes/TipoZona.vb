@@ -1,4 +1,5 @@
 Public Class TipoZona
-    Public Property Tipo As Object
-    Public Property Descricao As Object
+    Public Property Tipo As String
+    Public Property Descricao As String
+    Public Property Zonas As List(Of ZonaPacotes)
 End Class

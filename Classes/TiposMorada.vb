@@ -1,2 +1,3 @@
-Public Class TiposMorada
-End Class
+Public Enum TiposMorada
+    Nenhuma = 0
+End Enum

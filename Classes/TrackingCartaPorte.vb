@@ -1,3 +1,3 @@
 Public Class TrackingCartaPorte
-    Public Property Estados As Object
+    Public Property Estados As List(Of clsCP_Estados)
 End Class

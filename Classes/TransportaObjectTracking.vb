@@ -1,11 +1,11 @@
 Public Class TransportaObjectTracking
-    Public Property BookingNumber As Object
-    Public Property ObjectIdentifier As Object
-    Public Property Observations As Object
-    Public Property EventOn As Object
-    Public Property ScanCode As Object
-    Public Property PODLink As Object
-    Public Property DNLink As Object
-    Public Property RowVersion As Object
-    Public Property IsDeleted As Object
+    Public Property BookingNumber As String
+    Public Property ObjectIdentifier As String
+    Public Property Observations As String
+    Public Property EventOn As Date
+    Public Property ScanCode As String
+    Public Property PODLink As String
+    Public Property DNLink As String
+    Public Property RowVersion As String
+    Public Property IsDeleted As Boolean
 End Class

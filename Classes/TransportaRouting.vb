@@ -1,13 +1,13 @@
 Public Class TransportaRouting
-    Public Property Servico As Object
-    Public Property DeliveryOfficeCode As Object
-    Public Property RouteCode As Object
-    Public Property PickupCutOff As Object
-    Public Property PickupWindowsStart As Object
-    Public Property PickupWindowsEnd As Object
-    Public Property RowVersion As Object
-    Public Property IsDeleted As Object
-    Public Property Pais As Object
-    Public Property CodigoPostal As Object
-    Public Property Localizacao As Object
+    Public Property Servico As String
+    Public Property DeliveryOfficeCode As String
+    Public Property RouteCode As String
+    Public Property PickupCutOff As Date
+    Public Property PickupWindowsStart As Date
+    Public Property PickupWindowsEnd As Date
+    Public Property RowVersion As String
+    Public Property IsDeleted As Boolean
+    Public Property Pais As String
+    Public Property CodigoPostal As String
+    Public Property Localizacao As String
 End Class

@@ -1,4 +1,4 @@
 Public Class Zona
-    Public Property Zona As Object
-    Public Property Descricao As Object
+    Public Property Zona As String
+    Public Property Descricao As String
 End Class

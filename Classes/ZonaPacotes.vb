@@ -1,4 +1,6 @@
 Public Class ZonaPacotes
-    Public Property Zona As Object
-    Public Property Nome As Object
+    Public Property Zona As String
+    Public Property Nome As String
+    Public Property ServicoZona As Long?
+    Public Property Pacotes As List(Of PacotePesos)
 End Class

@@ -1,10 +1,10 @@
 Public Class ZonasSV
-    Public Property CodigoPostal As Object
-    Public Property Pais As Object
-    Public Property CodigoDelegacao As Object
-    Public Property CodigoPostalDelegacao As Object
-    Public Property CodigoZona As Object
-    Public Property NomeDelegacao As Object
-    Public Property CidadeDelegacao As Object
-    Public Property ZonaReparto As Object
+    Public Property CodigoPostal As String
+    Public Property Pais As String
+    Public Property CodigoDelegacao As String
+    Public Property CodigoPostalDelegacao As String
+    Public Property CodigoZona As String
+    Public Property NomeDelegacao As String
+    Public Property CidadeDelegacao As String
+    Public Property ZonaReparto As String
 End Class

@@ -1,9 +1,9 @@
 Public Class clsCP_Estados
-    Public Property Carta_Porte As Object
-    Public Property Serie As Object
-    Public Property Estado As Object
-    Public Property Plataforma As Object
-    Public Property Data As Object
-    Public Property Operador As Object
-    Public Property Observacoes As Object
+    Public Property Carta_Porte As Integer
+    Public Property Serie As String
+    Public Property Estado As String
+    Public Property Plataforma As String
+    Public Property Data As Date
+    Public Property Operador As String
+    Public Property Observacoes As String
 End Class

@@ -1,3 +1,3 @@
 Public Class clsCargos
-    Public Property Cargo As Object
+    Public Property Cargo As String
 End Class

@@ -1,12 +1,12 @@
 Public Class clsCarta_Porte_Erro_Faturacao
-    Public Property Carta_Porte As Object
-    Public Property Serie As Object
-    Public Property Utilizador As Object
-    Public Property Cliente As Object
-    Public Property Nome As Object
-    Public Property Servico As Object
-    Public Property NomeDestinatario As Object
-    Public Property CidadeDestinatario As Object
-    Public Property Seguimento_Observacoes As Object
-    Public Property Data As Object
+    Public Property Carta_Porte As Integer
+    Public Property Serie As String
+    Public Property Utilizador As String
+    Public Property Cliente As String
+    Public Property Nome As String
+    Public Property Servico As String
+    Public Property NomeDestinatario As String
+    Public Property CidadeDestinatario As String
+    Public Property Seguimento_Observacoes As String
+    Public Property Data As Date
 End Class

@@ -1,2 +1,3 @@
 Public Class clsClienteServico
+    Public Property Servico As String
 End Class

@@ -1,5 +1,5 @@
 Public Class clsCodigos_Postais
-    Public Property Pais As Object
-    Public Property Codigo_Postal As Object
-    Public Property Localidade As Object
+    Public Property Pais As String
+    Public Property Codigo_Postal As String
+    Public Property Localidade As String
 End Class

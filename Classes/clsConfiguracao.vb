@@ -1,4 +1,4 @@
 Public Class clsConfiguracao
-    Public Property Propriedade As Object
-    Public Property Valor As Object
+    Public Property Propriedade As String
+    Public Property Valor As String
 End Class

@@ -1,6 +1,6 @@
 Public Class clsContaTerceiros
-    Public Property Conta As Object
-    Public Property CodigoPostal As Object
-    Public Property Pais As Object
-    Public Property PaisNome As Object
+    Public Property Conta As String
+    Public Property CodigoPostal As String
+    Public Property Pais As String
+    Public Property PaisNome As String
 End Class

@@ -1,7 +1,7 @@
 Public Class clsCustosAdicionais
-    Public Property CustoAdicional As Object
-    Public Property ValorMaximo As Object
-    Public Property ValorMinino As Object
-    Public Property ValorGeral As Object
-    Public Property ValorKg As Object
+    Public Property CustoAdicional As String
+    Public Property ValorMaximo As Decimal
+    Public Property ValorMinino As Decimal
+    Public Property ValorGeral As Decimal
+    Public Property ValorKg As Decimal
 End Class

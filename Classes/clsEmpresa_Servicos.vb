@@ -1,5 +1,5 @@
 Public Class clsEmpresa_Servicos
-    Public Property Empresa As Object
-    Public Property Servico As Object
-    Public Property Nome As Object
+    Public Property Empresa As String
+    Public Property Servico As String
+    Public Property Nome As String
 End Class

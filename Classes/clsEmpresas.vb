@@ -1,5 +1,5 @@
 Public Class clsEmpresas
-    Public Property Empresa As Object
-    Public Property Nome As Object
-    Public Property Ativo As Object
+    Public Property Empresa As String
+    Public Property Nome As String
+    Public Property Ativo As Boolean
 End Class

@@ -1,17 +1,17 @@
 Public Class clsEnderecos
-    Public Property ID_Endereco As Object
-    Public Property Codigo As Object
-    Public Property Nome As Object
-    Public Property Contacto As Object
-    Public Property Telefone As Object
-    Public Property Morada1 As Object
-    Public Property Morada2 As Object
-    Public Property CodigoPostal As Object
-    Public Property Cidade As Object
-    Public Property Pais As Object
-    Public Property Email As Object
-    Public Property USA_Estado As Object
-    Public Property Cliente As Object
-    Public Property PaisNome As Object
-    Public Property EstadoNome As Object
+    Public Property ID_Endereco As String
+    Public Property Codigo As String
+    Public Property Nome As String
+    Public Property Contacto As String
+    Public Property Telefone As String
+    Public Property Morada1 As String
+    Public Property Morada2 As String
+    Public Property CodigoPostal As String
+    Public Property Cidade As String
+    Public Property Pais As String
+    Public Property Email As String
+    Public Property USA_Estado As String
+    Public Property Cliente As String
+    Public Property PaisNome As String
+    Public Property EstadoNome As String
 End Class

@@ -1,22 +1,22 @@
 Public Class clsEntradasArmazem
-    Public Property CartaPorte As Object
-    Public Property Servico As Object
-    Public Property Data As Object
-    Public Property Estado As Object
-    Public Property NomeRemetente As Object
-    Public Property NomeDestinatario As Object
-    Public Property CidadeDestinatario As Object
-    Public Property Tipo_Pacote As Object
-    Public Property Total_Pacotes As Object
-    Public Property Total_Kgs As Object
-    Public Property Serie As Object
-    Public Property Carta_Porte As Object
-    Public Property Rota As Object
-    Public Property Descricao As Object
-    Public Property Estafeta As Object
-    Public Property CodigoPostalDestino As Object
-    Public Property Operador As Object
-    Public Property FilialDestino As Object
-    Public Property Plataforma As Object
-    Public Property Estados As Object
+    Public Property CartaPorte As String
+    Public Property Servico As String
+    Public Property Data As Date
+    Public Property Estado As String
+    Public Property NomeRemetente As String
+    Public Property NomeDestinatario As String
+    Public Property CidadeDestinatario As String
+    Public Property Tipo_Pacote As String
+    Public Property Total_Pacotes As Short
+    Public Property Total_Kgs As Decimal
+    Public Property Serie As String
+    Public Property Carta_Porte As Integer
+    Public Property Rota As String
+    Public Property Descricao As String
+    Public Property Estafeta As String
+    Public Property CodigoPostalDestino As String
+    Public Property Operador As String
+    Public Property FilialDestino As String
+    Public Property Plataforma As String
+    Public Property Estados As New List(Of clsCP_Estados)
 End Class

@@ -1,3 +1,3 @@
 Public Class clsEstados
-    Public Property Estado As Object
+    Public Property Estado As String
 End Class

@@ -1,7 +1,7 @@
 Public Class clsEtiqueta
-    Public Property Carta_Porte As Object
-    Public Property Pacote As Object
-    Public Property Etiqueta As Object
-    Public Property Carta_Porte_Ext As Object
-    Public Property Tipo As Object
+    Public Property Carta_Porte As Guid
+    Public Property Pacote As Short
+    Public Property Etiqueta As String
+    Public Property Carta_Porte_Ext As String
+    Public Property Tipo As String
 End Class

@@ -1,6 +1,6 @@
 Public Class clsJQLista
-    Public Property page As Object
-    Public Property records As Object
-    Public Property total As Object
+    Public Property page As Integer
+    Public Property records As Integer
+    Public Property total As Integer
     Public Property rows As Object
 End Class

@@ -1,7 +1,7 @@
 Public Class clsMencad
-    Public Property Codigo_Postal As Object
-    Public Property Procedencia As Object
-    Public Property Zona As Object
-    Public Property Terminal As Object
-    Public Property Pais As Object
+    Public Property Codigo_Postal As String
+    Public Property Procedencia As String
+    Public Property Zona As String
+    Public Property Terminal As String
+    Public Property Pais As String
 End Class

@@ -1,14 +1,14 @@
 Public Class clsMorada
-    Public Property Morada As Object
-    Public Property Nome As Object
-    Public Property Contacto As Object
-    Public Property Telefone As Object
-    Public Property Telemovel As Object
-    Public Property Morada1 As Object
-    Public Property Morada2 As Object
-    Public Property CodigoPostal As Object
-    Public Property Cidade As Object
-    Public Property Pais As Object
-    Public Property Estado As Object
-    Public Property Email As Object
+    Public Property Morada As Guid?
+    Public Property Nome As String
+    Public Property Contacto As String
+    Public Property Telefone As String
+    Public Property Telemovel As String
+    Public Property Morada1 As String
+    Public Property Morada2 As String
+    Public Property CodigoPostal As String
+    Public Property Cidade As String
+    Public Property Pais As String
+    Public Property Estado As String
+    Public Property Email As String
 End Class

@@ -1,8 +1,8 @@
 Public Class clsPaises
-    Public Property Pais As Object
-    Public Property Nome As Object
-    Public Property Factura As Object
-    Public Property Guia As Object
-    Public Property Regra_Iva As Object
-    Public Property UE As Object
+    Public Property Pais As String
+    Public Property Nome As String
+    Public Property Factura As Boolean
+    Public Property Guia As Boolean
+    Public Property Regra_Iva As String
+    Public Property UE As Boolean
 End Class

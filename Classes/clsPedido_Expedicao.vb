@@ -1,14 +1,14 @@
 Public Class clsPedido_Expedicao
-    Public Property Morada As Object
-    Public Property Pedido_Expedicao As Object
-    Public Property Cliente As Object
-    Public Property Cliente_Final As Object
-    Public Property Referencia As Object
-    Public Property SemExpedicao As Object
-    Public Property Numero As Object
-    Public Property LocalizadorNCaixas As Object
-    Public Property ValorCobranca As Object
-    Public Property CobrancaDinheiro As Object
-    Public Property Observacoes As Object
-    Public Property Operador As Object
+    Public Property Morada As clsMorada
+    Public Property Pedido_Expedicao As Guid
+    Public Property Cliente As clsUtilizadores
+    Public Property Cliente_Final As String
+    Public Property Referencia As String
+    Public Property SemExpedicao As Boolean
+    Public Property Numero As Long
+    Public Property LocalizadorNCaixas As List(Of Logistica.clsLocalizadorNCaixas)
+    Public Property ValorCobranca As Decimal?
+    Public Property CobrancaDinheiro As Boolean
+    Public Property Observacoes As String
+    Public Property Operador As String
 End Class

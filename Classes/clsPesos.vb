@@ -1,5 +1,5 @@
 Public Class clsPesos
-    Public Property Servico As Object
-    Public Property Pacote As Object
-    Public Property Peso As Object
+    Public Property Servico As String
+    Public Property Pacote As String
+    Public Property Peso As Decimal
 End Class

@@ -1,14 +1,14 @@
 Public Class clsRegisto_Clientes
-    Public Property ID As Object
-    Public Property Nome As Object
-    Public Property Morada As Object
-    Public Property CodigoPostal As Object
-    Public Property Localidade As Object
-    Public Property Pais As Object
-    Public Property Telefone As Object
-    Public Property email As Object
-    Public Property Contacto As Object
-    Public Property Data As Object
-    Public Property NIF As Object
-    Public Property Particular As Object
+    Public Property ID As String
+    Public Property Nome As String
+    Public Property Morada As String
+    Public Property CodigoPostal As String
+    Public Property Localidade As String
+    Public Property Pais As String
+    Public Property Telefone As String
+    Public Property email As String
+    Public Property Contacto As String
+    Public Property Data As Date
+    Public Property NIF As String
+    Public Property Particular As Boolean
 End Class

@@ -1,5 +1,5 @@
 Public Class clsRegras_Iva
-    Public Property Codigo As Object
-    Public Property Descricao As Object
-    Public Property IVA As Object
+    Public Property Codigo As Char
+    Public Property Descricao As String
+    Public Property IVA As String
 End Class

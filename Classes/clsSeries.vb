@@ -1,5 +1,5 @@
 Public Class clsSeries
-    Public Property Serie As Object
-    Public Property Descricao As Object
-    Public Property Por_Defeito As Object
+    Public Property Serie As String
+    Public Property Descricao As String
+    Public Property Por_Defeito As Boolean
 End Class

@@ -1,4 +1,4 @@
 Public Class clsServico_Pacotes
-    Public Property Servico As Object
-    Public Property Pacotes As Object
+    Public Property Servico As String
+    Public Property Pacotes As String
 End Class

@@ -1,4 +1,4 @@
 Public Class clsTipo_Servico
-    Public Property Tipo As Object
-    Public Property Descricao As Object
+    Public Property Tipo As String
+    Public Property Descricao As String
 End Class

@@ -1,4 +1,4 @@
 Public Class clsTiposDestinatario
-    Public Property TipoDestinatario As Object
-    Public Property Descricao As Object
+    Public Property TipoDestinatario As String
+    Public Property Descricao As String
 End Class

@@ -1,5 +1,5 @@
 Public Class clsTipos_Pacote
-    Public Property Pacote As Object
-    Public Property Descricao As Object
-    Public Property Codigo_UPS As Object
+    Public Property Pacote As String
+    Public Property Descricao As String
+    Public Property Codigo_UPS As String
 End Class

@@ -1,4 +1,4 @@
 Public Class clsZona_Clientes
-    Public Property Zona As Object
-    Public Property Cliente As Object
+    Public Property Zona As String
+    Public Property Cliente As String
 End Class

@@ -1,8 +1,8 @@
 Public Class clsZona_Preco_KG
-    Public Property Servico As Object
-    Public Property Zona As Object
-    Public Property Cliente As Object
-    Public Property Pacote As Object
-    Public Property Preco_E As Object
-    Public Property Preco_R As Object
+    Public Property Servico As String
+    Public Property Zona As String
+    Public Property Cliente As String
+    Public Property Pacote As String
+    Public Property Preco_E As Decimal
+    Public Property Preco_R As Decimal
 End Class

@@ -1,6 +1,6 @@
 Public Class clsZonas_Paises
-    Public Property Servico As Object
-    Public Property Zona As Object
-    Public Property Pais As Object
-    Public Property Cliente As Object
+    Public Property Servico As String
+    Public Property Zona As String
+    Public Property Pais As String
+    Public Property Cliente As String
 End Class

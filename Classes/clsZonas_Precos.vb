@@ -1,9 +1,9 @@
 Public Class clsZonas_Precos
-    Public Property Servico As Object
-    Public Property Zona As Object
-    Public Property Cliente As Object
-    Public Property Pacote As Object
-    Public Property Peso As Object
-    Public Property Preco_E As Object
-    Public Property Preco_R As Object
+    Public Property Servico As String
+    Public Property Zona As String
+    Public Property Cliente As String
+    Public Property Pacote As String
+    Public Property Peso As Decimal
+    Public Property Preco_E As Decimal
+    Public Property Preco_R As Decimal
 End Class

@@ -160,7 +160,7 @@ Public Class Reunioes
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
 
                 resultado = (From x In dt.Rows
-                             Select New String(x("Tipo"))).ToList()
+                             Select New String(CType(x("Tipo"), Char()))).ToList()
 
             End If
 
@@ -197,7 +197,7 @@ Public Class Reunioes
                 ' Like TiposReuniao: Nothing on an empty result, with Metodo read late-bound by
                 ' column name.
                 resultado = (From x In dt.Rows
-                             Select New String(x("Metodo"))).ToList()
+                             Select New String(CType(x("Metodo"), Char()))).ToList()
 
             End If
 

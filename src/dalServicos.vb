@@ -500,7 +500,7 @@ Public Class dalServicos
                         ' Countries and postal codes are linked to their zone by ServicoZona. A
                         ' zone with neither gets two empty lists.
                         tmpZonaServico.Paises = (From x As DataRow In myDS.Tables(4) Where x("ServicoZona") = tmpZonaServico.ServicoZona Select New clsPaises With {.Pais = x("Pais"), .Nome = x("Nome")}).ToList()
-                        tmpZonaServico.CodigosPostais = (From x As DataRow In myDS.Tables(5) Where x("ServicoZona") = tmpZonaServico.ServicoZona Select New String(x("CodigoPostal"))).ToList()
+                        tmpZonaServico.CodigosPostais = (From x As DataRow In myDS.Tables(5) Where x("ServicoZona") = tmpZonaServico.ServicoZona Select New String(CType(x("CodigoPostal"), Char()))).ToList()
                     Next
                     myServico.Zonas = myListZonas
 

@@ -1,6 +1,6 @@
 Namespace Logistica
     Public Class BarCodePedidoCliente
-        Public Property Barcode As Object
-        Public Property PedidoCliente As Object
+        Public Property Barcode As String
+        Public Property PedidoCliente As String
     End Class
 End Namespace

@@ -1,6 +1,6 @@
 Namespace Logistica
     Public Class EntradaCaixas
-        Public Property Cliente As Object
-        Public Property PackingList As Object
+        Public Property Cliente As String
+        Public Property PackingList As String
     End Class
 End Namespace

@@ -1,7 +1,7 @@
 Namespace Logistica
     Public Class PackingListBarcodes
-        Public Property PackingList As Object
-        Public Property DataEntrada As Object
-        Public Property Barcodes As Object
+        Public Property PackingList As String
+        Public Property DataEntrada As Date
+        Public Property Barcodes As List(Of String)
     End Class
 End Namespace

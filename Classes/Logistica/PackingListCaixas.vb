@@ -1,6 +1,6 @@
 Namespace Logistica
     Public Class PackingListCaixas
-        Public Property PackingList As Object
-        Public Property Localizadores As Object
+        Public Property PackingList As String
+        Public Property Localizadores As List(Of clsLocalizadorNCaixas)
     End Class
 End Namespace

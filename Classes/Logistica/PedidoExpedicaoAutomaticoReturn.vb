@@ -1,6 +1,6 @@
 Namespace Logistica
     Public Class PedidoExpedicaoAutomaticoReturn
-        Public Property Pedidos As Object
-        Public Property Erros As Object
+        Public Property Pedidos As List(Of Guid)
+        Public Property Erros As List(Of PedidoExpedicaoAutomaticoErros)
     End Class
 End Namespace

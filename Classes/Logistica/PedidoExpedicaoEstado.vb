@@ -1,5 +1,5 @@
 Namespace Logistica
     Public Class PedidoExpedicaoEstado
-        Public Property ID As Object
+        Public Property ID As Guid
     End Class
 End Namespace

@@ -1,25 +1,25 @@
 Namespace Logistica
     Public Class clsCaixa
-        Public Property Palete As Object
-        Public Property PackingList As Object
-        Public Property PedidoCliente As Object
-        Public Property Itens As Object
-        Public Property BarCode As Object
-        Public Property Caixa As Object
-        Public Property Cliente As Object
-        Public Property Localizador As Object
-        Public Property Numero As Object
-        Public Property Posicao_Logistica As Object
-        Public Property Data_Entrada As Object
-        Public Property Data_Saida As Object
-        Public Property Encomenda As Object
-        Public Property Fornecedor As Object
-        Public Property Cliente_Final As Object
-        Public Property Observacoes As Object
-        Public Property CodClienteFinal As Object
-        Public Property PedidoExpedicao As Object
-        Public Property PedidoExpedicaoReferencia As Object
-        Public Property DataPicagem As Object
-        Public Property ClienteNome As Object
+        Public Property Palete As String
+        Public Property PackingList As String
+        Public Property PedidoCliente As String
+        Public Property Itens As String
+        Public Property BarCode As String
+        Public Property Caixa As Guid
+        Public Property Cliente As String
+        Public Property Localizador As String
+        Public Property Numero As Integer
+        Public Property Posicao_Logistica As clsPosicao_Logistica
+        Public Property Data_Entrada As Date
+        Public Property Data_Saida As Date?
+        Public Property Encomenda As String
+        Public Property Fornecedor As String
+        Public Property Cliente_Final As clsEnderecos
+        Public Property Observacoes As String
+        Public Property CodClienteFinal As String
+        Public Property PedidoExpedicao As Guid?
+        Public Property PedidoExpedicaoReferencia As String
+        Public Property DataPicagem As Date?
+        Public Property ClienteNome As String
     End Class
 End Namespace

@@ -1,7 +1,7 @@
 Namespace Logistica
     Public Class clsClienteLocalizadores
-        Public Property Cliente As Object
-        Public Property Localizadores As Object
-        Public Property Nome As Object
+        Public Property Cliente As String
+        Public Property Localizadores As New List(Of clsLocalizadorCaixas)
+        Public Property Nome As String
     End Class
 End Namespace

@@ -1,6 +1,6 @@
 Namespace Logistica
     Public Class clsLocalizadorCaixas
-        Public Property Localizador As Object
-        Public Property Caixas As Object
+        Public Property Localizador As String
+        Public Property Caixas As New List(Of clsCaixa)
     End Class
 End Namespace
