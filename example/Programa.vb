@@ -9,5 +9,9 @@ Module Programa
         For Each pais In dalPaises.GetInstance().Lista()
             Console.WriteLine($"  {pais.Pais} {pais.Nome} (EU: {pais.UE})")
         Next
+
+        Dim carta = dalCartas_Porte.GetInstance().Ficha(7, "A")
+        Console.WriteLine($"Waybill {carta.CartaPorte} of {carta.Data:yyyy-MM-dd HH:mm}: {carta.NomeRemetente} to {carta.NomeDestinatario}, {carta.CidadeDestinatario}")
+        Console.WriteLine($"  state {carta.Estado}, {carta.Pacotes.Count} packages, {carta.Total_Kgs} kg, total {carta.Total}")
     End Sub
 End Module

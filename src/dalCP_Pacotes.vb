@@ -152,7 +152,7 @@ Public Class dalCP_Pacotes
     ''' </summary>
     Public Function Ficha(Carta_Porte As Integer, Serie As String, Id_Pacote As Short) As clsCP_Pacotes
         Dim umCP_Pacote As clsCP_Pacotes = Nothing
-        Using cmd = DALConn.defaultDB.GetStoredProcCommand("ver_CP_Estado")
+        Using cmd = DALConn.defaultDB.GetStoredProcCommand("ver_CP_Pacote")
             DALConn.defaultDB.AddInParameter(cmd, "Carta_Porte", DbType.Int32, Carta_Porte)
             DALConn.defaultDB.AddInParameter(cmd, "Serie", DbType.String, Serie)
             DALConn.defaultDB.AddInParameter(cmd, "Id_Pacote", DbType.Int32, Id_Pacote)

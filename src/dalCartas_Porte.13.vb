@@ -151,7 +151,7 @@ Partial Public Class dalCartas_Porte
 
                     If dsCartas_Porte.Tables(1).Rows.Count > 0 Then
                         d.ForEach(Sub(c)
-
+                                      c.Linhas_Carta_Porte = dsCartas_Porte.Tables(1).Select("ID_Carta_Porte = '" & c.ID & "'")
                                   End Sub)
 
                     End If

@@ -105,7 +105,7 @@ Partial Public Class dalCartas_Porte
                     cmd.Parameters.AddWithValue("@Pedido_Documento", umaCarta_Porte.Pedido_Documento)
                     cmd.Parameters.AddWithValue("@Pedido_Documento_Observacoes", If(String.IsNullOrEmpty(umaCarta_Porte.Pedido_Documento_Observacoes), DBNull.Value, CType(umaCarta_Porte.Pedido_Documento_Observacoes, Object)))
                     cmd.Parameters.AddWithValue("@Forma_Irregular", umaCarta_Porte.Forma_Irregular)
-                    cmd.Parameters.AddWithValue("@Valor_Forma_Irregular ", umaCarta_Porte.Valor_Forma_Irregular)
+                    cmd.Parameters.AddWithValue("@Valor_Forma_Irregular", umaCarta_Porte.Valor_Forma_Irregular)
                     cmd.Parameters.AddWithValue("@Seguro", umaCarta_Porte.Seguro)
                     cmd.Parameters.AddWithValue("@Valor_Mercadoria", umaCarta_Porte.Valor_Mercadoria)
                     cmd.Parameters.AddWithValue("@Seguro_Valor", umaCarta_Porte.Seguro_Valor)

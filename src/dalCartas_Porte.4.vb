@@ -24,7 +24,7 @@ Partial Public Class dalCartas_Porte
                     ' column throws either way. When a column is DBNull, Nothing goes to the
                     ' property, and a value-type property then gets its default (0, False, or
                     ' Date.MinValue). That default cannot be told apart from a stored zero.
-                    Cll.ID = IIf(drd("ID") Is System.DBNull.Value, Nothing, drd("ID"))
+                    Cll.ID = IIf(drd("ID") Is System.DBNull.Value, Nothing, drd("ID").ToString())
                     Cll.Carta_Porte = IIf(drd("Carta_Porte") Is System.DBNull.Value, Nothing, drd("Carta_Porte"))
                     Cll.Serie = IIf(drd("Serie") Is System.DBNull.Value, Nothing, drd("Serie"))
                     Cll.Utilizador = IIf(drd("Utilizador") Is System.DBNull.Value, Nothing, drd("Utilizador"))

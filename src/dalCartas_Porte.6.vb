@@ -164,7 +164,7 @@ Partial Public Class dalCartas_Porte
 	End Function
 
 	''' <summary>
-	''' Maps the pickup result sets into notes plus a separate list of package rows.
+	''' Maps the pickup result sets into notes, each with its package rows attached.
 	''' </summary>
 	Private Function ListaFaturacaoRecolhasCarregarDados(ByVal Dados As DataSet)
 
@@ -222,6 +222,10 @@ Partial Public Class dalCartas_Porte
 				cpp.Largura = If(dr("Largura") Is DBNull.Value, Nothing, dr("Largura"))
 				cpp.Altura = If(dr("Altura") Is DBNull.Value, Nothing, dr("Altura"))
 				lista_cpp.Add(cpp)
+			Next
+
+			For Each cp In lista
+				cp.Pacotes = lista_cpp.Where(Function(cpp) cpp.Carta_Porte = cp.Carta_Porte AndAlso cpp.Serie = cp.Serie).ToList
 			Next
 
 		End If

@@ -79,6 +79,7 @@ Partial Public Class dalCartas_Porte
 
                     Dim paramCodigo As New SqlParameter("@CartaPorte", SqlDbType.Int)
                     paramCodigo.Value = umaCarta_Porte.Num_Carta_Porte_Ext
+                    paramCodigo.Direction = ParameterDirection.InputOutput
 
                     cmd.Parameters.Add(paramCodigo)
 
@@ -125,8 +126,8 @@ Partial Public Class dalCartas_Porte
             cnn.Open()
 
             Using cmd As DbCommand = DALConn.defaultDB.GetStoredProcCommand("Alterar_Carta_Porte_Empresa_Externa")
-                DALConn.defaultDB.AddInParameter(cmd, "Serie", DbType.Int32, If(String.IsNullOrEmpty(Serie), DBNull.Value, CObj(Serie)))
-                DALConn.defaultDB.AddInParameter(cmd, "Carta_Porte", DbType.String, Carta_Porte)
+                DALConn.defaultDB.AddInParameter(cmd, "Serie", DbType.String, If(String.IsNullOrEmpty(Serie), DBNull.Value, CObj(Serie)))
+                DALConn.defaultDB.AddInParameter(cmd, "Carta_Porte", DbType.Int32, Carta_Porte)
                 DALConn.defaultDB.AddInParameter(cmd, "Empresa_Externa", DbType.String, If(String.IsNullOrEmpty(Empresa_Externa), DBNull.Value, CObj(Empresa_Externa)))
                 DALConn.defaultDB.AddInParameter(cmd, "Num_Carta_Porte_Ext", DbType.String, If(String.IsNullOrEmpty(Num_Carta_Porte_Ext), DBNull.Value, CObj(Num_Carta_Porte_Ext)))
                 DALConn.defaultDB.AddInParameter(cmd, "Servico_Ext", DbType.String, If(String.IsNullOrEmpty(Servico_Ext), DBNull.Value, CObj(Servico_Ext)))

@@ -102,7 +102,7 @@ Public Class dalCodigos_Postais
 
     Public Function Ficha(ByVal Pais As String, ByVal Codigo_Postal As String, ByVal Localidade As String) As clsCodigos_Postais
         Dim umCodigo_Postal As clsCodigos_Postais = Nothing
-        Using vCommand As DbCommand = defaultDB.GetStoredProcCommand("ver_Servicos")
+        Using vCommand As DbCommand = defaultDB.GetStoredProcCommand("ver_Codigo_Postal")
             defaultDB.AddInParameter(vCommand, "Pais", DbType.String, If(String.IsNullOrEmpty(Pais), DBNull.Value, Pais))
             defaultDB.AddInParameter(vCommand, "Codigo_Postal", DbType.String, If(String.IsNullOrEmpty(Codigo_Postal), DBNull.Value, Codigo_Postal))
             defaultDB.AddInParameter(vCommand, "Localidade", DbType.String, If(String.IsNullOrEmpty(Localidade), DBNull.Value, Localidade))

@@ -22,7 +22,7 @@ Public Class dalJQLista : Inherits dalBase
                           ByVal Campo_Ordenacao As String, ByVal Ordem As Boolean, ByVal Pesquisa_Campo As String, ByVal Pesquisa_Texto As String, ByVal Pesquisa_Condicao As String) As Classes.clsJQLista
 
         Dim Resultado As Classes.clsJQLista = Nothing
-        Using ds As DataSet = DALConn.defaultDB.ExecuteDataSet("Lista_Jq")
+        Using ds As DataSet = DALConn.defaultDB.ExecuteDataSet("Lista_Jq", Tabela, Chave, Pagina, Tamanho, Campo_Ordenacao, Ordem, Pesquisa_Campo, Pesquisa_Texto, Pesquisa_Condicao)
 
             ' Returns Nothing, not an empty result, when there is no table or no rows.
             If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
@@ -30,7 +30,7 @@ Public Class dalJQLista : Inherits dalBase
                 Resultado.page = Pagina
                 ' The first column of the first row carries the record count.
                 Resultado.records = CInt(ds.Tables(0).Rows(0).Item(0))
-                Resultado.total = Tamanho
+                Resultado.total = Math.Ceiling(Resultado.records / Tamanho)
                 ' Index 0 is removed twice because the remaining columns shift left after each
                 ' removal. This drops the first two columns so rows holds only grid data.
                 ds.Tables(0).Columns.RemoveAt(0)

@@ -111,7 +111,7 @@ Public Class dalPesos
 
             defaultDB.AddInParameter(Cmd, "Servico", DbType.String, Servico)
             defaultDB.AddInParameter(Cmd, "Pacote", DbType.String, Pacote)
-            defaultDB.AddInParameter(Cmd, "Peso", DbType.String, Peso)
+            defaultDB.AddInParameter(Cmd, "Peso", DbType.Decimal, Peso)
 
             Using DbReader As IDataReader = defaultDB.ExecuteReader(Cmd)
 

@@ -160,7 +160,7 @@ Public Class dalRegisto_Clientes
 
                     ' cria uma nova instância da classe Registo_Cliente e inicializa com os valores do registo
                     umRegisto_Cliente = New clsRegisto_Clientes With {
-                        .ID = CType(IIf(dr("ID") Is DBNull.Value, Nothing, dr("ID")), String),
+                        .ID = CType(IIf(dr("ID") Is DBNull.Value, Nothing, dr("ID").ToString()), String),
                         .Nome = CType(IIf(dr("Nome") Is DBNull.Value, Nothing, dr("Nome")), String),
                         .Morada = CType(IIf(dr("Morada") Is DBNull.Value, Nothing, dr("Morada")), String),
                         .CodigoPostal = CType(IIf(dr("CodigoPostal") Is DBNull.Value, Nothing, dr("CodigoPostal")), String),
@@ -212,7 +212,7 @@ Public Class dalRegisto_Clientes
 
                         ' cria uma nova instância da classe Registo_Cliente e inicializa com os valores do registo
                         umRegisto_Cliente = New clsRegisto_Clientes With {
-                            .ID = CType(IIf(dr("ID") Is DBNull.Value, Nothing, dr("ID")), String),
+                            .ID = CType(IIf(dr("ID") Is DBNull.Value, Nothing, dr("ID").ToString()), String),
                             .Nome = CType(IIf(dr("Nome") Is DBNull.Value, Nothing, dr("Nome")), String),
                             .Morada = CType(IIf(dr("Morada") Is DBNull.Value, Nothing, dr("Morada")), String),
                             .CodigoPostal = CType(IIf(dr("CodigoPostal") Is DBNull.Value, Nothing, dr("CodigoPostal")), String),

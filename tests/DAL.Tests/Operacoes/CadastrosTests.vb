@@ -1,0 +1,130 @@
+Imports Classes
+Imports DAL
+
+' Branches, routes, carrier accounts, reference lists, sales and partners' zones, e-mail.
+Public Class CadastrosTests
+    Inherits TesteServidor
+
+    Private Shared ReadOnly G1 As New Guid("11111111-1111-1111-1111-111111111111")
+
+    <Fact>
+    Public Sub Filiais_Inserir_Alterar_Eliminar_Lista()
+        Filiais.GetInstance().Inserir(New Filial With {.Filial = "LX", .Nome = ""})
+        Recebeu("InserirFilial", "Filial", "LX", "Nome", Nothing)
+        Filiais.GetInstance().Alterar(New Filial With {.Filial = "LX", .Nome = "Lisboa"})
+        Recebeu("AlterarFilial", "Filial", "LX", "Nome", "Lisboa")
+        Filiais.GetInstance().Eliminar("PO")
+        Recebeu("EliminarFilial", "Filial", "PO")
+
+        Responder("getFiliais", Tabela("Filial:String,Nome:String", {"LX", "Lisboa"}, {"PO", "Porto"}))
+        Assert.Equal({"Lisboa", "Porto"}, Filiais.GetInstance().Lista().Select(Function(f) f.Nome))
+    End Sub
+
+    <Fact>
+    Public Sub Filiais_Ficha_MoradaECentroPorPrefixo()
+        Responder("getFilial", Tabela("Filial:String,Nome:String,MoradaMorada:Guid,MoradaCidade:String,CentroNome:String,CentroCidade:String",
+                                      {"LX", "Lisboa", G1, "Lisboa", "Centro Sul", "Setúbal"}))
+        Dim f = Filiais.GetInstance().Ficha("LX")
+        Assert.Equal("Lisboa", f.Nome)
+        Assert.Equal(G1, f.Morada.Morada)
+        Assert.Equal("Lisboa", f.Morada.Cidade)
+        Assert.Equal({"Centro Sul", "Setúbal"}, {f.Centro.Nome, f.Centro.Cidade})
+        Assert.Null(f.Centro.Morada)
+        Assert.Null(Filiais.GetInstance().Ficha("PO"))
+    End Sub
+
+    <Fact>
+    Public Sub Rotas_Gravar_Eliminar_Listas_Ficha()
+        Rotas.GetInstance().Gravar(New Rota())
+        Assert.Contains("<Rota", CStr(Chamada("GravarRota").Valor("umaRota")))
+        Rotas.GetInstance().Eliminar("R1")
+        Recebeu("EliminarRota", "Rota", "R1")
+
+        Responder("getRotasTipo", Tabela("Rota:String", {"R1"}, {"R2"}))
+        Assert.Equal(2, Rotas.GetInstance().Lista(RotaTipos.Recolha).Count)
+        Recebeu("getRotasTipo", "Tipo", 2)
+        Responder("getRotasTipoFilial", Tabela("Rota:String", {"R1"}))
+        Assert.Single(Rotas.GetInstance().Lista(RotaTipos.Entrega, ""))
+        Recebeu("getRotasTipoFilial", "Tipo", 1, "Filial", Nothing)
+        Responder("getRotas", Tabela("Rota:String", {"R1"}, {"R2"}, {"R3"}))
+        Assert.Equal(3, Rotas.GetInstance().Lista().Count)
+        Responder("getRota", Tabela("Rota:String", {"R1"}, {"R2"}))
+        Assert.NotNull(Rotas.GetInstance().Ficha("R2"))
+        Assert.Null(Rotas.GetInstance().Ficha("R9"))
+    End Sub
+
+    <Fact>
+    Public Sub ContasDeTransportadoras()
+        Dim contas = Tabela("Conta:String", {"C1"}, {"C2"})
+        Responder("getContaCTTExpresso", contas)
+        Assert.NotNull(CTTExpresso.GetInstance().Ficha("C2"))
+        Assert.Null(CTTExpresso.GetInstance().Ficha("C9"))
+        Responder("getContaGoExpress", contas.Copy())
+        Assert.NotNull(GoExpress.GetInstance().Ficha("C1"))
+        Assert.Null(GoExpress.GetInstance().Ficha("C9"))
+        Recebeu("getContaGoExpress", "Conta", "C9")
+
+        For Each p In {"getContasCTTExpresso", "getContasGoExpress", "getContasTipsa", "getContasEnvialia", "getContasRedur", "verUPSConversoes"}
+            Responder(p, contas.Copy())
+        Next
+        Assert.Equal({2, 2, 2, 2, 2, 2}, {CTTExpresso.GetInstance().Lista().Count, GoExpress.GetInstance().Lista().Count, Tipsa.GetInstance().Lista().Count,
+                     Envialia.GetInstance().Lista().Count, Redur.GetInstance().Lista().Count, UPS_Conversoes.GetInstance().Lista().Count})
+    End Sub
+
+    <Fact>
+    Public Sub CTTExpresso_ListaCentros_ComMorada()
+        Responder("getCTTExpressoCentroDistribuicao", Tabela("Centro:String,MoradaMorada:Guid,MoradaCodigoPostal:String",
+                                                             {"LX", G1, "1000-001"}, {"PO", Nothing, "4000-001"}))
+        Dim centros = CTTExpresso.GetInstance().ListaCentros()
+        Assert.Equal(G1, centros(0).Morada.Morada)
+        Assert.Equal({"1000-001", "4000-001"}, centros.Select(Function(c) c.Morada.CodigoPostal))
+        Assert.Null(centros(1).Morada.Morada)
+    End Sub
+
+    <Fact>
+    Public Sub ListasDeReferencia()
+        Responder("verComerciais", Tabela("Comercial:Guid", {G1}))
+        Assert.Single(Comerciais.GetInstance().Lista())
+        Responder("getContactoFuncoes", Tabela("Funcao:String", {"Gerente"}, {"Compras"}))
+        Assert.Equal(2, ContactoFuncoes.GetInstance().Lista().Count)
+        Responder("getOpcoes", Tabela("Opcao:String", {"A"}, {"B"}, {"C"}))
+        Assert.Equal(3, Opcoes.GetInstance().Lista().Count)
+        Responder("getMetodosPagamento", Tabela("Metodo:String", {"MB"}, {"Numerario"}))
+        Assert.Equal({"MB", "Numerario"}, MetodosPagamento.GetInstance().Lista().Select(Function(m) m.Metodo))
+
+        Responder("getOperadorLogs", Tabela("Data:DateTime,Texto:String", {#2026-07-01#, "login"}))
+        Assert.Single(Logs.GetInstance().getOperadorLogs("", #2026-07-01#, #2026-07-31#))
+        Recebeu("getOperadorLogs", "Operador", Nothing, "DataInicio", #2026-07-01#, "DataFim", #2026-07-31#)
+    End Sub
+
+    <Fact>
+    Public Sub ZonasComerciais()
+        Zonas.GetInstance().Inserir(New Zona With {.Zona = "N", .Descricao = ""})
+        Recebeu("InserirZona_Comercial", "Zona", "N", "Descricao", Nothing)
+        Zonas.GetInstance().Alterar(New Zona With {.Zona = "N", .Descricao = "Norte"})
+        Recebeu("AlterarZona_Comercial", "Zona", "N", "Descricao", "Norte")
+        Zonas.GetInstance().Eliminar("S")
+        Recebeu("EliminarZona_Comercial", "Zona", "S")
+
+        Responder("getZonas_Comerciais", Tabela("Zona:String,Descricao:String", {"N", "Norte"}, {"S", Nothing}))
+        Dim lista = Zonas.GetInstance().Lista()
+        Assert.Equal({"N", "S"}, lista.Select(Function(z) z.Zona))
+        Assert.Null(lista(1).Descricao)
+    End Sub
+
+    <Fact>
+    Public Sub ZonasDeParceiros_VaziosVaoNulos()
+        dalZonasOntime.GetInstance().Inserir(New ZonasOntime With {.CodigoPostal = "28001", .Pais = "ES", .CodigoDelegacao = "", .ZonaReparto = "Z1"})
+        Recebeu("Inserir_Zona_Ontime", "CodigoPostal", "28001", "Pais", "ES", "CodigoDelegacao", Nothing, "NomeDelegacao", Nothing, "ZonaReparto", "Z1")
+        dalZonasSV.GetInstance().Inserir(New ZonasSV With {.CodigoPostal = "1000", .CidadeDelegacao = "Lisboa", .CodigoZona = ""})
+        Recebeu("Inserir_Zona_SV", "CodigoPostal", "1000", "Pais", Nothing, "CidadeDelegacao", "Lisboa", "CodigoZona", Nothing)
+        Assert.Equal(8, Chamada("Inserir_Zona_SV").Parametros.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Emails_EnviarSerializado()
+        Emails.GetInstance().Enviar(New Email())
+        Assert.Contains("<Email", CStr(Chamada("RegistarEnvioEmail").Valor("umEmail")))
+        Assert.Single(Procedimentos())
+    End Sub
+End Class
