@@ -634,6 +634,7 @@ Public Class dalServicos
                 cn.Open()
                 Using da As New SqlClient.SqlDataAdapter("ver_Cliente_Servicos_Ativos", cn)
                     da.SelectCommand.CommandType = CommandType.StoredProcedure
+                    da.SelectCommand.Parameters.AddWithValue("@Cliente", Cliente)
                     da.Fill(myDt)
                 End Using
             End Using
