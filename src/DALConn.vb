@@ -79,7 +79,7 @@ Public Class DALConn
             ' property keeps its default. Enum properties skip the type check.
             If row.Table.Columns.IndexOf(Prefixo & prop.Name) >= 0 AndAlso
                     (row(Prefixo & prop.Name).[GetType]() Is (If(Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType)) OrElse
-                     prop.PropertyType.IsEnum) Then
+                     prop.PropertyType.IsEnum AndAlso row(Prefixo & prop.Name) IsNot DBNull.Value) Then
                 prop.SetValue(x, row(Prefixo & prop.Name))
             End If
         Next

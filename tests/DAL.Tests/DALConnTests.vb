@@ -6,6 +6,7 @@ Public Class DALConnTests
         Public Property Codigo As Integer
         Public Property Nome As String
         Public Property Valor As Decimal?
+        Public Property Tipo As DayOfWeek
     End Class
 
     Private Shared Function Tabela() As DataTable
@@ -14,8 +15,9 @@ Public Class DALConnTests
         t.Columns.Add("x_Nome", GetType(String))
         t.Columns.Add("x_Valor", GetType(Decimal))
         t.Columns.Add("Codigo", GetType(Long))
-        t.Rows.Add(7, "Lisboa", 1.5D, 99L)
-        t.Rows.Add(8, DBNull.Value, DBNull.Value, 98L)
+        t.Columns.Add("x_Tipo", GetType(Integer))
+        t.Rows.Add(7, "Lisboa", 1.5D, 99L, 2)
+        t.Rows.Add(8, DBNull.Value, DBNull.Value, 98L, DBNull.Value)
         Return t
     End Function
 
@@ -28,6 +30,8 @@ Public Class DALConnTests
         Assert.Equal(1.5D, lista(0).Valor)
         Assert.Null(lista(1).Nome)
         Assert.Null(lista(1).Valor)
+        Assert.Equal(DayOfWeek.Tuesday, lista(0).Tipo)
+        Assert.Equal(DayOfWeek.Sunday, lista(1).Tipo)
 
         ' Without the prefix only Codigo matches by name, and its Int64 column is not copied.
         Dim ficha = DALConn.getFicha(Of Registo)(Tabela())
