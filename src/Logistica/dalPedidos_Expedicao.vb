@@ -512,7 +512,7 @@ Public Class dalPedidos_Expedicao
             Using cmd As New SqlCommand("NumeroPedidosSemExpedicao", cnn)
                 cmd.CommandType = CommandType.StoredProcedure
                 ' TryParse leaves output at 0 when the scalar is Nothing or not an integer.
-                Integer.TryParse(cmd.ExecuteScalar, output)
+                Integer.TryParse(CStr(cmd.ExecuteScalar), output)
                 cnn.Close()
 
             End Using
@@ -645,7 +645,7 @@ Public Class dalPedidos_Expedicao
                 cmd.Parameters.AddWithValue("@Cliente", Cliente)
                 cmd.Parameters.AddWithValue("@Referencia", Referencia)
                 ' 0 when the procedure returns no row or a value that does not parse as Long.
-                Long.TryParse(cmd.ExecuteScalar, output)
+                Long.TryParse(CStr(cmd.ExecuteScalar), output)
                 cmd.ExecuteScalar()
                 cnn.Close()
             End Using

@@ -119,7 +119,7 @@ Public Class dalPosicoes_Logisticas
                 Using da As SqlDataAdapter = New SqlDataAdapter("ver_Posicao_Logistica", cn_new)
 
                     da.SelectCommand.CommandType = CommandType.StoredProcedure
-                    da.SelectCommand.Parameters.AddWithValue("@Morada", Posicao_Logistica)
+                    da.SelectCommand.Parameters.AddWithValue("@Posicao_Logistica", Posicao_Logistica)
 
                     da.Fill(dt)
                     cn_new.Close()
