@@ -47,22 +47,4 @@ Public MustInherit Class TesteCartasPorte2
         Next
         Return Nothing
     End Function
-
-    ''' <summary>Makes the stand-in fail the call number n (from 1) of a procedure while acao runs.</summary>
-    Protected Sub FalharChamada(procedimento As String, n As Integer, acao As Action)
-        Dim vistas = 0
-        Dim h As SqlServer.ServidorSql.ChamadaRecebidaEventHandler =
-            Sub(c)
-                If String.Equals(c.Procedimento, procedimento, StringComparison.OrdinalIgnoreCase) Then
-                    vistas += 1
-                    If vistas = n Then Throw New InvalidOperationException("falha de teste")
-                End If
-            End Sub
-        AddHandler Servidor.ChamadaRecebida, h
-        Try
-            Assert.ThrowsAny(Of Exception)(acao)
-        Finally
-            RemoveHandler Servidor.ChamadaRecebida, h
-        End Try
-    End Sub
 End Class

@@ -35,8 +35,8 @@ Public Class LogisticaCaixasTests
         Assert.Equal({"Inserir_Caixa", "Inserir_Caixa", "Eliminar_Caixa", "Eliminar_Caixa"}, Procedimentos())
 
         Servidor.Limpar()
-        Falhar("Inserir_Caixa", Sub() Dal.Inserir(lista))
-        Falhar("Eliminar_Caixa", Sub() Dal.Eliminar(New List(Of Guid) From {G1, G2}))
+        FalharChamada("Inserir_Caixa", 1, Sub() Dal.Inserir(lista))
+        FalharChamada("Eliminar_Caixa", 1, Sub() Dal.Eliminar(New List(Of Guid) From {G1, G2}))
         Assert.Equal({"Inserir_Caixa", "Eliminar_Caixa"}, Procedimentos())
     End Sub
 

@@ -51,7 +51,7 @@ Public Class LogisticaPedidosExpedicaoTests
 
         Servidor.Limpar()
         numeros()
-        Falhar("Inserir_Pedido_Expedicao_Localizador_NCaixa", Sub() Dal.Inserir(lista))
+        FalharChamada("Inserir_Pedido_Expedicao_Localizador_NCaixa", 1, Sub() Dal.Inserir(lista))
         Assert.Equal({"Inserir_Morada", "Inserir_Pedido_Expedicao", "Inserir_Pedido_Expedicao_Localizador_NCaixa"}, Procedimentos())
     End Sub
 

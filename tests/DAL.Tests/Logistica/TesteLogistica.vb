@@ -1,4 +1,4 @@
-''' <summary>Shared keys, the box row shape and a way to make one procedure fail, for the logistics tests.</summary>
+''' <summary>Shared keys and the box row shape for the logistics tests.</summary>
 Public MustInherit Class TesteLogistica
     Inherits TesteServidor
 
@@ -14,18 +14,4 @@ Public MustInherit Class TesteLogistica
                       l.Select(Function(x) New Object() {x(0), x(1), "Nome " & x(1), x(2), x(3), x(4), "Prat " & x(3), #2026-01-02#, Nothing, "E1", "F1",
                                                          x(5), "Final " & x(3), "PAL", Nothing, "B" & x(3), Nothing, "obs", G3, "REF", "it", #2026-01-03#}).ToArray())
     End Function
-
-    ''' <summary>Runs acao with every call of the procedure failing on the stand-in, and expects it to throw.</summary>
-    Protected Sub Falhar(procedimento As String, acao As Action)
-        Dim h As SqlServer.ServidorSql.ChamadaRecebidaEventHandler =
-            Sub(c)
-                If String.Equals(c.Procedimento, procedimento, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("falha de teste")
-            End Sub
-        AddHandler Servidor.ChamadaRecebida, h
-        Try
-            Assert.ThrowsAny(Of Exception)(acao)
-        Finally
-            RemoveHandler Servidor.ChamadaRecebida, h
-        End Try
-    End Sub
 End Class
