@@ -59,7 +59,7 @@ Public Class Entidades
     Public Function CarregarDadosEntidade(Dados As DataSet) As Entidade
         Dim Result As Entidade = Nothing
 
-        If (Not Dados Is Nothing) AndAlso (Dados.Tables.Count > 10) AndAlso (Dados.Tables(0).Rows.Count > 0) Then
+        If (Not Dados Is Nothing) AndAlso (Dados.Tables.Count > 11) AndAlso (Dados.Tables(0).Rows.Count > 0) Then
 
             Result = getFicha(Of Entidade)(Dados.Tables(0), "")
 

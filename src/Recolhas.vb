@@ -377,7 +377,7 @@ Public Class Recolhas
                 cmd.CommandType = CommandType.StoredProcedure
                 ' ExecuteScalar yields Nothing when the procedure returns no row. TryParse then
                 ' fails and leaves Numero at 0, and the same happens for a non-numeric result.
-                Integer.TryParse(cmd.ExecuteScalar, Numero)
+                Integer.TryParse(CStr(cmd.ExecuteScalar), Numero)
                 cn.Close()
             End Using
         End Using
