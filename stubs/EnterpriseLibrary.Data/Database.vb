@@ -82,11 +82,6 @@ Namespace Microsoft.Practices.EnterpriseLibrary.Data
             End Using
         End Function
 
-        Public Function ExecuteDataSet(command As DbCommand, transaction As DbTransaction) As DataSet
-            Associar(command, transaction)
-            Return Preencher(command)
-        End Function
-
         Public Function ExecuteDataSet(storedProcedureName As String, ParamArray parameterValues() As Object) As DataSet
             Return ExecuteDataSet(GetStoredProcCommand(storedProcedureName, parameterValues))
         End Function
