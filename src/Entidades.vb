@@ -540,6 +540,7 @@ Public Class Entidades
                 mCmd.Parameters.AddWithValue("@Particular", Registo.Particular)
 
                 mCmd.ExecuteNonQuery()
+                Return True
 
             End Using
         End Using

@@ -154,9 +154,9 @@ Partial Public Class dalCartas_Porte
                     Cp.N_Recolha = If(dr.Item("N_Recolha") Is DBNull.Value, Nothing, dr.Item("N_Recolha"))
                     Cp.DataRecolha = If(dr.Item("DataRecolha") Is DBNull.Value, Nothing, dr.Item("DataRecolha"))
                     Cp.Recolhida = If(dr.Item("Recolhida") Is DBNull.Value, Nothing, dr.Item("Recolhida"))
-                    Cp.TrackingURL = If(dr.Item("TrackingURL") Is DBNull.Value, False, dr.Item("TrackingURL"))
+                    Cp.TrackingURL = If(dr.Item("TrackingURL") Is DBNull.Value, Nothing, dr.Item("TrackingURL"))
                     Cp.EnvioUrgente = If(dr.Item("EnvioUrgente") Is DBNull.Value, False, dr.Item("EnvioUrgente"))
-                    Cp.Zona = If(dr.Item("Zona") Is DBNull.Value, False, dr.Item("Zona"))
+                    Cp.Zona = If(dr.Item("Zona") Is DBNull.Value, Nothing, dr.Item("Zona"))
 
                     ' When the package list is Nothing, Pacotes is left unassigned rather than set
                     ' to an empty list.

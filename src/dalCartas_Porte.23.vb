@@ -133,7 +133,7 @@ Partial Public Class dalCartas_Porte
                     CPSeguimento.N_Recolha = If(r("N_Recolha") Is DBNull.Value, Nothing, r("N_Recolha"))
                     CPSeguimento.DataRecolha = If(r("DataRecolha") Is DBNull.Value, Nothing, r("DataRecolha"))
                     CPSeguimento.Recolhida = If(r("Recolhida") Is DBNull.Value, Nothing, r("Recolhida"))
-                    CPSeguimento.TrackingURL = If(r("TrackingURL") Is DBNull.Value, False, r("TrackingURL"))
+                    CPSeguimento.TrackingURL = If(r("TrackingURL") Is DBNull.Value, Nothing, r("TrackingURL"))
                     CPSeguimento.EnvioUrgente = If(r("EnvioUrgente") Is DBNull.Value, False, r("EnvioUrgente"))
                     ' Packages belong to a waybill when document number, series and branch all
                     ' match. A waybill with no match gets an empty list. Each waybill scans the

@@ -284,6 +284,7 @@ Partial Public Class dalCartas_Porte : Inherits dalBase
                     result_minha_frota.Add(R_Add)
                 Next
             End If
+            result.AddRange(result_minha_frota)
 
             Return result
         End Using

@@ -34,7 +34,7 @@ Partial Public Class dalCartas_Porte
                 Using cmd As New SqlCommand("getCartaPorteNextNumber", cnn, trans)
                     cmd.CommandType = CommandType.StoredProcedure
 
-                    Dim paramCodigo As New SqlParameter("@CartaPorte", SqlDbType.Int)
+                    Dim paramCodigo As New SqlParameter("@CartaPorte", SqlDbType.VarChar, 20)
                     paramCodigo.Value = umaCarta_Porte.CartaPorte
 
                     ' With output-only direction the value set above is not sent to the procedure.
@@ -77,7 +77,7 @@ Partial Public Class dalCartas_Porte
                 Using cmd As New SqlCommand("getCartaPorteFilial", cnn, trans)
                     cmd.CommandType = CommandType.StoredProcedure
 
-                    Dim paramCodigo As New SqlParameter("@CartaPorte", SqlDbType.Int)
+                    Dim paramCodigo As New SqlParameter("@CartaPorte", SqlDbType.VarChar, 20)
                     paramCodigo.Value = umaCarta_Porte.Num_Carta_Porte_Ext
                     paramCodigo.Direction = ParameterDirection.InputOutput
 

@@ -21,11 +21,13 @@ Namespace Microsoft.Practices.EnterpriseLibrary.Data
             Dim cmd As DbCommand = _Factory.CreateCommand()
             cmd.CommandType = CommandType.StoredProcedure
             cmd.CommandText = storedProcedureName
-            ' Values without names are sent in order, as the procedure declares its parameters.
+            ' Values without names are sent in order, as the procedure declares its parameters: SqlClient names an
+            ' unnamed parameter ParameterN when it is added, so the name is emptied again after.
             For Each valor As Object In parameterValues
                 Dim p As DbParameter = _Factory.CreateParameter()
                 p.Value = If(valor, DBNull.Value)
                 cmd.Parameters.Add(p)
+                p.ParameterName = ""
             Next
             Return cmd
         End Function

@@ -11,10 +11,10 @@ Public Class CartasPorteEdicaoTests
 
     <Fact>
     Public Sub getNextNumber_LeAsSaidasEEnviaASerieDada()
-        Responder("getCartaPorteNextNumber", Tabela("Serie:String,Carta_Porte:Int32,CartaPorte:Int32", {"B", 42, 1042}))
+        Responder("getCartaPorteNextNumber", Tabela("Serie:String,Carta_Porte:Int32,CartaPorte:String", {"B", 42, "A-7"}))
         Dim cp As New clsCartas_Porte With {.Serie = "A"}
         Dal.getNextNumber(cp)
-        Assert.Equal({"B", "42", "1042"}, {cp.Serie, CStr(cp.Carta_Porte), cp.CartaPorte})
+        Assert.Equal({"B", "42", "A-7"}, {cp.Serie, CStr(cp.Carta_Porte), cp.CartaPorte})
         Recebeu("getCartaPorteNextNumber", "Serie", "A", "Carta_Porte", Nothing)
 
         ' No series: output only, so none is sent; a NULL number throws before the commit.
@@ -115,11 +115,11 @@ Public Class CartasPorteEdicaoTests
 
     <Fact>
     Public Sub getFilial_LeAFilialDevolvidaPeloProcedimento()
-        Responder("getCartaPorteFilial", Tabela("CartaPorte:Int32", {3}))
+        Responder("getCartaPorteFilial", Tabela("CartaPorte:String", {"LX"}))
         Dim cp As New clsCartas_Porte With {.Num_Carta_Porte_Ext = "123"}
         Dal.getFilial(cp)
-        Assert.Equal("3", cp.Filial)
-        Recebeu("getCartaPorteFilial", "CartaPorte", 123)
+        Assert.Equal("LX", cp.Filial)
+        Recebeu("getCartaPorteFilial", "CartaPorte", "123")
     End Sub
 
     <Fact>

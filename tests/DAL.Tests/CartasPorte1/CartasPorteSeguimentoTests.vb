@@ -32,6 +32,8 @@ Public Class CartasPorteSeguimentoTests
         TresCartasEmDoisClientes(l)
         Assert.True(l(0).Incidencia)
         Assert.False(l(1).Incidencia)
+        Assert.Null(l(0).Cartas_Porte(0).TrackingURL)
+        Assert.Null(l(0).Cartas_Porte(0).Zona)
         Assert.Equal({1S, 2S}, l(0).Cartas_Porte(0).Pacotes.Select(Function(p) p.Id_Pacote))
         Assert.Empty(l(0).Cartas_Porte(1).Pacotes)
         ' Not exactly two result sets: nothing is listed.
@@ -48,6 +50,7 @@ Public Class CartasPorteSeguimentoTests
         Recebeu("ver_Cartas_Porte_Seguimento_Reclamadas", "Servico", Nothing, "Data_Inicio", D1, "Data_Fim", D2, "Empresa", "E1")
         TresCartasEmDoisClientes(l)
         Assert.True(l(0).Incidencia)
+        Assert.Null(l(0).Cartas_Porte(0).TrackingURL)
         Assert.Equal(4S, Assert.Single(l(0).Cartas_Porte(0).Pacotes).Id_Pacote)
     End Sub
 
@@ -88,11 +91,11 @@ Public Class CartasPorteSeguimentoTests
     Public Sub VerCPEntradaArmazem_JuntaOsEstadosDeCadaCarta()
         Responder("Ver_CP_Entrada_Armazem", Tabela(Armazem, {7, "A", "A-7", "24H", Nothing, Nothing, Nothing, Nothing, 2S, 2.5D}, {8, "A", "A-8"}),
                   Tabela("Carta_Porte:Int32,Serie:String,Estado:String,Data:DateTime,Operador:String", {7, "A", "REC", D1, "op"}, {7, "A", "ARM", D2}, {9, "A", "REC"}),
-                  Tabela(Armazem, {50, "B"}))
+                  Tabela(Armazem, {50, "B", "B-50"}))
         Dim l = Dal.Ver_CP_Entrada_Armazem("")
         Recebeu("Ver_CP_Entrada_Armazem", "Filial", Nothing)
-        Assert.Equal({"A-7", "A-8"}, l.Select(Function(e) e.CartaPorte))
-        Assert.Equal({2.5D, 0D}, l.Select(Function(e) e.Total_Kgs))
+        Assert.Equal({"A-7", "A-8", "B-50"}, l.Select(Function(e) e.CartaPorte))
+        Assert.Equal({2.5D, 0D, 0D}, l.Select(Function(e) e.Total_Kgs))
         Assert.Equal({"", ""}, {l(0).NomeRemetente, l(1).Servico})
         Assert.Equal({"REC", "ARM"}, l(0).Estados.Select(Function(e) e.Estado))
         Assert.Equal(D1, l(0).Estados(0).Data)

@@ -147,7 +147,7 @@ Public Class EntidadesTests
 
         Dim registo As New Entidade With {.Nome = "Ana", .NIF = "123", .Particular = True, .Morada = New EntidadeMorada With {
             .Morada = New clsMorada With {.Morada1 = "Rua 2", .CodigoPostal = "1000", .Cidade = "Lisboa", .Pais = "PT", .Telefone = "21", .Email = "a@b.pt", .Contacto = "Ana"}}}
-        Entidades.GetInstance().InserirRegisto(registo)
+        Assert.True(Entidades.GetInstance().InserirRegisto(registo))
         Recebeu("Inserir_Registo_Clientes", "Nome", "Ana", "Morada", "Rua 2", "CodigoPostal", "1000", "Localidade", "Lisboa", "pais", "PT",
                 "telefone", "21", "email", "a@b.pt", "contacto", "Ana", "NIF", "123", "Particular", True)
     End Sub

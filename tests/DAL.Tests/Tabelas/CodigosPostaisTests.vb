@@ -39,6 +39,7 @@ Public Class CodigosPostaisTests
         Dim tabela = dalCodigos_Postais.GetInstance().Ver_Codigos_Postais("PT", "1000")
         Assert.Equal(Of Object)("Lisboa", tabela.Rows(0)("Localidade"))
         Assert.Equal(New Object() {"PT", "1000"}, Chamada("Pesquisa_codigos_postais").Parametros.Select(Function(p) p.Valor))
+        Assert.All(Chamada("Pesquisa_codigos_postais").Parametros, Sub(p) Assert.Equal("", p.Nome))
     End Sub
 
     <Fact>

@@ -9,6 +9,7 @@ Public Class JQListaTests
         Dim r = dalJQLista.GetInstance().Lista("Zonas", "Zona", 2, 20, "Zona", True, "Descricao", "Norte", "cn")
         Assert.Equal(New Object() {"Zonas", "Zona", 2S, 20S, "Zona", True, "Descricao", "Norte", "cn"},
                      Chamada("Lista_Jq").Parametros.Select(Function(p) p.Valor))
+        Assert.All(Chamada("Lista_Jq").Parametros, Sub(p) Assert.Equal("", p.Nome))
         Assert.Equal(2, r.page)
         Assert.Equal(45, r.records)
         Assert.Equal(3, r.total)
