@@ -1,2 +1,4 @@
 Public Class ContaTipsa
+    Public Property Conta As String
+    Public Property Nome As String
 End Class

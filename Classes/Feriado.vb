@@ -1,2 +1,4 @@
 Public Class Feriado
+    Public Property Data As Date
+    Public Property Descricao As String
 End Class

@@ -1,2 +1,4 @@
 Public Class TalkSchedule
+    Public Property ID As Guid
+    Public Property Tipo As String
 End Class

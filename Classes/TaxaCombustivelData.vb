@@ -1,2 +1,3 @@
 Public Class TaxaCombustivelData
+    Public Property Data As Date
 End Class

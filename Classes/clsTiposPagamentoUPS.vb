@@ -1,2 +1,4 @@
 Public Class clsTiposPagamentoUPS
+    Public Property Codigo As String
+    Public Property Descricao As String
 End Class

@@ -62,23 +62,23 @@ Public Class PaisesTests
         dalPaises.GetInstance().Servicos("")
         Recebeu("ver_pais_servicos", "Pais", Nothing)
 
-        Responder("getPaisEstados", Tabela("Pais:String,Estado:String", {"US", "CA"}, {"BR", "SP"}))
-        Assert.Single(dalPaises.GetInstance().Estados("US"))
+        Responder("getPaisEstados", Tabela("Pais:String,Estado:String,Nome:String", {"US", "CA", "California"}, {"BR", "SP", "Sao Paulo"}))
+        Assert.Equal("California", Assert.Single(dalPaises.GetInstance().Estados("US")).Nome)
         Responder("getPaisesEstados", Tabela("Pais:String,Estado:String", {"US", "CA"}, {"BR", "SP"}))
         Assert.Equal(2, dalPaises.GetInstance().Estados().Count)
     End Sub
 
     <Fact>
     Public Sub TiposPagamentoUPS_HerdadoPorCadaClasse()
-        Responder("getTiposPagamentoUPS", Tabela("Codigo:String,Nome:String", {"01", "Remetente"}, {"02", "Destinatario"}))
-        Assert.Equal(2, New dalPaises().getTiposPagamentoUPS().Count)
+        Responder("getTiposPagamentoUPS", Tabela("Codigo:String,Descricao:String", {"01", "Remetente"}, {"02", "Destinatario"}))
+        Assert.Equal({"01", "02"}, New dalPaises().getTiposPagamentoUPS().Select(Function(t) t.Codigo))
         Assert.Equal({"getTiposPagamentoUPS"}, Procedimentos())
     End Sub
 
     <Fact>
     Public Sub Feriados_Lista()
-        Responder("getFeriados", Tabela("Data:DateTime,Nome:String", {#2026-12-25#, "Natal"}))
-        Assert.Single(Feriados.GetInstance().Lista())
+        Responder("getFeriados", Tabela("Data:DateTime,Descricao:String", {#2026-12-25#, "Natal"}))
+        Assert.Equal("Natal", Assert.Single(Feriados.GetInstance().Lista()).Descricao)
         Assert.Equal({"getFeriados"}, Procedimentos())
     End Sub
 End Class

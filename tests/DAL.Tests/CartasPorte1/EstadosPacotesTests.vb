@@ -55,8 +55,8 @@ Public Class EstadosPacotesTests
 
     <Fact>
     Public Sub Estados_PorNotificar_RegistarNotificacao_PorID()
-        Responder("getEstadosPorNotificarCliente", Tabela("Cliente:String,Id:Int64", {"C1", 5L}, {"C2", 6L}))
-        Assert.Single(dalCP_Estados.GetInstance().ListaPorNotificar("C1"))
+        Responder("getEstadosPorNotificarCliente", Tabela("Cliente:String,ID:Int64", {"C1", 5L}, {"C2", 6L}))
+        Assert.Equal(5L, Assert.Single(dalCP_Estados.GetInstance().ListaPorNotificar("C1")).ID)
         Recebeu("getEstadosPorNotificarCliente", "Cliente", "C1")
 
         dalCP_Estados.GetInstance().RegistarNotificacao(New List(Of Long) From {5, 9})

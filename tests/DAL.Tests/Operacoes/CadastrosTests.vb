@@ -35,8 +35,8 @@ Public Class CadastrosTests
 
     <Fact>
     Public Sub Rotas_Gravar_Eliminar_Listas_Ficha()
-        Rotas.GetInstance().Gravar(New Rota())
-        Assert.Contains("<Rota", CStr(Chamada("GravarRota").Valor("umaRota")))
+        Rotas.GetInstance().Gravar(New Rota With {.Rota = "R1", .Tipo = RotaTipos.Entrega})
+        Assert.Contains("<Rota>R1</Rota>", CStr(Chamada("GravarRota").Valor("umaRota")))
         Rotas.GetInstance().Eliminar("R1")
         Recebeu("EliminarRota", "Rota", "R1")
 
@@ -48,27 +48,27 @@ Public Class CadastrosTests
         Recebeu("getRotasTipoFilial", "Tipo", 1, "Filial", Nothing)
         Responder("getRotas", Tabela("Rota:String", {"R1"}, {"R2"}, {"R3"}))
         Assert.Equal(3, Rotas.GetInstance().Lista().Count)
-        Responder("getRota", Tabela("Rota:String", {"R1"}, {"R2"}))
-        Assert.NotNull(Rotas.GetInstance().Ficha("R2"))
+        Responder("getRota", Tabela("Rota:String,Tipo:Int32", {"R1", 1}, {"R2", 2}))
+        Assert.Equal(RotaTipos.Recolha, Rotas.GetInstance().Ficha("R2").Tipo)
         Assert.Null(Rotas.GetInstance().Ficha("R9"))
     End Sub
 
     <Fact>
     Public Sub ContasDeTransportadoras()
-        Dim contas = Tabela("Conta:String", {"C1"}, {"C2"})
+        Dim contas = Tabela("Conta:String,Nome:String", {"C1", "Um"}, {"C2", "Dois"})
         Responder("getContaCTTExpresso", contas)
-        Assert.NotNull(CTTExpresso.GetInstance().Ficha("C2"))
+        Assert.Equal("Dois", CTTExpresso.GetInstance().Ficha("C2").Nome)
         Assert.Null(CTTExpresso.GetInstance().Ficha("C9"))
         Responder("getContaGoExpress", contas.Copy())
-        Assert.NotNull(GoExpress.GetInstance().Ficha("C1"))
+        Assert.Equal("C1", GoExpress.GetInstance().Ficha("C1").Conta)
         Assert.Null(GoExpress.GetInstance().Ficha("C9"))
         Recebeu("getContaGoExpress", "Conta", "C9")
 
         For Each p In {"getContasCTTExpresso", "getContasGoExpress", "getContasTipsa", "getContasEnvialia", "getContasRedur", "verUPSConversoes"}
             Responder(p, contas.Copy())
         Next
-        Assert.Equal({2, 2, 2, 2, 2, 2}, {CTTExpresso.GetInstance().Lista().Count, GoExpress.GetInstance().Lista().Count, Tipsa.GetInstance().Lista().Count,
-                     Envialia.GetInstance().Lista().Count, Redur.GetInstance().Lista().Count, UPS_Conversoes.GetInstance().Lista().Count})
+        Assert.Equal(Enumerable.Repeat("Dois", 6), {CTTExpresso.GetInstance().Lista()(1).Nome, GoExpress.GetInstance().Lista()(1).Nome, Tipsa.GetInstance().Lista()(1).Nome,
+                     Envialia.GetInstance().Lista()(1).Nome, Redur.GetInstance().Lista()(1).Nome, UPS_Conversoes.GetInstance().Lista()(1).Nome})
     End Sub
 
     <Fact>
@@ -93,7 +93,7 @@ Public Class CadastrosTests
         Assert.Equal({"MB", "Numerario"}, MetodosPagamento.GetInstance().Lista().Select(Function(m) m.Metodo))
 
         Responder("getOperadorLogs", Tabela("Data:DateTime,Texto:String", {#2026-07-01#, "login"}))
-        Assert.Single(Logs.GetInstance().getOperadorLogs("", #2026-07-01#, #2026-07-31#))
+        Assert.Equal("login", Assert.Single(Logs.GetInstance().getOperadorLogs("", #2026-07-01#, #2026-07-31#)).Texto)
         Recebeu("getOperadorLogs", "Operador", Nothing, "DataInicio", #2026-07-01#, "DataFim", #2026-07-31#)
     End Sub
 
@@ -123,8 +123,8 @@ Public Class CadastrosTests
 
     <Fact>
     Public Sub Emails_EnviarSerializado()
-        Emails.GetInstance().Enviar(New Email())
-        Assert.Contains("<Email", CStr(Chamada("RegistarEnvioEmail").Valor("umEmail")))
+        Emails.GetInstance().Enviar(New Email With {.Para = "a@b.pt"})
+        Assert.Contains("<Para>a@b.pt</Para>", CStr(Chamada("RegistarEnvioEmail").Valor("umEmail")))
         Assert.Single(Procedimentos())
     End Sub
 End Class

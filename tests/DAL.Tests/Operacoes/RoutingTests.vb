@@ -54,24 +54,22 @@ Public Class RoutingTests
         Assert.True(r.IsDeleted)
         Recebeu("getListaAtualizacaoRouting", "Data", #2026-05-01#)
 
-        Responder("getListaAtualizacaoEnvialiaAgencias", Tabela("Agencia:String", {"A1"}, {"A2"}))
-        Assert.Equal(2, Routing.GetInstance().ListaAtualizacaoEnvialiaAgencias(#2026-05-02#).Count)
+        Responder("getListaAtualizacaoEnvialiaAgencias", Tabela("Agencia:String,Nome:String", {"A1", "Vigo"}, {"A2", "Lugo"}))
+        Assert.Equal({"Vigo", "Lugo"}, Routing.GetInstance().ListaAtualizacaoEnvialiaAgencias(#2026-05-02#).Select(Function(a) a.Nome))
         Recebeu("getListaAtualizacaoEnvialiaAgencias", "Data", #2026-05-02#)
-        Responder("getListaAtualizacaoEnvialiaCodigosPostaisAgencias", Tabela("Agencia:String", {"A1"}))
-        Assert.Single(Routing.GetInstance().ListaAtualizacaoEnvialiaCodigosPostaisAgencias(#2026-05-03#))
+        Responder("getListaAtualizacaoEnvialiaCodigosPostaisAgencias", Tabela("Codigo_Postal:String,Agencia:String", {"36201", "A1"}))
+        Assert.Equal("36201", Assert.Single(Routing.GetInstance().ListaAtualizacaoEnvialiaCodigosPostaisAgencias(#2026-05-03#)).Codigo_Postal)
         Recebeu("getListaAtualizacaoEnvialiaCodigosPostaisAgencias", "Data", #2026-05-03#)
     End Sub
 
     <Fact>
     Public Sub PODs_E_DACs_LerEApagarNumXml()
         Responder("getGoExpressPODs", Tabela("ID:Guid", {G1}, {G2}))
-        Assert.Equal(2, Routing.GetInstance().getPODs().Count)
-        Routing.GetInstance().deletePods({G1, G2}.ToList())
+        Routing.GetInstance().deletePods(Routing.GetInstance().getPODs().Select(Function(p) p.ID).ToList())
         Recebeu("deleteGoExpressPODs", "PODs", $"<PODS><ID>{G1}</ID><ID>{G2}</ID></PODS>")
 
-        Responder("getGoExpressDACs", Tabela("ID:Guid", {G1}))
-        Assert.Single(DACs.GetInstance().getDACs())
-        DACs.GetInstance().deleteDACs({G2}.ToList())
+        Responder("getGoExpressDACs", Tabela("ID:Guid", {G2}))
+        DACs.GetInstance().deleteDACs(DACs.GetInstance().getDACs().Select(Function(d) d.ID).ToList())
         Recebeu("deleteGoExpressDACs", "DACs", $"<DACS><ID>{G2}</ID></DACS>")
     End Sub
 End Class

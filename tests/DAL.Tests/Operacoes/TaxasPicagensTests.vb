@@ -5,28 +5,28 @@ Public Class TaxasPicagensTests
     Inherits TesteServidor
 
     Private Shared Function Taxas() As DataTable
-        Return Tabela("Servico:String,Taxa:Decimal", {"24H", 12.5D}, {"48H", 10D})
+        Return Tabela("Servico:String,Valor:Decimal", {"24H", 12.5D}, {"48H", 10D})
     End Function
 
     <Fact>
     Public Sub TaxasCombustivel_Listas()
         Responder("getTaxasCombustivel", Taxas())
-        Assert.Equal(2, TaxasCombustivel.GetInstance().Lista().Count)
+        Assert.Equal({12.5D, 10D}, TaxasCombustivel.GetInstance().Lista().Select(Function(t) t.Valor))
         Responder("getUltimasTaxasCombustivelData", Taxas())
         Assert.Equal(2, TaxasCombustivel.GetInstance().getUltimasTaxasCombustivelData().Count)
         Responder("getTaxasCombustivelData", Taxas())
         Assert.Equal(2, TaxasCombustivel.GetInstance().getTaxasCombustivelData(#2026-06-01#).Count)
         Recebeu("getTaxasCombustivelData", "Data", #2026-06-01#)
         Responder("getTaxasCombustivelDatas", Tabela("Data:DateTime", {#2026-06-01#}))
-        Assert.Single(TaxasCombustivel.GetInstance().getTaxasCombustivelDatas())
+        Assert.Equal(#2026-06-01#, Assert.Single(TaxasCombustivel.GetInstance().getTaxasCombustivelDatas()).Data)
     End Sub
 
     <Fact>
     Public Sub TaxasCombustivel_Inserir_Eliminar()
-        Dim taxas As New List(Of TaxaCombustivel) From {New TaxaCombustivel(), New TaxaCombustivel()}
+        Dim taxas As New List(Of TaxaCombustivel) From {New TaxaCombustivel With {.Servico = "24H", .Valor = 12.5D}, New TaxaCombustivel()}
         TaxasCombustivel.GetInstance().Inserir(#2026-06-01#, taxas, "ana", 1.459D)
         Recebeu("InserirTaxasCombustivel", "Data", #2026-06-01#, "Operador", "ana", "ValorGasoleoReferencia", 1.459D)
-        Assert.Contains("<ArrayOfTaxaCombustivel", CStr(Chamada("InserirTaxasCombustivel").Valor("Taxas")))
+        Assert.Contains("<Valor>12.5</Valor>", CStr(Chamada("InserirTaxasCombustivel").Valor("Taxas")))
         TaxasCombustivel.GetInstance().Eliminar(#2026-06-01#, "rui")
         Recebeu("EliminarTaxasData", "Data", #2026-06-01#, "Operador", "rui")
     End Sub

@@ -18,8 +18,8 @@ Public Class TransTasksTests
         Assert.Equal("sem rede", lista(0).Erro)
         Assert.Null(lista(1).Erro)
 
-        Responder("getTransTalkTipos", Tabela("Tipo:String", {"Faturacao"}, {"Sms"}))
-        Assert.Equal(2, TransTasks.GetInstance().Tipos().Count)
+        Responder("getTransTalkTipos", Tabela("Tipo:String,Descricao:String", {"F", "Faturacao"}, {"S", "Sms"}))
+        Assert.Equal({"Faturacao", "Sms"}, TransTasks.GetInstance().Tipos().Select(Function(t) t.Descricao))
     End Sub
 
     <Fact>
@@ -54,13 +54,13 @@ Public Class TransTasksTests
 
     <Fact>
     Public Sub Schedules()
-        Responder("getTasksSchedule", Tabela("Nome:String", {"a"}, {"b"}))
-        Assert.Equal(2, TransTasks.GetInstance().ListaTalksSchedule("").Count)
+        Responder("getTasksSchedule", Tabela("ID:Guid", {G1}, {Guid.Empty}))
+        Dim lista = TransTasks.GetInstance().ListaTalksSchedule("")
         Recebeu("getTasksSchedule", "Tipo", Nothing)
 
-        TransTasks.GetInstance().GravarTransTalkSchedule(New TalkSchedule())
-        Assert.Contains("<TalkSchedule", CStr(Chamada("GravarTransTalkSchedule").Valor("task")))
-        TransTasks.GetInstance().ExecutarTransTalkSchedule(G1, "ana")
+        TransTasks.GetInstance().GravarTransTalkSchedule(New TalkSchedule With {.Tipo = "Sms"})
+        Assert.Contains("<Tipo>Sms</Tipo>", CStr(Chamada("GravarTransTalkSchedule").Valor("task")))
+        TransTasks.GetInstance().ExecutarTransTalkSchedule(lista(0).ID, "ana")
         Recebeu("ExecutarTransTalkSchedule", "ID", G1, "Operador", "ana")
         TransTasks.GetInstance().DuplicarTransTalkSchedule(G1, "rui")
         Recebeu("DuplicarTransTalkSchedule", "ID", G1, "Operador", "rui")

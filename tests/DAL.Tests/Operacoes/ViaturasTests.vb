@@ -11,8 +11,8 @@ Public Class ViaturasTests
 
     <Fact>
     Public Sub Gravar_Eliminar_Lista_Ficha()
-        Viaturas.GetInstance().Gravar(New Viatura())
-        Assert.Contains("<Viatura", CStr(Chamada("GravarViatura").Valor("umaViatura")))
+        Viaturas.GetInstance().Gravar(New Viatura With {.Matricula = "AA-00-BB"})
+        Assert.Contains("<Matricula>AA-00-BB</Matricula>", CStr(Chamada("GravarViatura").Valor("umaViatura")))
         Viaturas.GetInstance().Eliminar("AA-00-BB")
         Recebeu("EliminarViatura", "Matricula", "AA-00-BB")
 
@@ -23,8 +23,8 @@ Public Class ViaturasTests
         Assert.Single(Viaturas.GetInstance().Lista())
         Recebeu("getViaturas", "SoOperacionais", True)
 
-        Responder("getViatura", Tabela("Matricula:String", {"AA-00-BB"}))
-        Assert.NotNull(Viaturas.GetInstance().Ficha("aa-00-bb"))
+        Responder("getViatura", Tabela("Matricula:String,Operacional:Boolean", {"AA-00-BB", True}))
+        Assert.True(Viaturas.GetInstance().Ficha("aa-00-bb").Operacional)
         Assert.Null(Viaturas.GetInstance().Ficha("ZZ-99-ZZ"))
     End Sub
 
@@ -75,8 +75,8 @@ Public Class ViaturasTests
         Assert.Equal(40.25D, Assert.Single(Viaturas.GetInstance().ListaAbastecimentosViaturasEstafeta("rui", #2026-02-01#, #2026-02-28#)).Litros)
         Recebeu("getViaturasAbastecimentosEstafeta", "Estafeta", "rui", "DataInicial", #2026-02-01#)
 
-        Responder("getPostosAbastecimento", Tabela("Posto:String", {"P1"}, {"P2"}))
-        Assert.Equal(2, Viaturas.GetInstance().ListaPostosAbastecimento().Count)
+        Responder("getPostosAbastecimento", Tabela("Posto:String,Descricao:String", {"P1", "Galp"}, {"P2", "BP"}))
+        Assert.Equal({"P1", "P2"}, Viaturas.GetInstance().ListaPostosAbastecimento().Select(Function(p) p.Posto))
     End Sub
 
     <Fact>

@@ -45,16 +45,17 @@ Public Class CodigosPostaisTests
     <Fact>
     Public Sub ListaLocalidade_VaziosComoNull()
         Responder("getPaisCodigoPostalLocalidades", Tabela("Pais:String,Codigo_Postal:String,Localidade:String", {"PT", "1000", "Lisboa"}, {"PT", "1000", "Amadora"}, {"ES", Nothing, "Madrid"}))
-        Assert.Equal(2, dalCodigos_Postais.GetInstance().ListaLocalidade("PT", "1000").Count)
+        Assert.Equal({"Lisboa", "Amadora"}, dalCodigos_Postais.GetInstance().ListaLocalidade("PT", "1000").Select(Function(l) l.Localidade))
         Assert.Single(dalCodigos_Postais.GetInstance().ListaLocalidade("ES", ""))
         Recebeu("getPaisCodigoPostalLocalidades", "Pais", "ES", "Codigo_Postal", Nothing)
     End Sub
 
     <Fact>
     Public Sub GravarInternos_EnviaAListaEmXml()
-        dalCodigos_Postais.GetInstance().GravarInternos(New List(Of CodigoPostalInterno) From {New CodigoPostalInterno(), New CodigoPostalInterno()})
+        dalCodigos_Postais.GetInstance().GravarInternos(New List(Of CodigoPostalInterno) From {New CodigoPostalInterno With {.Rota = "R1"}, New CodigoPostalInterno()})
         Dim xml = CStr(Chamada("gravarCodigosPostaisInternos").Valor("CodigosPostaisInternos"))
         Assert.Equal(2, System.Xml.Linq.XDocument.Parse(xml).Root.Elements().Count())
+        Assert.Contains("<Rota>R1</Rota>", xml)
         Assert.Equal({"gravarCodigosPostaisInternos"}, Procedimentos())
     End Sub
 
@@ -70,8 +71,8 @@ Public Class CodigosPostaisTests
         Dim n = 0
         For Each par In listas
             n += 1
-            Responder(par.Key, Tabela("Codigo_Postal:Int32", Enumerable.Range(1, n).Select(Function(i) New Object() {i}).ToArray()))
-            Assert.Equal(n, par.Value()().Count)
+            Responder(par.Key, Tabela("Codigo_Postal:String", Enumerable.Range(1, n).Select(Function(i) New Object() {CStr(i)}).ToArray()))
+            Assert.Equal(Enumerable.Range(1, n).Select(Function(i) CStr(i)), par.Value()().Select(Function(c) c.Codigo_Postal))
         Next
         Assert.Equal(listas.Keys, Procedimentos())
     End Sub

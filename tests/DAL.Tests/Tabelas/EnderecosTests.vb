@@ -127,7 +127,7 @@ Public Class EnderecosTests
         Assert.Equal("Ana", dal.Ficha(Id).Nome)
         Recebeu("ver_Morada", "Morada", Id)
 
-        Responder("getTiposMorada", Tabela("Tipo:String", {"E"}, {"R"}))
-        Assert.Equal(2, dal.TiposMorada().Count)
+        Responder("getTiposMorada", Tabela("Tipo:String,Descricao:String", {"E", "Entrega"}, {"R", "Recolha"}))
+        Assert.Equal({"Entrega", "Recolha"}, dal.TiposMorada().Select(Function(t) t.Descricao))
     End Sub
 End Class

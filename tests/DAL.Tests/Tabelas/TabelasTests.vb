@@ -163,8 +163,8 @@ Public Class TabelasTests
 
     <Fact>
     Public Sub Estados_ListaIncidencias_ProdutoEnviaPOutrosR()
-        Responder("verIncidencias", Tabela("Tipo:String,Nome:String", {"P", "Avaria"}, {"R", "Ausente"}, {"R", "Recusado"}))
-        Assert.Single(dalEstados.GetInstance().ListaIncidencias(TiposIncidencia.Produto))
+        Responder("verIncidencias", Tabela("Tipo:String,Descricao:String", {"P", "Avaria"}, {"R", "Ausente"}, {"R", "Recusado"}))
+        Assert.Equal("Avaria", Assert.Single(dalEstados.GetInstance().ListaIncidencias(TiposIncidencia.Produto)).Descricao)
         Recebeu("verIncidencias", "Tipo", "P")
         Assert.Equal(2, dalEstados.GetInstance().ListaIncidencias(TiposIncidencia.Recolha).Count)
         Recebeu("verIncidencias", "Tipo", "R")
