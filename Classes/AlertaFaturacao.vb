@@ -1,2 +1,4 @@
 Public Class AlertaFaturacao
+    Public Property Alerta As Byte
+    Public Property Descricao As String
 End Class

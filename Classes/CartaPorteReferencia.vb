@@ -1,2 +1,4 @@
 Public Class CartaPorteReferencia
+    Public Property Referencia As String
+    Public Property CartaPorte As String
 End Class

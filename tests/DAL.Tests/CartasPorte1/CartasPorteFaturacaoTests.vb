@@ -91,8 +91,8 @@ Public Class CartasPorteFaturacaoTests
 
     <Fact>
     Public Sub AlertasDeFaturacao()
-        Responder("getAlertasFaturacao", Tabela("Alerta:Byte", {CByte(1)}, {CByte(2)}))
-        Assert.Equal(2, Dal.getAlertasFaturacao().Count)
+        Responder("getAlertasFaturacao", Tabela("Alerta:Byte,Descricao:String", {CByte(1), "Peso"}, {CByte(2), "Medidas"}))
+        Assert.Equal("Medidas", Dal.getAlertasFaturacao()(1).Descricao)
         Dim alerta As New CartaPorteAlertaFaturacao With {.CartaPorte = G, .Alerta = 3, .Operador = "op", .Observacoes = "obs"}
         Dal.gravarAlerta(alerta)
         Recebeu("gravarCartaPorteAlerta", "CartaPorte", G, "Alerta", CByte(3), "Operador", "op", "Observacoes", "obs")
@@ -120,8 +120,8 @@ Public Class CartasPorteFaturacaoTests
         Recebeu("InserirCartaPorteCustoExtra", "CartaPorte", G, "Extra", "SAB", "Descricao", Nothing, "Valor", 5D, "ValorFornecedor", Nothing, "TaxaCombustivel", 0.1D, "Operador", "op")
         Dal.EliminarCartaPorteCustoExtra(extra, "op")
         Recebeu("EliminarCartaPorteCustoExtra", "CartaPorte", G, "Extra", "SAB", "Descricao", Nothing, "Operador", "op")
-        Responder("getExtras", Tabela("Extra:String", {"SAB"}, {"URG"}))
-        Assert.Equal(2, Dal.getExtras().Count)
+        Responder("getExtras", Tabela("Extra:String,Descricao:String", {"SAB", "Sábado"}, {"URG", "Urgente"}))
+        Assert.Equal("Urgente", Dal.getExtras()(1).Descricao)
         Dal.RegistarExtras(G, "SAB", "Sábado", 5D, 3D, "0.1")
         Recebeu("Registar_Extras", "Carta_Porte_ID", G, "Extra", "SAB", "Descricao", "Sábado", "Valor", 5D, "ValorFornecedor", 3D, "TaxaCombustivel", "0.1")
         Dal.RegistarPrecoManual(G, 10D, 0D, 1.5D, "op")

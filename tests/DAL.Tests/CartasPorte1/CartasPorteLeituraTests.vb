@@ -19,7 +19,7 @@ Public Class CartasPorteLeituraTests
             Tabela("Estado:String,Data:DateTime", {"ENT", D2}),
             Tabela("Alerta:Byte", {CByte(2)}),
             Tabela("Barcode:String,Peso:Decimal", {"B1", 2.5D}),
-            Tabela("Numero:Int32,Tipos_PacotePacote:String", {55, "CX"}),
+            Tabela("Numero:Int32,Tipos_PacotePacote:String,TiposReclamacaoTipo:Int16", {55, "CX", 3S}),
             Tabela("Nome:String", {"foto.jpg"}),
             Tabela("Morada:Guid,Nome:String", {G, "Loja"}))
         Dim cp = Dal.Ficha(7, "A")
@@ -37,6 +37,7 @@ Public Class CartasPorteLeituraTests
         Assert.Equal(2.5D, Assert.Single(cp.Auditorias).Peso)
         Assert.Equal(55, cp.Reclamacao.Numero)
         Assert.Equal("CX", cp.Reclamacao.TipoEmbalagem.Pacote)
+        Assert.Equal(3S, cp.Reclamacao.Tipo.Tipo)
         Assert.Equal("foto.jpg", Assert.Single(cp.Reclamacao.Anexos).Nome)
         Assert.Equal(G, cp.AccessPointMorada.Morada)
         ' NULL columns: payer falls back to RemetentePaga, flags to False.
@@ -211,9 +212,9 @@ Public Class CartasPorteLeituraTests
     Public Sub Pesquisa_EscreveOsTotaisDaPaginacao()
         Responder("PesquisaCartasPorte", Cartas({"ID", G, "CartaPorte", "A-7", "Total_Kgs", 2.5D, "Data", D1, "TotalItems", 135, "PageNumber", 3},
                                                 {"CartaPorte", "A-8", "TotalItems", 135, "PageNumber", 3}))
-        Dim p As New PesquisaCartasPorte()
+        Dim p As New PesquisaCartasPorte With {.Cliente = "C1", .Data_Inicio = D1, .Referencia = "R1"}
         Dim l = Dal.Pesquisa(p)
-        Assert.Contains("PesquisaCartasPorte", CStr(Chamada("PesquisaCartasPorte").Valor("Parametros")))
+        Assert.Contains("<Referencia>R1</Referencia>", CStr(Chamada("PesquisaCartasPorte").Valor("Parametros")))
         Assert.Equal({"A-7", "A-8"}, l.Select(Function(c) c.CartaPorte))
         Assert.Equal(2.5D, l(0).Total_Kgs)
         Assert.Equal(D1, l(0).Data)
@@ -226,11 +227,11 @@ Public Class CartasPorteLeituraTests
 
     <Fact>
     Public Sub getCartaPorteLogs_PorSerieENumeroOuPorID()
-        Responder("getCartaPorteLogs", Tabela("Serie:String,Carta_Porte:Int32", {"A", 7}, {"A", 7}, {"A", 8}))
-        Assert.Equal(2, Dal.getCartaPorteLogs("A", 7).Count)
+        Responder("getCartaPorteLogs", Tabela("Serie:String,Carta_Porte:Int32,Operador:String", {"A", 7, "ana"}, {"A", 7, "rui"}, {"A", 8, "rui"}))
+        Assert.Equal({"ana", "rui"}, Dal.getCartaPorteLogs("A", 7).Select(Function(x) x.Operador))
         Recebeu("getCartaPorteLogs", "Serie", "A", "Carta_Porte", 7)
-        Responder("getCartaPorteIDLogs", Tabela("ID:Guid", {G}))
-        Assert.Single(Dal.getCartaPorteLogs(G))
+        Responder("getCartaPorteIDLogs", Tabela("ID:Guid,Data:DateTime", {G, D1}))
+        Assert.Equal(D1, Assert.Single(Dal.getCartaPorteLogs(G)).Data)
         Recebeu("getCartaPorteIDLogs", "ID", G)
     End Sub
 End Class

@@ -87,32 +87,33 @@ Public Class EtiquetasTrackingTests
 
     <Fact>
     Public Sub TrackingAWB_CabecalhoComEstados_OuNothing()
-        Responder("TrackingAWB2", Tabela("Carta_Porte:Int32", {5}), Estados())
+        Responder("TrackingAWB2", Tabela("CartaPorte:String", {"A5"}), Estados())
         Dim t = Cp().TrackingAWB("A5", "", Nothing, "c1")
         Recebeu("TrackingAWB2", "CP", "A5", "CodigoPostal", Nothing, "Referencia", Nothing, "Cliente", "c1")
         Assert.Equal("ENT", Assert.Single(t.Estados).Estado)
-        Responder("TrackingAWB2", Tabela("Carta_Porte:Int32"), Estados())
+        Assert.Equal("A5", t.CartaPorte)
+        Responder("TrackingAWB2", Tabela("CartaPorte:String"), Estados())
         Assert.Null(Cp().TrackingAWB("A5", "", "", ""))
     End Sub
 
     <Fact>
     Public Sub ReferenciasEEstadosDeCartas()
-        Responder("getClienteReferenciaCartasPorte", Tabela("Referencia:String", {"R1"}, {"R2"}))
-        Assert.Equal(2, Cp().getClienteReferenciaCartasPorte("c1", New List(Of String) From {"R1", "R2"}).Count)
+        Responder("getClienteReferenciaCartasPorte", Tabela("Referencia:String,CartaPorte:String", {"R1", "A5"}, {"R2", "A6"}))
+        Assert.Equal("A6", Cp().getClienteReferenciaCartasPorte("c1", New List(Of String) From {"R1", "R2"})(1).CartaPorte)
         Recebeu("getClienteReferenciaCartasPorte", "Cliente", "c1", "Referencias", "<REFERENCIAS><REFERENCIA>R1</REFERENCIA><REFERENCIA>R2</REFERENCIA></REFERENCIAS>")
 
         Assert.Null(Cp().verificaCartasPorteEstado(New List(Of String)))
         Assert.Null(Cp().verificaCartasPorteEstado(Nothing))
         Assert.Single(Procedimentos())
-        Responder("verificaCartasPorteEstado", Tabela("Estado:String", {"ENT"}))
-        Assert.Single(Cp().verificaCartasPorteEstado(New List(Of String) From {"A5", "A6"}))
+        Responder("verificaCartasPorteEstado", Tabela("CartaPorte:String,Estado:String", {"A5", "ENT"}))
+        Assert.Equal("ENT", Assert.Single(Cp().verificaCartasPorteEstado(New List(Of String) From {"A5", "A6"})).Estado)
         Recebeu("verificaCartasPorteEstado", "Cartas_Porte", "<CARTAS_PORTE><CARTA_PORTE>A5</CARTA_PORTE><CARTA_PORTE>A6</CARTA_PORTE></CARTAS_PORTE>")
     End Sub
 
     <Fact>
     Public Sub Notificacoes_ListaPorNotificar_RegistarNotificacao()
         Responder("getCartasPortePorNotificarCliente", Tabela("ID:Guid", {G1}, {G2}))
-        Assert.Equal(2, Cp().ListaPorNotificar("c1").Count)
+        Assert.Equal({G1, G2}, Cp().ListaPorNotificar("c1").Select(Function(n) n.ID))
         Recebeu("getCartasPortePorNotificarCliente", "Cliente", "c1")
 
         Cp().RegistarNotificacao(New List(Of Guid))
@@ -128,11 +129,11 @@ Public Class EtiquetasTrackingTests
         Responder("getListaAtualizacaoEstados", Estados())
         Assert.Equal("ENT", Assert.Single(Cp().ListaAtualizacaoEstados("c1", dia)).Estado)
         Recebeu("getListaAtualizacaoEstados", "Cliente", "c1", "Data", dia)
-        Responder("getListaAtualizacaoDACs", Tabela("URL:String", {"u1"}, {"u2"}))
-        Assert.Equal(2, Cp().ListaAtualizacaoDACs("c2", dia).Count)
+        Responder("getListaAtualizacaoDACs", Tabela("CartaPorte:String,URL:String", {"A5", "u1"}, {"A6", "u2"}))
+        Assert.Equal("u2", Cp().ListaAtualizacaoDACs("c2", dia)(1).URL)
         Recebeu("getListaAtualizacaoDACs", "Cliente", "c2", "Data", dia)
-        Responder("getListaAtualizacaoPODs", Tabela("URL:String", {"u1"}))
-        Assert.Single(Cp().ListaAtualizacaoPODs("c3", dia))
+        Responder("getListaAtualizacaoPODs", Tabela("CartaPorte:String,URL:String", {"A5", "u1"}))
+        Assert.Equal("A5", Assert.Single(Cp().ListaAtualizacaoPODs("c3", dia)).CartaPorte)
         Recebeu("getListaAtualizacaoPODs", "Cliente", "c3", "Data", dia)
     End Sub
 End Class

@@ -102,7 +102,7 @@ Public Class ExternasTests
         Recebeu("Inserir_Prova_Entrega_Int", "Serie", "A", "Carta_Porte", "123", "Assinatura", "Rui", "Prova_Entrega", "http://p/2")
 
         Responder("getPODsDigitais", Tabela("ID:Guid", {G1}, {G2}))
-        Assert.Equal(2, Cp().getPODsDigitais().Count)
+        Assert.Equal({G1, G2}, Cp().getPODsDigitais().Select(Function(p) p.ID))
         Cp().EliminarPODsDigitais(New List(Of Guid) From {G1})
         Assert.Contains($"<guid>{G1}</guid>", CStr(Chamada("EliminarPODsDigitais").Valor("PODs")))
     End Sub

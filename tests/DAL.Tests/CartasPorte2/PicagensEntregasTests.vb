@@ -20,17 +20,17 @@ Public Class PicagensEntregasTests
     Public Sub getCartasPorteRecolhidas_JuntaPacotesPorIDEErrosPorNumeroESerie()
         Responder("getCartasPorteRecolhidas",
                   Tabela("ID:Guid,Carta_Porte:Int32,Serie:String", {G1, 5, "A"}, {G2, 6, "A"}),
-                  Tabela("ID:Guid,Volume:Int32", {G1, 1}, {G1, 2}),
-                  Tabela("Barcode:String", {"X"}),
-                  Tabela("Carta_Porte:Int32,Serie:String", {5, "A"}, {6, "B"}))
+                  Tabela("ID:Guid,BarCode:String", {G1, "B1"}, {G1, "B2"}),
+                  Tabela("BarCode:String,Erro:String", {"X", "?"}),
+                  Tabela("Carta_Porte:Int32,Serie:String,Erro:String", {5, "A", "Peso"}, {6, "B", "?"}))
         Dim r = Cp().getCartasPorteRecolhidas(#2024-05-06#)
         Recebeu("getCartasPorteRecolhidas", "Dia", #2024-05-06#)
         Assert.Equal(6, r.CartasPorte(1).Carta_Porte)
-        Assert.Equal(2, r.CartasPorte(0).Pacotes.Count)
+        Assert.Equal({"B1", "B2"}, r.CartasPorte(0).Pacotes.Select(Function(p) p.BarCode))
         Assert.Empty(r.CartasPorte(1).Pacotes)
-        Assert.Single(r.Invalidas)
+        Assert.Equal("X", Assert.Single(r.Invalidas).BarCode)
         Assert.Equal(2, r.Erros.Count)
-        Assert.Equal(5, Assert.Single(r.CartasPorte(0).Erros).Carta_Porte)
+        Assert.Equal("Peso", Assert.Single(r.CartasPorte(0).Erros).Erro)
         Assert.Empty(r.CartasPorte(1).Erros)
     End Sub
 
@@ -59,19 +59,21 @@ Public Class PicagensEntregasTests
 
     <Fact>
     Public Sub RegistarEntregas_UmaChamadaComOLote()
-        Cp().RegistarEntregas(New List(Of RegistoEntrega) From {New RegistoEntrega(), New RegistoEntrega()})
-        Assert.Equal(2, CStr(Recebeu("RegistarEntregas").Valor("Entregas")).Split("<RegistoEntrega").Length - 1)
+        Cp().RegistarEntregas(New List(Of RegistoEntrega) From {New RegistoEntrega(), New RegistoEntrega With {.Carta_Porte = 5, .Serie = "A"}})
+        Dim xml = CStr(Recebeu("RegistarEntregas").Valor("Entregas"))
+        Assert.Equal(2, xml.Split("<RegistoEntrega>").Length - 1)
+        Assert.Contains("<Carta_Porte>5</Carta_Porte>", xml)
     End Sub
 
     <Fact>
     Public Sub EntregasDoEstafeta_TabelasELista()
         Dim dia = #2024-05-06#
-        Responder("getEstafetaEntregasTodasDia", Tabela("Estafeta:String,AWB:String", {"E1", "A5"}, {"E1", "A6"}, {"E2", "A7"}))
+        Responder("getEstafetaEntregasTodasDia", Tabela("Estafeta:String,AWB:String,Carta_Porte:Int32", {"E1", "A5", 5}, {"E1", "A6", 6}, {"E2", "A7", 7}))
         Assert.Equal(2, Cp().getEstafetaEntregas("E1").Rows.Count)
         Recebeu("getEstafetaEntregasTodasDia", "Estafeta", "E1")
         Assert.Equal(Of Object)("A7", Cp().getEstafetaEntregasTodasDia("E2", dia).Rows(0)("AWB"))
         Recebeu("getEstafetaEntregasTodasDia", "Estafeta", "E2", "Data", dia)
-        Assert.Equal(2, Cp().ListaEntregasEstafeta("E1", dia).Count)
+        Assert.Equal({5, 6}, Cp().ListaEntregasEstafeta("E1", dia).Select(Function(e) e.Carta_Porte))
         Recebeu("getEstafetaEntregasTodasDia", "Estafeta", "E1", "Data", dia)
     End Sub
 
@@ -79,13 +81,13 @@ Public Class PicagensEntregasTests
     Public Sub ListaEntregasCOD_CODTodos_HistoricoSeguros()
         Dim dia = #2024-05-06#
         Responder("getEstafetaEntregasCOD", Tabela("Valor:Decimal", {10D}, {20D}))
-        Assert.Equal(2, Cp().ListaEntregasCOD("E1", dia).Count)
+        Assert.Equal({10D, 20D}, Cp().ListaEntregasCOD("E1", dia).Select(Function(c) c.Valor))
         Recebeu("getEstafetaEntregasCOD", "Estafeta", "E1", "Data", dia)
         Responder("getEstafetaEntregasCODTodos", Tabela("Valor:Decimal", {10D}))
         Assert.Single(Cp().ListaEntregasCODTodos(dia))
         Recebeu("getEstafetaEntregasCODTodos", "Data", dia)
-        Responder("getHistoricoSeguros", Tabela("Valor:Decimal", {1D}, {2D}, {3D}))
-        Assert.Equal(3, Cp().ListaHistoricoSeguros("T1", dia, dia.AddDays(30)).Count)
+        Responder("getHistoricoSeguros", Tabela("ValorSeguro:Decimal", {1D}, {2D}, {3D}))
+        Assert.Equal(3D, Cp().ListaHistoricoSeguros("T1", dia, dia.AddDays(30))(2).ValorSeguro)
         Recebeu("getHistoricoSeguros", "TipologiaCarga", "T1", "DataInicio", dia, "DataFim", dia.AddDays(30))
     End Sub
 End Class

@@ -9,10 +9,10 @@ Public Class ReclamacoesReunioesTests
 
     <Fact>
     Public Sub TiposReclamacao()
-        Responder("getTiposReclamacao", Tabela("Tipo:Int16,Nome:String", {1S, "Atraso"}, {3S, "Dano"}))
-        Assert.Equal(2, Reclamacoes.GetInstance().getTiposReclamacao().Count)
-        Responder("getTipoReclamacao", Tabela("Tipo:Int16,Nome:String", {1S, "Atraso"}, {3S, "Dano"}))
-        Assert.NotNull(Reclamacoes.GetInstance().getTipoReclamacao(3))
+        Responder("getTiposReclamacao", Tabela("Tipo:Int16,Descricao:String", {1S, "Atraso"}, {3S, "Dano"}))
+        Assert.Equal({1S, 3S}, Reclamacoes.GetInstance().getTiposReclamacao().Select(Function(t) t.Tipo))
+        Responder("getTipoReclamacao", Tabela("Tipo:Int16,Descricao:String", {1S, "Atraso"}, {3S, "Dano"}))
+        Assert.Equal("Dano", Reclamacoes.GetInstance().getTipoReclamacao(3).Descricao)
         Recebeu("getTipoReclamacao", "Tipo", 3S)
         Assert.Null(Reclamacoes.GetInstance().getTipoReclamacao(9))
     End Sub
