@@ -1,2 +1,5 @@
 Public Class Alerta
+    Public Property Versao As String
+    Public Property Texto As String
+    Public Property Data As Date
 End Class

@@ -1,2 +1,4 @@
 Public Class Comercial
+    Public Property Comercial As Guid
+    Public Property Nome As String
 End Class

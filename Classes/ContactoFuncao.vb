@@ -1,2 +1,4 @@
 Public Class ContactoFuncao
+    Public Property Funcao As String
+    Public Property Descricao As String
 End Class

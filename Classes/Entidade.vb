@@ -1,4 +1,6 @@
 Public Class Entidade
+    Public Property Entidade As Guid
+    Public Property Codigo As String
     Public Property Nome As String
     Public Property NIF As String
     Public Property Particular As Boolean

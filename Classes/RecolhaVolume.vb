@@ -1,3 +1,5 @@
 Public Class RecolhaVolume
     Public Property Recolha As Guid
+    Public Property TipoVolume As String
+    Public Property Descricao As String
 End Class

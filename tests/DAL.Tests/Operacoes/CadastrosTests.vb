@@ -83,12 +83,13 @@ Public Class CadastrosTests
 
     <Fact>
     Public Sub ListasDeReferencia()
-        Responder("verComerciais", Tabela("Comercial:Guid", {G1}))
-        Assert.Single(Comerciais.GetInstance().Lista())
-        Responder("getContactoFuncoes", Tabela("Funcao:String", {"Gerente"}, {"Compras"}))
-        Assert.Equal(2, ContactoFuncoes.GetInstance().Lista().Count)
+        Responder("verComerciais", Tabela("Comercial:Guid,Nome:String", {G1, "Rui"}))
+        Dim comercial = Assert.Single(Comerciais.GetInstance().Lista())
+        Assert.Equal((G1, "Rui"), (comercial.Comercial, comercial.Nome))
+        Responder("getContactoFuncoes", Tabela("Funcao:String,Descricao:String", {"G", "Gerente"}, {"C", "Compras"}))
+        Assert.Equal({("G", "Gerente"), ("C", "Compras")}, ContactoFuncoes.GetInstance().Lista().Select(Function(f) (f.Funcao, f.Descricao)))
         Responder("getOpcoes", Tabela("Opcao:String", {"A"}, {"B"}, {"C"}))
-        Assert.Equal(3, Opcoes.GetInstance().Lista().Count)
+        Assert.Equal({"A", "B", "C"}, Opcoes.GetInstance().Lista().Select(Function(o) o.Opcao))
         Responder("getMetodosPagamento", Tabela("Metodo:String", {"MB"}, {"Numerario"}))
         Assert.Equal({"MB", "Numerario"}, MetodosPagamento.GetInstance().Lista().Select(Function(m) m.Metodo))
 

@@ -62,17 +62,19 @@ Public Class ReclamacoesReunioesTests
     <Fact>
     Public Sub Reuniao_Gravar_Eliminar_Ficha()
         Responder("GravarReuniao", Tabela("Reuniao:Guid", {G2}))
-        Dim r As New Reuniao With {.DataReuniao = #2026-03-02 10:30:00#, .Novo = True}
+        Dim r As New Reuniao With {.DataReuniao = #2026-03-02 10:30:00#, .Comercial = G1, .Novo = True}
         Reunioes.GetInstance().Gravar(r)
         Assert.Equal(G2, r.Reuniao)
-        Assert.Contains("<DataReuniao>2026-03-02T10:30:00</DataReuniao>", CStr(Chamada("GravarReuniao").Valor("umaReuniao")))
+        Dim xml = CStr(Chamada("GravarReuniao").Valor("umaReuniao"))
+        Assert.Contains("<DataReuniao>2026-03-02T10:30:00</DataReuniao>", xml)
+        Assert.Contains($"<Comercial>{G1}</Comercial>", xml)
 
         Reunioes.GetInstance().Eliminar(G2)
         Recebeu("eliminarReuniao", "Reuniao", G2)
 
-        Responder("getReuniao", Tabela("Reuniao:Guid,DataReuniao:DateTime", {G1, #2026-03-01#}, {G2, #2026-03-02#}))
+        Responder("getReuniao", Tabela("Reuniao:Guid,DataReuniao:DateTime,Tipo:String", {G1, #2026-03-01#, "Visita"}, {G2, #2026-03-02#, "Telefone"}))
         Dim ficha = Reunioes.GetInstance().Ficha(G2)
-        Assert.Equal(#2026-03-02#, ficha.DataReuniao)
+        Assert.Equal((#2026-03-02#, "Telefone"), (ficha.DataReuniao, ficha.Tipo))
         Assert.False(ficha.Novo)
         Assert.Null(Reunioes.GetInstance().Ficha(Guid.Empty))
     End Sub
@@ -85,8 +87,9 @@ Public Class ReclamacoesReunioesTests
         Assert.Equal(3, dia.Reunioes)
         Assert.Null(Reunioes.GetInstance().getComercialDiasReuniao(G2))
 
-        Responder("getComercialDiaReunioes", Tabela("Reuniao:Guid,DataReuniao:DateTime", {G2, #2026-03-02 09:00:00#}))
-        Assert.Equal(G2, Assert.Single(Reunioes.GetInstance().getComercialDiaReunioes(G1, #2026-03-02#)).Reuniao)
+        Responder("getComercialDiaReunioes", Tabela("Reuniao:Guid,Comercial:Guid,Entidade:Guid", {G2, G1, G2}, {G1, G2, G1}))
+        Dim reuniao = Assert.Single(Reunioes.GetInstance().getComercialDiaReunioes(G1, #2026-03-02#))
+        Assert.Equal((G2, G1, G2), (reuniao.Reuniao, reuniao.Comercial, reuniao.Entidade))
         Recebeu("getComercialDiaReunioes", "Comercial", G1, "Dia", #2026-03-02#)
     End Sub
 

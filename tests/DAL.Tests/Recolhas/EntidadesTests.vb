@@ -9,14 +9,14 @@ Public Class EntidadesTests
     ''' <summary>The twelve result sets of a prospect, its addresses keyed by Entidade E; Codigo "C1".</summary>
     Private Shared Function Ficha() As DataTable()
         Dim outra = Guid.NewGuid()
-        Return {Tabela("Codigo:String,Nome:String,NIF:String,Particular:Boolean", {"C1", "Loja", "500", True}),
+        Return {Tabela("Entidade:Guid,Codigo:String,Nome:String,NIF:String,Particular:Boolean", {E, "C1", "Loja", "500", True}),
                 Tabela("Area:String", {"Retalho"}, {"Textil"}),
                 RecolhasTests.Completa(Tabela("Entidade:Guid,Tipo:Int32,Descricao:String,Morada:Guid,Cidade:String", {E, 0, "Sede", M, "Porto"}, {outra, 0, "X", M2, "Faro"}), GetType(clsMorada)),
                 Tabela("Entidade:Guid,Tipo:Int32,Descricao:String,Morada:Guid", {E, 0, "Sede", M}, {E, Nothing, "Armazem", M2}),
                 Tabela("Reuniao:Guid,DataReuniao:DateTime", {M, #2026-02-03#}),
                 Tabela("Anexo:Guid,Nome:String", {M, "tabela.pdf"}),
                 Tabela("Servico:String", {"24H"}, {"48H"}),
-                Tabela("Conta:String", {"UPS1"}),
+                Tabela("UPS_Conta:String", {"UPS1"}),
                 Tabela("Username:String,Particular:Boolean", {"loja", True}),
                 Tabela("ID:Int32,Nome:String", {7, "Ficha antiga"}),
                 Tabela("Ficheiro:String", {"a.pdf"}, {"b.pdf"}),
@@ -25,8 +25,9 @@ Public Class EntidadesTests
 
     <Fact>
     Public Sub Gravar_Eliminar()
-        Entidades.GetInstance().Gravar(New Entidade With {.Nome = "Loja & Filhos", .Particular = True})
+        Entidades.GetInstance().Gravar(New Entidade With {.Entidade = E, .Nome = "Loja & Filhos", .Particular = True})
         Dim xml = CStr(Chamada("GravarEntidade").Valor("umaEntidade"))
+        Assert.Contains($"<Entidade>{E}</Entidade>", xml)
         Assert.Contains("<Nome>Loja &amp; Filhos</Nome>", xml)
         Assert.Contains("<Particular>true</Particular>", xml)
         Entidades.GetInstance().Eliminar(E, "op")
@@ -38,7 +39,7 @@ Public Class EntidadesTests
         Responder("getEntidade", Ficha())
         Dim f = Entidades.GetInstance().Ficha(E)
         Recebeu("getEntidade", "Entidade", E)
-        Assert.Equal("Loja", f.Nome)
+        Assert.Equal((E, "C1", "Loja"), (f.Entidade, f.Codigo, f.Nome))
         Assert.True(f.Particular)
         Assert.Equal({"Retalho", "Textil"}, f.AreasNegocio)
         Assert.Equal(E, f.Morada.Entidade)
@@ -49,11 +50,11 @@ Public Class EntidadesTests
         Assert.Equal(#2026-02-03#, Assert.Single(f.Reunioes).DataReuniao)
         Assert.Equal(M, Assert.Single(f.Tabelas).Anexo)
         Assert.Equal({"24H", "48H"}, f.Servicos.Select(Function(x) x.Servico))
-        Assert.NotNull(f.ContasExternas)
+        Assert.Equal("UPS1", f.ContasExternas.UPS_Conta)
         Assert.True(Assert.Single(f.Utilizadores).Particular)
         Assert.Equal(7, f.FichaDataBase.ID)
         Assert.Equal({"a.pdf", "b.pdf"}, f.LinksDataBase)
-        Assert.Equal(2, f.DiasRecolha.Count)
+        Assert.Equal({1, 3}, f.DiasRecolha.Select(Function(d) d.Dia))
     End Sub
 
     <Fact>
@@ -69,11 +70,11 @@ Public Class EntidadesTests
     <Fact>
     Public Sub Listas()
         Responder("getEntidadesApoioCliente", Tabela("Codigo:String", {"C1"}, {"C2"}))
-        Assert.Equal(2, Entidades.GetInstance().ListaEntidadesApoioCliente().Count)
+        Assert.Equal({"C1", "C2"}, Entidades.GetInstance().ListaEntidadesApoioCliente().Select(Function(x) x.Codigo))
 
-        Dim lista = Tabela("Nome:String,Particular:Boolean", {"Loja", False}, {"Ana", True})
+        Dim lista = Tabela("Entidade:Guid,Nome:String,Particular:Boolean", {E, "Loja", False}, {M, "Ana", True})
         Responder("getEntidades", lista)
-        Assert.Equal(2, Entidades.GetInstance().ListaExtra(TiposEntidade.Prospeto).Count)
+        Assert.Equal({E, M}, Entidades.GetInstance().ListaExtra(TiposEntidade.Prospeto).Select(Function(x) x.Entidade))
         Recebeu("getEntidades", "Tipo", 1)
         Dim lidas = Entidades.GetInstance().Lista(Nothing)
         Recebeu("getEntidades", "Tipo", Nothing)
@@ -84,8 +85,8 @@ Public Class EntidadesTests
         Assert.False(Entidades.GetInstance().ListaAtuaisEAntigos(TiposEntidade.Cliente)(0).Particular)
         Recebeu("getEntidadesAtuaisEAntigos", "Tipo", 2)
 
-        Responder("getMetodosEntrada", Tabela("Metodo:String", {"Web"}, {"Telefone"}, {"Feira"}))
-        Assert.Equal(3, Entidades.GetInstance().getMetodosEntrada().Count)
+        Responder("getMetodosEntrada", Tabela("Metodo:String,Descricao:String", {"W", "Web"}, {"T", "Telefone"}))
+        Assert.Equal({"Web", "Telefone"}, Entidades.GetInstance().getMetodosEntrada().Select(Function(x) x.Descricao))
         Responder("getListaEntidadesSituacoes", Tabela("Situacao:String", {"Ativa"}, {"Perdida"}))
         Assert.Equal({"Ativa", "Perdida"}, Entidades.GetInstance().getListaSituacoes())
     End Sub

@@ -13,7 +13,7 @@ Public Class RecolhasTests
     End Function
 
     Private Shared Function Volumes() As DataTable
-        Return Tabela("Recolha:Guid,Descricao:String", {B, "CX"}, {B, "PL"}, {A, "CX"})
+        Return Tabela("Recolha:Guid,TipoVolume:String", {B, "CX"}, {B, "PL"}, {A, "CX"})
     End Function
 
     ''' <summary>Each pickup gets the addresses of its own row.</summary>
@@ -71,15 +71,15 @@ Public Class RecolhasTests
 
     <Fact>
     Public Sub Ficha_PorGuidEPorNumero()
-        Dim estados = Tabela("Estado:String", {"P"}, {"A"})
+        Dim estados = Tabela("Estado:Int32,Operador:String", {0, "op"}, {3, "op"})
         Responder("verRecolha", Linhas(), Volumes(), estados)
         Dim r = Recolhas.GetInstance().Ficha(B)
         Recebeu("verRecolha", "ID", B)
         Assert.Equal("R-2", r.Recolha)
         Assert.Equal("Rui", r.MoradaEntrega.Nome)
         Assert.Equal("Braga", r.MoradaRecolha.Cidade)
-        Assert.Equal(3, r.Volumes.Count)
-        Assert.Equal(2, r.Estados.Count)
+        Assert.Equal({"CX", "PL", "CX"}, r.Volumes.Select(Function(v) v.TipoVolume))
+        Assert.Equal({RecolhaEstados.Pendente, RecolhaEstados.Anulada}, r.Estados.Select(Function(e) e.Estado))
         Assert.Null(Recolhas.GetInstance().Ficha(Guid.NewGuid()))
 
         Responder("verRecolhaNumero", Linhas(), Volumes(), estados.Copy())
@@ -128,9 +128,9 @@ Public Class RecolhasTests
         Responder("NumeroRecolhasPendentes", Tabela("N:Int32", {12}))
         Assert.Equal(12, Recolhas.GetInstance().NumeroRecolhasPendentes())
 
-        Responder("getTiposVolumeRecolha", Tabela("Recolha:Guid,Tipo:String", {A, "CX"}, {Nothing, "PL"}))
+        Responder("getTiposVolumeRecolha", Tabela("TipoVolume:String,Descricao:String", {"CX", "Caixa"}, {"PL", Nothing}))
         Dim tipos = Recolhas.GetInstance().getTiposVolume()
-        Assert.Equal({A, Guid.Empty}, tipos.Select(Function(t) t.Recolha))
+        Assert.Equal({("CX", "Caixa"), ("PL", Nothing)}, tipos.Select(Function(t) (t.TipoVolume, t.Descricao)))
     End Sub
 
     <Fact>
@@ -221,10 +221,10 @@ Public Class RecolhasTests
     Public Sub ListasSerializadas_UmaChamadaCada()
         Recolhas.GetInstance().MarcarComoLida(New List(Of Guid) From {A, B})
         Assert.Contains($"<guid>{B}</guid>", CStr(Chamada("MarcarRecolhasComoLidas").Valor("Recolhas")))
-        Recolhas.GetInstance().RegistarRecolhas(New List(Of RegistoRecolha) From {New RegistoRecolha, New RegistoRecolha})
-        Assert.Contains("<RegistoRecolha />", CStr(Chamada("RegistarRecolhas").Valor("Recolhas")))
-        Recolhas.GetInstance().TransferirRecolhas(New List(Of RecolhaTransferencia) From {New RecolhaTransferencia})
-        Assert.Contains("ArrayOfRecolhaTransferencia", CStr(Chamada("RegistarTransferenciaRecolhas").Valor("Recolhas")))
+        Recolhas.GetInstance().RegistarRecolhas(New List(Of RegistoRecolha) From {New RegistoRecolha, New RegistoRecolha With {.Recolha = A, .NCaixasMarcadas = 2}})
+        Assert.Contains($"<Recolha>{A}</Recolha>", CStr(Chamada("RegistarRecolhas").Valor("Recolhas")))
+        Recolhas.GetInstance().TransferirRecolhas(New List(Of RecolhaTransferencia) From {New RecolhaTransferencia With {.Recolha = B, .EstafetaDestino = "E2"}})
+        Assert.Contains("<EstafetaDestino>E2</EstafetaDestino>", CStr(Chamada("RegistarTransferenciaRecolhas").Valor("Recolhas")))
         Recolhas.GetInstance().RegistarLeitura(New List(Of String) From {"R-9"})
         Assert.Contains("<string>R-9</string>", CStr(Chamada("RegistarRecolhasLeitura").Valor("Recolhas")))
         Assert.Equal({"MarcarRecolhasComoLidas", "RegistarRecolhas", "RegistarTransferenciaRecolhas", "RegistarRecolhasLeitura"}, Procedimentos())

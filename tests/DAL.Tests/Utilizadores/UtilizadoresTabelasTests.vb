@@ -64,8 +64,8 @@ Public Class UtilizadoresTabelasTests
         Responder("PedirCotacao", Tabela("Servico:String,Valor:Decimal", {"24H", 10D}, {"48H", 8D}),
                   Tabela("Servico:String,Custo:String", {"24H", "SEG"}, {"24H", "COD"}),
                   Tabela("Servico:String,Volumes:Int32", {"48H", 2}))
-        Dim cotacao = dalUtilizadores.GetInstance().PedirCotacao(New PedidoCotacao())
-        Assert.Contains("<PedidoCotacao", CStr(Chamada("PedirCotacao").Valor("Pedido")))
+        Dim cotacao = dalUtilizadores.GetInstance().PedirCotacao(New PedidoCotacao With {.PaisDestino = "ES", .Peso = 2.5D})
+        Assert.Contains("<PaisDestino>ES</PaisDestino>", CStr(Chamada("PedirCotacao").Valor("Pedido")))
         Assert.Equal({("24H", 2, 0), ("48H", 0, 1)}, cotacao.Select(Function(c) (c.Servico, c.Extras.Count, c.Volumes.Count)))
     End Sub
 
@@ -73,14 +73,14 @@ Public Class UtilizadoresTabelasTests
     Public Sub TermosAlertasEInquerito()
         Dim dal = dalUtilizadores.GetInstance()
         Responder("getClienteTermosCondicoesAtivos", Tabela("Cliente:String,Versao:String", {"cli1", "3"}))
-        Assert.NotNull(dal.getTermosAtivos("cli1"))
+        Assert.Equal("3", dal.getTermosAtivos("cli1").Versao)
         Recebeu("getClienteTermosCondicoesAtivos", "Cliente", "cli1")
         Assert.Null(dal.getTermosAtivos("cli2"))
         Responder("getClienteAlertaAtivo", Tabela("Cliente:String,Texto:String", {"cli1", "Aviso"}))
-        Assert.NotNull(dal.getAlertaAtivo("cli1"))
+        Assert.Equal("Aviso", dal.getAlertaAtivo("cli1").Texto)
         Assert.Null(dal.getAlertaAtivo("cli2"))
-        Responder("getClienteTermosEAlertasAtivos", Tabela("Cliente:String,Tipo:String", {"cli1", "T"}, {"cli1", "A"}))
-        Assert.Equal(2, dal.getTermosEAlertaAtivos("cli1").Count)
+        Responder("getClienteTermosEAlertasAtivos", Tabela("Cliente:String,Versao:String", {"cli1", "3"}, {"cli1", "4"}))
+        Assert.Equal({"3", "4"}, dal.getTermosEAlertaAtivos("cli1").Select(Function(t) t.Versao))
         Responder("ValidarTermosAlertasAtivosClienteAceites", Tabela("Aceites:Boolean,Cliente:String", {True, "cli1"}))
         Assert.Equal(Of Object)(True, dal.ValidarTermosAlertasAtivosClienteAceites("cli1"))
 
@@ -94,16 +94,16 @@ Public Class UtilizadoresTabelasTests
         Recebeu("RegistarResposta", "Cliente", "cli1", "Resposta", "Sim")
 
         Responder("GetSeClienteResposta", Tabela("Username:String,Resposta:String", {"cli1", "Sim"}, {"cli2", "Não"}))
-        Assert.Single(dal.GetSeClienteResposta("cli1"))
+        Assert.Equal("Sim", Assert.Single(dal.GetSeClienteResposta("cli1")).Resposta)
     End Sub
 
     <Fact>
     Public Sub Historicos_E_Logs()
         Dim dal = dalUtilizadores.GetInstance()
-        Responder("Ver_CP_Historico_Cliente", Tabela("Cliente:String,Carta_Porte:String", {"cli1", "CP1"}, {"cli1", "CP2"}, {"cli2", "CP3"}))
+        Responder("Ver_CP_Historico_Cliente", Tabela("Cliente:String,Carta_Porte:Int32", {"cli1", 1}, {"cli1", 2}, {"cli2", 3}))
         Assert.Equal(2, dal.getHistoricoCartasPorte("cli1", #2026-01-01#, #2026-01-31#).Rows.Count)
         Recebeu("Ver_CP_Historico_Cliente", "Cliente", "cli1", "Inicio", #2026-01-01#, "Fim", #2026-01-31#)
-        Assert.Single(dal.getHistoricoCartasPorte2("cli2", #2026-01-01#, #2026-01-31#))
+        Assert.Equal(3, Assert.Single(dal.getHistoricoCartasPorte2("cli2", #2026-01-01#, #2026-01-31#)).Carta_Porte)
         Responder("getClienteRecolhasHistorico", Tabela("Cliente:String,Recolha:Int32", {"cli1", 4}))
         Assert.Equal(Of Object)(4, dal.getHistoricoRecolhas("cli1", #2026-02-01#, #2026-02-28#).Rows(0)("Recolha"))
         Recebeu("getClienteRecolhasHistorico", "Inicio", #2026-02-01#, "Fim", #2026-02-28#)

@@ -76,7 +76,7 @@ Public Class UtilizadoresTests
             .Contactos = New List(Of UtilizadorContacto) From {New UtilizadorContacto With {.Funcao = "F", .Nome = "Ana", .Ativo = True}},
             .Opcoes = New List(Of UtilizadorOpcao) From {New UtilizadorOpcao With {.Opcao = "VOL", .Valor = 12.5D}},
             .Permissoes = New List(Of PermissaoSistema) From {New PermissaoSistema With {.Permissao = 3}, New PermissaoSistema With {.Permissao = 7}},
-            .DiasRecolha = New List(Of UtilizadorDiaRecolha) From {New UtilizadorDiaRecolha}}
+            .DiasRecolha = New List(Of UtilizadorDiaRecolha) From {New UtilizadorDiaRecolha With {.Dia = 2}}}
     End Function
 
     <Fact>
@@ -88,7 +88,7 @@ Public Class UtilizadoresTests
                         "EmailsQW", "<Emails><Email><Endereco>a@b.pt</Endereco><Entregue>True</Entregue><Envio>False</Envio><Erro>False</Erro></Email></Emails>",
                         "ContasTerceiros", "<CONTASTERCEIROS><CONTATERCEIROS><CONTA>X1</CONTA><CODIGOPOSTAL>1000</CODIGOPOSTAL><PAIS>PT</PAIS></CONTATERCEIROS></CONTASTERCEIROS>",
                         "Contactos", "<CONTACTOS><CONTACTO><FUNCAO>F</FUNCAO><NOME>Ana</NOME><EMAIL></EMAIL><TELEFONE></TELEFONE><ATIVO>True</ATIVO></CONTACTO></CONTACTOS>")
-        Assert.Contains("<UtilizadorDiaRecolha />", CStr(c.Valor("DiasRecolha")))
+        Assert.Contains("<Dia>2</Dia>", CStr(c.Valor("DiasRecolha")))
         Assert.Equal({"Inserir_Utilizadores"}, Procedimentos())
 
         dalUtilizadores.GetInstance().Inserir(New clsUtilizadores With {.Username = "cli2", .Servicos = New List(Of clsClienteServico)})
@@ -143,7 +143,7 @@ Public Class UtilizadoresTests
         Assert.Equal((Nothing, "", "", Nothing), (u.Cargo, u.Filial, u.CTTExpressoCentro, u.Desconto_Taxa_Combustivel))
         Assert.Equal(#2026-02-03#, u.DataEntrega.Value)
         Assert.Equal(("X1", "", Nothing), (u.ContasTerceiros(0).Conta, u.ContasTerceiros(0).Pais, u.ContasTerceiros(0).PaisNome))
-        Assert.Equal(2, u.DiasRecolha.Count)
+        Assert.Equal({1, 3}, u.DiasRecolha.Select(Function(d) d.Dia))
         Assert.Null(dalUtilizadores.GetInstance().Ficha("outro"))
 
         Dim simples = dalUtilizadores.GetInstance().Pesquisa_Nome("CLI1")
@@ -166,7 +166,7 @@ Public Class UtilizadoresTests
                   Tabela("Conta:String,CodigoPostal:String,Pais:String", {"X1", "1000", "PT"}),
                   Tabela("Funcao:String,Nome:String,Ativo:Boolean", {"F", "Ana", True}),
                   Tabela("Opcao:String,Valor:Decimal", {"VOL", 12.5D}),
-                  Tabela("Dia:Int32", {1}, {2}, {5}),
+                  Tabela("Dia:Int32,HoraInicial:DateTime", {1, #1900-01-01 09:00#}, {2, Nothing}, {5, Nothing}),
                   Tabela("Permissao:Int32", {3}))
         Dim u = dalUtilizadores.GetInstance().FichaCompleta("cli1")
         Recebeu("ver_Utilizador_Completo", "Username", "cli1")
@@ -176,13 +176,14 @@ Public Class UtilizadoresTests
         Assert.Equal("1000", Assert.Single(u.ContasTerceiros).CodigoPostal)
         Assert.True(Assert.Single(u.Contactos).Ativo)
         Assert.Equal(12.5D, Assert.Single(u.Opcoes).Valor)
-        Assert.Equal(3, u.DiasRecolha.Count)
+        Assert.Equal(#1900-01-01 09:00#, u.DiasRecolha(0).HoraInicial)
         Assert.Equal(3, Assert.Single(u.Permissoes).Permissao)
         Assert.Null(dalUtilizadores.GetInstance().FichaCompleta("outro"))
 
-        Responder("getUtilizadorTermosAlertas", Tabela("Codigo:String,Username:String,Nome:String", {"cli1", "cli1", "Cliente Um"}, {"cli1", "cli1", "Cliente Um"}))
+        Responder("getUtilizadorTermosAlertas", Tabela("Codigo:String,Username:String,Nome:String,Versao:String", {"cli1", "cli1", "Cliente Um", "3"}, {"cli1", "cli1", "Cliente Um", "4"}))
         Dim t = dalUtilizadores.GetInstance().FichaTermosEAlertas("cli1")
-        Assert.Equal(("cli1", "Cliente Um", 2), (t.Username, t.Nome, t.TermosEAlertas.Count))
+        Assert.Equal(("cli1", "Cliente Um"), (t.Username, t.Nome))
+        Assert.Equal({"3", "4"}, t.TermosEAlertas.Select(Function(x) x.Versao))
         Assert.Null(dalUtilizadores.GetInstance().FichaTermosEAlertas("outro"))
     End Sub
 
