@@ -1,4 +1,5 @@
 Public Class ClienteServicoPrecos
+    Public Property Cliente As String
     Public Property Servico As String
     Public Property ServicoNome As String
     Public Property Tipos As List(Of TipoZona)

@@ -1,3 +1,5 @@
 Public Class CotacaoValorCustoExtra
     Public Property Servico As String
+    Public Property CustoAdicional As String
+    Public Property Valor As Decimal
 End Class

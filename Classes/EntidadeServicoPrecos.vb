@@ -1,4 +1,5 @@
 Public Class EntidadeServicoPrecos
+    Public Property Entidade As Guid
     Public Property Servico As String
     Public Property ServicoNome As String
     Public Property Tipos As List(Of TipoZona)

@@ -1,2 +1,4 @@
 Public Class clsEtiquetaDevolucao
+    Public Property Servico As String
+    Public Property Nome As String
 End Class

@@ -1,4 +1,6 @@
 Namespace Logistica
     Public Class EntradaCaixa
+        Public Property Barcode As String
+        Public Property Localizador As String
     End Class
 End Namespace

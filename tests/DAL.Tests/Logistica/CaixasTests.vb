@@ -163,11 +163,11 @@ Public Class LogisticaCaixasTests
     <Fact>
     Public Sub EntradaCaixas_PackingListPorParametroDeSaida_ErrosComoLinhas()
         Responder("InserirEntradaCaixas", Tabela("Barcode:String,Erro:String", {"B1", "repetida"}), Tabela("PackingList:String", {"PL7"}))
-        Dim entrada As New EntradaCaixas With {.Cliente = "C1"}
-        Assert.Single(Dal.InserirEntradaCaixas(entrada))
+        Dim entrada As New EntradaCaixas With {.Cliente = "C1", .Caixas = New List(Of EntradaCaixa) From {New EntradaCaixa With {.Barcode = "B1"}}}
+        Assert.Equal("repetida", Assert.Single(Dal.InserirEntradaCaixas(entrada)).Erro)
         Assert.Equal("PL7", entrada.PackingList)
         Dim c = Recebeu("InserirEntradaCaixas", "Cliente", "C1")
-        Assert.Contains("<Cliente>C1</Cliente>", CStr(c.Valor("Caixas")))
+        Assert.Contains("<Barcode>B1</Barcode>", CStr(c.Valor("Caixas")))
 
         Responder("CriarPackingListCaixas", Tabela("Cliente:String,PackingList:String", {"C1", "PL8"}, {"C2", "PL9"}))
         Assert.Equal("PL8", Dal.CriarPackingListCaixas("C1"))
@@ -180,18 +180,18 @@ Public Class LogisticaCaixasTests
 
     <Fact>
     Public Sub EntradasCaixa_PackingLists_Caixas_Abrir()
-        Responder("getClientePackingListsEntradaCaixas", Tabela("Cliente:String,PackingList:String", {"C1", "PL1"}, {"C1", "PL2"}, {"C2", "PL3"}))
-        Assert.Equal(2, EntradasCaixa.GetInstance().getClientePackingListsEntradaCaixas("C1").Count)
-        Responder("getClienteCaixasEntradaCaixas", Tabela("PackingList:String,Barcode:String", {"PL1", "B1"}, {"PL2", "B2"}))
-        Assert.Single(EntradasCaixa.GetInstance().getClienteCaixasEntradaCaixas("PL2"))
+        Responder("getClientePackingListsEntradaCaixas", Tabela("Cliente:String,PackingList:String,Data:DateTime", {"C1", "PL1", #2026-03-01#}, {"C1", "PL2", #2026-03-02#}, {"C2", "PL3", #2026-03-03#}))
+        Assert.Equal({("PL1", #2026-03-01#), ("PL2", #2026-03-02#)}, EntradasCaixa.GetInstance().getClientePackingListsEntradaCaixas("C1").Select(Function(p) (p.PackingList, p.Data)))
+        Responder("getClienteCaixasEntradaCaixas", Tabela("PackingList:String,Barcode:String,Localizador:String", {"PL1", "B1", "L1"}, {"PL2", "B2", "L2"}))
+        Assert.Equal(("B2", "L2"), EntradasCaixa.GetInstance().getClienteCaixasEntradaCaixas("PL2").Select(Function(c) (c.Barcode, c.Localizador)).Single())
         EntradasCaixa.GetInstance().AbrirPackingList("PL1")
         Recebeu("AbrirPackingList", "PackingList", "PL1")
     End Sub
 
     <Fact>
     Public Sub ModelosLogistica_EnviaONomeDoTipo()
-        Responder("getLogisticaModelos", Tabela("Tipo:String,Nome:String", {"EntradaCaixas", "a"}, {"ExportacaoStock", "b"}, {"ExportacaoStock", "c"}))
-        Assert.Equal(2, ModelosLogistica.GetInstance().getModelosEntradaCaixas(TiposModelosLogistica.ExportacaoStock).Count)
+        Responder("getLogisticaModelos", Tabela("Modelo:String,Tipo:String,Nome:String", {"M1", "EntradaCaixas", "a"}, {"M2", "ExportacaoStock", "b"}, {"M3", "ExportacaoStock", "c"}))
+        Assert.Equal({"M2", "M3"}, ModelosLogistica.GetInstance().getModelosEntradaCaixas(TiposModelosLogistica.ExportacaoStock).Select(Function(m) m.Modelo))
         Recebeu("getLogisticaModelos", "Tipo", "ExportacaoStock")
     End Sub
 

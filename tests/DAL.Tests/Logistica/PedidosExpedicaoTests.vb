@@ -195,14 +195,15 @@ Public Class LogisticaPedidosExpedicaoTests
 
     <Fact>
     Public Sub EnvioDePedidosEEstados()
-        Responder("getPedidosExpedicaoNotSend", Tabela("Cliente:String,Pedido_Expedicao:Guid", {"C1", G1}, {"C1", G2}, {"C2", G3}))
-        Assert.Equal(2, Dal.getPedidosExpedicaoNotSend("C1").Count)
+        Responder("getPedidosExpedicaoNotSend", Tabela("Cliente:String,Pedido_Expedicao:Guid,Carta_Porte:Int32,Serie:String,Barcode:String", {"C1", G1, 7, "A", "B1"}, {"C1", G2, 8, "A", "B2"}, {"C2", G3, 9, "A", "B3"}))
+        Dim enviados = Dal.getPedidosExpedicaoNotSend("C1")
+        Assert.Equal((G2, 8, "A", "B2"), (enviados(1).Pedido_Expedicao, enviados(1).Carta_Porte, enviados(1).Serie, enviados(1).Barcode))
         Dal.setPedidosExpedicaoSendData("C1", New List(Of Guid) From {G1, G1, G2})
         Recebeu("setPedidosExpedicaoSendData", "Cliente", "C1", "PedidosExpedicao", $"<PedidosExpedicao><PedidoExpedicao>{G1}</PedidoExpedicao><PedidoExpedicao>{G2}</PedidoExpedicao></PedidosExpedicao>")
 
-        Responder("getEstadosNotSend", Tabela("Cliente:String,ID:Guid", {"C1", G1}, {"C2", G2}))
+        Responder("getEstadosNotSend", Tabela("Cliente:String,ID:Guid,Estado:String,Data:DateTime", {"C1", G1, "ENT", #2026-03-01#}, {"C2", G2, "EXP", #2026-03-02#}))
         Dim estados = Dal.getEstadosNotSend("C2")
-        Assert.Equal(G2, estados.Single().ID)
+        Assert.Equal((G2, "EXP", #2026-03-02#), (estados.Single().ID, estados(0).Estado, estados(0).Data))
         estados.Add(New PedidoExpedicaoEstado With {.ID = G3})
         Dal.setEstadosSendData(estados)
         Recebeu("setEstadosSendData", "Estados", $"<Estados><Estado>{G2}</Estado><Estado>{G3}</Estado></Estados>")
@@ -210,10 +211,13 @@ Public Class LogisticaPedidosExpedicaoTests
 
     <Fact>
     Public Sub InserirPedidoExpedicaoAutomatico_IdsEErrosDeDoisResultados()
-        Responder("InserirPedidoExpedicaoAutomatico", Tabela("Pedido_Expedicao:String", {G1.ToString()}, {G2.ToString()}), Tabela("Erro:String", {"sem morada"}))
-        Dim r = Dal.InserirPedidoExpedicaoAutomatico(New PedidoExpedicaoAutomatico())
+        Responder("InserirPedidoExpedicaoAutomatico", Tabela("Pedido_Expedicao:String", {G1.ToString()}, {G2.ToString()}), Tabela("Referencia:String,Erro:String", {"R1", "sem morada"}))
+        Dim r = Dal.InserirPedidoExpedicaoAutomatico(New PedidoExpedicaoAutomatico With {.Cliente = "C1", .Referencia = "R1",
+            .LocalizadorNCaixas = New List(Of clsLocalizadorNCaixas) From {New clsLocalizadorNCaixas With {.Localizador = "L1", .NCaixas = 2}}})
         Assert.Equal({G1, G2}, r.Pedidos)
-        Assert.Single(r.Erros)
-        Assert.Contains("<PedidoExpedicaoAutomatico", CStr(Chamada("InserirPedidoExpedicaoAutomatico").Valor("umPedido")))
+        Assert.Equal(("R1", "sem morada"), (r.Erros.Single().Referencia, r.Erros(0).Erro))
+        Dim xml = CStr(Chamada("InserirPedidoExpedicaoAutomatico").Valor("umPedido"))
+        Assert.Contains("<Referencia>R1</Referencia>", xml)
+        Assert.Contains("<NCaixas>2</NCaixas>", xml)
     End Sub
 End Class

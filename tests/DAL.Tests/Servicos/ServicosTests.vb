@@ -109,12 +109,13 @@ Public Class ServicosTests
 
     <Fact>
     Public Sub ListasSimples_Modos_Custos_Etiquetas_EmpresasPrecos_Taxas()
-        Responder("getModosFaturacao", Tabela("ModoFaturacao:Int32,Nome:String", {1, "Peso"}, {2, "Volume"}))
-        Assert.Equal(2, dalServicos.GetInstance().getModosFaturacao().Count)
-        Responder("getCustosAdicionais", Tabela("CustoAdicional:String", {"A"}, {"B"}, {"C"}))
-        Assert.Equal(3, dalServicos.GetInstance().getCustosAdicionais().Count)
-        Responder("getServicosEtiqueta", Tabela("Servico:String", {"24H"}))
-        Assert.Single(dalServicos.GetInstance().getServicosEtiqueta())
+        Responder("getModosFaturacao", Tabela("ModoFaturacao:Int32,Descricao:String", {1, "Peso"}, {2, "Volume"}))
+        Assert.Equal({(1, "Peso"), (2, "Volume")}, dalServicos.GetInstance().getModosFaturacao().Select(Function(m) (m.ModoFaturacao, m.Descricao)))
+        Responder("getCustosAdicionais", Tabela("CustoAdicional:String,Descricao:String,Valor:Decimal", {"A", "Seguro", 1.5D}, {"B", Nothing, Nothing}, {"C", Nothing, Nothing}))
+        Dim custos = dalServicos.GetInstance().getCustosAdicionais()
+        Assert.Equal({("A", "Seguro", 1.5D), ("C", Nothing, 0D)}, {custos(0), custos(2)}.Select(Function(c) (c.CustoAdicional, c.Descricao, c.Valor)))
+        Responder("getServicosEtiqueta", Tabela("Servico:String,Nome:String", {"24H", "Expresso"}))
+        Assert.Equal(("24H", "Expresso"), dalServicos.GetInstance().getServicosEtiqueta().Select(Function(e) (e.Servico, e.Nome)).Single())
 
         Responder("ver_Servicos_precos_empresa", Tabela("Servico:String,Cliente:String", {"24H", "C1"}, {"24H", "C1"}, {"24H", "C2"}, {"48H", "C1"}))
         Assert.Equal({"24H", "24H"}, dalServicos.GetInstance().ListaEmpresasPrecos("24H", "C1"))
@@ -168,13 +169,13 @@ Public Class ServicosTests
         Dim ficha = dalServicos.GetInstance().Ficha("24H")
         Recebeu("ver_Servico", "Servico", "24H")
         Assert.Equal("Expresso", ficha.Nome)
-        Assert.Equal(10L, ficha.Pacotes(0).ServicoPacote)
+        Assert.Equal((10L, "PL", "Z2"), (ficha.Pacotes(0).ServicoPacote.Value, ficha.Pacotes(1).Pacote, ficha.Zonas(1).Zona))
         Assert.Equal({1D, 2.5D}, ficha.Pacotes(0).Pesos)
         Assert.Empty(ficha.Pacotes(1).Pesos)
         Assert.Equal({"Portugal", "Espanha"}, ficha.Zonas(0).Paises.Select(Function(p) p.Nome))
         Assert.Empty(ficha.Zonas(0).CodigosPostais)
         Assert.Equal({"1000"}, ficha.Zonas(1).CodigosPostais)
-        Assert.Equal(2, ficha.CustosAdicionais.Count)
+        Assert.Equal({"A", "B"}, ficha.CustosAdicionais.Select(Function(c) c.CustoAdicional))
         Assert.Equal(1.5D, Assert.Single(ficha.TipoVolumesExtras).Valor)
         Assert.Null(dalServicos.GetInstance().Ficha("10H"))
 
@@ -192,15 +193,19 @@ Public Class ServicosTests
     <Fact>
     Public Sub GravarPacoteEZona_DevolvemONovoId_Eliminar()
         Responder("GravarServicoPacotePesos", Tabela("ServicoPacote:Int64", {17L}))
-        Dim pacote As New ServicoPacotesPesos With {.Pesos = New List(Of Decimal) From {1D, 2D}}
+        Dim pacote As New ServicoPacotesPesos With {.Servico = "24H", .Pacote = "CX", .Pesos = New List(Of Decimal) From {1D, 2D}}
         dalServicos.GetInstance().GravarServicoPacotePesos(pacote)
-        Assert.Contains("<decimal>2</decimal>", CStr(Chamada("GravarServicoPacotePesos").Valor("umRegisto")))
+        Dim xml = CStr(Chamada("GravarServicoPacotePesos").Valor("umRegisto"))
+        Assert.Contains("<Pacote>CX</Pacote>", xml)
+        Assert.Contains("<decimal>2</decimal>", xml)
         Assert.Equal(17L, pacote.ServicoPacote)
 
         Responder("GravarServicoZona", Tabela("ServicoZona:Int64", {21L}))
-        Dim zona As New ServicoZona With {.CodigosPostais = New List(Of String) From {"1000"}}
+        Dim zona As New ServicoZona With {.Servico = "24H", .Zona = "Z1", .CodigosPostais = New List(Of String) From {"1000"}}
         dalServicos.GetInstance().GravarServicoZona(zona)
-        Assert.Contains("<string>1000</string>", CStr(Chamada("GravarServicoZona").Valor("umRegisto")))
+        xml = CStr(Chamada("GravarServicoZona").Valor("umRegisto"))
+        Assert.Contains("<Zona>Z1</Zona>", xml)
+        Assert.Contains("<string>1000</string>", xml)
         Assert.Equal(21L, zona.ServicoZona)
 
         dalServicos.GetInstance().deleteServicoPacote(17)
@@ -229,7 +234,7 @@ Public Class ServicosTests
                                {"24H", "N", "Nacional", "Z2", "Zona 2", 21L, "CX", "Caixa", 11L, Nothing, Nothing, 1D, 6D},
                                {"24H", "I", "Internacional", "Z1", "Zona 1", 22L, "CX", "Caixa", 12L, Nothing, Nothing, 1D, 9D},
                                {"48H", "N", "Nacional", "Z9", "Zona 9", 29L, "CX", "Caixa", 19L, Nothing, Nothing, 1D, 1D}),
-                  Tabela("Servico:String,Cliente:String", {"24H", "C1"}, {"24H", "C1"}),
+                  Tabela("Servico:String,CustoAdicional:String,Valor:Decimal", {"24H", "SEG", 2.5D}, {"24H", "COD", 1D}),
                   Tabela("Valor:Decimal", {0.25D}),
                   Tabela("Valor:Decimal"),
                   TiposVolume({"24H", "CX", "Caixa", "P", 1D}))
@@ -242,7 +247,7 @@ Public Class ServicosTests
         Assert.Equal({5D, 7D}, z1.Pacotes(0).Pesos.Select(Function(p) p.Valor))
         Assert.Equal({2, 1}, {precos.Tipos(0).Zonas.Count, precos.Tipos(1).Zonas.Count})
         Assert.Equal(22L, precos.Tipos(1).Zonas(0).ServicoZona)
-        Assert.Equal(2, precos.CustosAdicionais.Count)
+        Assert.Equal({("SEG", 2.5D), ("COD", 1D)}, precos.CustosAdicionais.Select(Function(c) (c.CustoAdicional, c.Valor)))
         Assert.Equal(0.25D, precos.Volumetria)
         Assert.Null(precos.TaxaCombustivel)
         Assert.Single(precos.TipoVolumesExtras)
@@ -250,13 +255,14 @@ Public Class ServicosTests
 
     <Fact>
     Public Sub GravarPrecosClienteEntidade_TabelaPrecos_AlterarTodos_Copiar()
-        dalServicos.GetInstance().gravarServicoClientePesosECustosAdicionaisPrecos(New ClienteServicoPrecos With {.Servico = "24H", .Volumetria = 0.2D}, "op")
+        dalServicos.GetInstance().gravarServicoClientePesosECustosAdicionaisPrecos(New ClienteServicoPrecos With {.Cliente = "C1", .Servico = "24H", .Volumetria = 0.2D}, "op")
         Dim xml = CStr(Recebeu("gravarServicoClientePesosECustosAdicionaisPrecos", "Operador", "op").Valor("Precos"))
-        Assert.Contains("<ClienteServicoPrecos", xml)
+        Assert.Contains("<Cliente>C1</Cliente>", xml)
         Assert.Contains("<Volumetria>0.2</Volumetria>", xml)
-        dalServicos.GetInstance().gravarServicoEntidadePesosECustosAdicionaisPrecos(New EntidadeServicoPrecos With {.Servico = "48H"}, "op2")
+        Dim entidade = Guid.NewGuid()
+        dalServicos.GetInstance().gravarServicoEntidadePesosECustosAdicionaisPrecos(New EntidadeServicoPrecos With {.Entidade = entidade, .Servico = "48H"}, "op2")
         xml = CStr(Recebeu("gravarServicoEntidadePesosECustosAdicionaisPrecos", "Operador", "op2").Valor("Precos"))
-        Assert.Contains("<Servico>48H</Servico>", xml)
+        Assert.Contains($"<Entidade>{entidade}</Entidade>", xml)
 
         Responder("getEmpresaClienteTabelaPrecos", Tabela("Cliente:String,Peso:Decimal", {"C1", 1D}, {"C2", 1D}), Tabela("Zona:String", {"Z1"}))
         Dim ds = dalServicos.GetInstance().getEmpresaClienteTabelaPrecos("C1", New List(Of String) From {"24H", "48H"}, "N")
@@ -289,8 +295,8 @@ Public Class ServicosTests
     <Fact>
     Public Sub Volumetrias_CodigoPostalIC_ContaUPS_DevolvemOEscalar()
         Dim dal = dalServicos.GetInstance()
-        Responder("getVolumetriaServico", Tabela("Codigo:String,Valor:Decimal", {"C1", 200D}, {"C2", 250D}))
-        Assert.Single(dal.getVolumetriaServico("C1", "24H"))
+        Responder("getVolumetriaServico", Tabela("Codigo:String,Servico:String,Volumetria:Decimal", {"C1", "24H", 200D}, {"C2", "24H", 250D}))
+        Assert.Equal(("24H", 200D), dal.getVolumetriaServico("C1", "24H").Select(Function(v) (v.Servico, v.Volumetria)).Single())
         Recebeu("getVolumetriaServico", "Codigo", "C1", "Servico", "24H")
 
         Responder("getVolumetriaServicoCliente", Tabela("Valor:Decimal,Codigo:String", {167D, "C1"}))
@@ -324,10 +330,10 @@ Public Class ServicosTests
         dalServicos.GetInstance().UpdateValorPesoCPPacotes("S1", "CP1", 2.5D)
         Recebeu("setVolumetriaServicoCpPacotes", "CartaPorte", "CP1", "Serie", "S1", "Peso", 2.5D)
 
-        Responder("getTaxaCombustivelServicoGeral", Tabela("Servico:String,Valor:Decimal", {"24H", 5D}, {"48H", 6D}))
-        Assert.Single(dalServicos.GetInstance().getTaxaCombustivelServico("24H"))
+        Responder("getTaxaCombustivelServicoGeral", Tabela("Servico:String,Data:DateTime,Valor:Decimal", {"24H", #2026-01-01#, 5D}, {"48H", #2026-01-01#, 6D}))
+        Assert.Equal(("24H", #2026-01-01#, 5D), dalServicos.GetInstance().getTaxaCombustivelServico("24H").Select(Function(t) (t.Servico, t.Data, t.Valor)).Single())
         Responder("getTaxaCombustivelServico", Tabela("Codigo:String,Servico:String,Valor:Decimal", {"C1", "24H", 5D}, {"C1", "24H", 6D}, {"C2", "24H", 7D}))
-        Assert.Equal(2, dalServicos.GetInstance().getTaxaCombustivelServicoCliente("C1", "24H").Count)
+        Assert.Equal({5D, 6D}, dalServicos.GetInstance().getTaxaCombustivelServicoCliente("C1", "24H").Select(Function(t) t.Valor))
         Recebeu("getTaxaCombustivelServico", "Codigo", "C1", "Servico", "24H")
     End Sub
 End Class

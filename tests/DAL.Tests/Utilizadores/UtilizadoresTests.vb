@@ -238,8 +238,8 @@ Public Class UtilizadoresTests
         Responder("getFaturacaoConsolidadeUsers", Tabela("Username:String", {"c1"}, {"c3"}))
         Assert.Equal({"c1", "c3"}, dalUtilizadores.GetInstance().getFaturacaoConsolidadeUsers())
 
-        Responder("getUtilizadoresVolumetriaEmpresa", Tabela("Empresa:String,Servico:String", {"E1", "24H"}, {"E2", "24H"}))
-        Assert.Single(dalUtilizadores.GetInstance().ListaVolumetria("E1"))
+        Responder("getUtilizadoresVolumetriaEmpresa", Tabela("Empresa:String,Servico:String,Volumetria:Decimal", {"E1", "24H", 200D}, {"E2", "24H", 250D}))
+        Assert.Equal(200D, Assert.Single(dalUtilizadores.GetInstance().ListaVolumetria("E1")).Volumetria)
     End Sub
 
     <Fact>
