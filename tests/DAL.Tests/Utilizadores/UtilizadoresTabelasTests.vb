@@ -62,11 +62,13 @@ Public Class UtilizadoresTabelasTests
     <Fact>
     Public Sub PedirCotacao_PedidoSerializado_ExtrasEVolumesPorServico()
         Responder("PedirCotacao", Tabela("Servico:String,Valor:Decimal", {"24H", 10D}, {"48H", 8D}),
-                  Tabela("Servico:String,Custo:String", {"24H", "SEG"}, {"24H", "COD"}),
-                  Tabela("Servico:String,Volumes:Int32", {"48H", 2}))
+                  Tabela("Servico:String,CustoAdicional:String,Valor:Decimal", {"24H", "SEG", 1D}, {"24H", "COD", 2D}),
+                  Tabela("Servico:String,TipoVolume:String,Valor:Decimal", {"48H", "CX", 3D}))
         Dim cotacao = dalUtilizadores.GetInstance().PedirCotacao(New PedidoCotacao With {.PaisDestino = "ES", .Peso = 2.5D})
         Assert.Contains("<PaisDestino>ES</PaisDestino>", CStr(Chamada("PedirCotacao").Valor("Pedido")))
         Assert.Equal({("24H", 2, 0), ("48H", 0, 1)}, cotacao.Select(Function(c) (c.Servico, c.Extras.Count, c.Volumes.Count)))
+        Assert.Equal({8D, 2D, 3D}, {cotacao(1).Valor, cotacao(0).Extras(1).Valor, cotacao(1).Volumes(0).Valor})
+        Assert.Equal({"COD", "CX"}, {cotacao(0).Extras(1).CustoAdicional, cotacao(1).Volumes(0).TipoVolume})
     End Sub
 
     <Fact>
