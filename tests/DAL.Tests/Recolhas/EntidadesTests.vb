@@ -179,7 +179,7 @@ Public Class EntidadesTests
     Public Sub ServicoPesosECustosAdicionais_AgrupaPorTipoZonaPacote()
         Responder("getServicoPesosECustosAdicionaisEntidade",
                   Pesos("24H|N|Z1|P1|1|5", "24H|N|Z1|P1|2|7", "24H|N|Z1|P2|1|6", "24H|N|Z22|P1|1|8", "24H|I|Z3|P1|5|20"),
-                  Tabela("Servico:String", {"24H"}), Tabela("Valor:Decimal", {250D}), Tabela("Valor:Decimal"),
+                  Tabela("Servico:String,CustoAdicional:String,Valor:Decimal", {"24H", "SEG", 1D}), Tabela("Valor:Decimal", {250D}), Tabela("Valor:Decimal"),
                   Tabela("Servico:String,TipoVolume:String,Valor:Decimal", {"24H", "PL", 3.5D}))
         Dim r = Entidades.GetInstance().getServicoPesosECustosAdicionaisEntidade("24H", "C1")
         Recebeu("getServicoPesosECustosAdicionaisEntidade", "Servico", "24H", "Codigo", "C1")
@@ -195,7 +195,7 @@ Public Class EntidadesTests
         Assert.Null(p1.ValorMinimoVolume)
         Assert.Equal({1D, 2D}, p1.Pesos.Select(Function(x) x.Peso))
         Assert.Equal({5D, 7D}, p1.Pesos.Select(Function(x) x.Valor))
-        Assert.Single(r.CustosAdicionais)
+        Assert.Equal(1D, Assert.Single(r.CustosAdicionais).Valor)
         Assert.Equal(Of Decimal?)(250D, r.Volumetria)
         Assert.Null(r.TaxaCombustivel)
         Assert.Equal(3.5D, Assert.Single(r.TipoVolumesExtras).Valor)
@@ -204,7 +204,7 @@ Public Class EntidadesTests
     <Fact>
     Public Sub Tabelas_UmaPorServico_Eliminar()
         Responder("getEntidadeTabelas", Pesos("24H|N|Z1|P1|1|5", "48H|N|Z1|P1|1|9", "24H|N|Z1|P1|2|7"),
-                  Tabela("Servico:String", {"48H"}, {"24H"}, {"48H"}),
+                  Tabela("Servico:String,CustoAdicional:String", {"48H", "A"}, {"24H", "B"}, {"48H", "C"}),
                   Tabela("Servico:String,TipoVolume:String,Valor:Decimal", {"24H", "PL", 1D}))
         Dim tabelas = Entidades.GetInstance().getTabelas("C1")
         Recebeu("getEntidadeTabelas", "Codigo", "C1")
@@ -213,6 +213,7 @@ Public Class EntidadesTests
         Assert.Equal({5D, 7D}, tabelas(0).Tipos.Single().Zonas.Single().Pacotes.Single().Pesos.Select(Function(x) x.Valor))
         Assert.Equal(9D, tabelas(1).Tipos.Single().Zonas.Single().Pacotes.Single().Pesos.Single().Valor)
         Assert.Equal({1, 2}, tabelas.Select(Function(t) t.CustosAdicionais.Count))
+        Assert.Equal({"A", "C"}, tabelas(1).CustosAdicionais.Select(Function(c) c.CustoAdicional))
         Assert.Equal({1, 0}, tabelas.Select(Function(t) t.TipoVolumesExtras.Count))
 
         Entidades.GetInstance().EliminarTabelasEntidade("C1", "24H", "op")

@@ -16,7 +16,7 @@ Public Class UtilizadoresTabelasTests
                              "Pacote:String,PacoteNome:String,ServicoPacote:Int64,PrecoAdicional:Decimal,ValorMinimoVolume:Decimal,Peso:Decimal,Valor:Decimal",
                              Linha("24H", "T1", "Z1", "P1", 1D, 5D), Linha("24H", "T1", "Z1", "P1", 2D, 7.5D), Linha("24H", "T1", "Z2", "P1", 1D, 9D),
                              Linha("48H", "T2", "Z1", "P2", 1D, 4D)),
-                      Tabela("Servico:String,Custo:String", {"24h", "SEG"}, {"48H", "COD"}),
+                      Tabela("Servico:String,CustoAdicional:String,Valor:Decimal", {"24h", "SEG", 1D}, {"48H", "COD", 2D}),
                       Tabela("Servico:String,TipoVolume:String,Valor:Decimal,Novo:Boolean", {"24H", "PAL", 3D, True}))
             Dim tabelas = If(proc = "getUtilizadorTabelas", dalUtilizadores.GetInstance().getTabelas("cli1"), dalUtilizadores.GetInstance().getTabelasInativas("cli1"))
             Recebeu(proc, "Codigo", "cli1")
@@ -29,7 +29,7 @@ Public Class UtilizadoresTabelasTests
             Assert.Equal(Of (String, Long?, Long?, Decimal?, Decimal?))(("P1", 10L, 20L, 1.5D, Nothing), (pacote.Pacote, tipo.Zonas(0).ServicoZona, pacote.ServicoPacote, pacote.PrecoAdicional, pacote.ValorMinimoVolume))
             Assert.Equal({(1D, 5D), (2D, 7.5D)}, pacote.Pesos.Select(Function(p) (p.Peso, p.Valor)))
             Assert.Single(tipo.Zonas(1).Pacotes(0).Pesos)
-            Assert.Single(t24.CustosAdicionais)
+            Assert.Equal("SEG", Assert.Single(t24.CustosAdicionais).CustoAdicional)
             Assert.True(Assert.Single(t24.TipoVolumesExtras).Novo)
             Assert.Empty(tabelas(1).TipoVolumesExtras)
         Next
