@@ -82,7 +82,7 @@ Public Class EntidadesTests
         Assert.True(lidas(1).Particular)
 
         Responder("getEntidadesAtuaisEAntigos", lista.Copy())
-        Assert.False(Entidades.GetInstance().ListaAtuaisEAntigos(TiposEntidade.Cliente)(0).Particular)
+        Assert.Equal("Loja", Entidades.GetInstance().ListaAtuaisEAntigos(TiposEntidade.Cliente)(0).Nome)
         Recebeu("getEntidadesAtuaisEAntigos", "Tipo", 2)
 
         Responder("getMetodosEntrada", Tabela("Metodo:String,Descricao:String", {"W", "Web"}, {"T", "Telefone"}))

@@ -87,6 +87,7 @@ Public Class RecolhasTests
         Assert.Equal(A, r.ID)
         Assert.Equal(Of Integer?)(3, r.NCaixasMarcadas)
         Assert.Equal("Ana", r.MoradaEntrega.Nome)
+        Assert.Equal(RecolhaEstados.Anulada, r.Estados(1).Estado)
         Assert.Null(Recolhas.GetInstance().Ficha("N9"))
     End Sub
 

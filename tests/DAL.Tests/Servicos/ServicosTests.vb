@@ -255,14 +255,18 @@ Public Class ServicosTests
 
     <Fact>
     Public Sub GravarPrecosClienteEntidade_TabelaPrecos_AlterarTodos_Copiar()
-        dalServicos.GetInstance().gravarServicoClientePesosECustosAdicionaisPrecos(New ClienteServicoPrecos With {.Cliente = "C1", .Servico = "24H", .Volumetria = 0.2D}, "op")
+        dalServicos.GetInstance().gravarServicoClientePesosECustosAdicionaisPrecos(New ClienteServicoPrecos With {.Cliente = "C1", .Servico = "24H", .Volumetria = 0.2D,
+            .CustosAdicionais = New List(Of CustoAdicionalPreco) From {New CustoAdicionalPreco With {.CustoAdicional = "SEG"}}}, "op")
         Dim xml = CStr(Recebeu("gravarServicoClientePesosECustosAdicionaisPrecos", "Operador", "op").Valor("Precos"))
         Assert.Contains("<Cliente>C1</Cliente>", xml)
         Assert.Contains("<Volumetria>0.2</Volumetria>", xml)
+        Assert.Contains("<CustoAdicional>SEG</CustoAdicional>", xml)
         Dim entidade = Guid.NewGuid()
-        dalServicos.GetInstance().gravarServicoEntidadePesosECustosAdicionaisPrecos(New EntidadeServicoPrecos With {.Entidade = entidade, .Servico = "48H"}, "op2")
+        dalServicos.GetInstance().gravarServicoEntidadePesosECustosAdicionaisPrecos(New EntidadeServicoPrecos With {.Entidade = entidade, .Servico = "48H",
+            .CustosAdicionais = New List(Of CustoAdicionalPreco) From {New CustoAdicionalPreco With {.Valor = 1.5D}}}, "op2")
         xml = CStr(Recebeu("gravarServicoEntidadePesosECustosAdicionaisPrecos", "Operador", "op2").Valor("Precos"))
         Assert.Contains($"<Entidade>{entidade}</Entidade>", xml)
+        Assert.Contains("<Valor>1.5</Valor>", xml)
 
         Responder("getEmpresaClienteTabelaPrecos", Tabela("Cliente:String,Peso:Decimal", {"C1", 1D}, {"C2", 1D}), Tabela("Zona:String", {"Z1"}))
         Dim ds = dalServicos.GetInstance().getEmpresaClienteTabelaPrecos("C1", New List(Of String) From {"24H", "48H"}, "N")
