@@ -65,7 +65,7 @@ Public Class PaisesTests
         Responder("getPaisEstados", Tabela("Pais:String,Estado:String,Nome:String", {"US", "CA", "California"}, {"BR", "SP", "Sao Paulo"}))
         Assert.Equal("California", Assert.Single(dalPaises.GetInstance().Estados("US")).Nome)
         Responder("getPaisesEstados", Tabela("Pais:String,Estado:String", {"US", "CA"}, {"BR", "SP"}))
-        Assert.Equal(2, dalPaises.GetInstance().Estados().Count)
+        Assert.Equal({"CA", "SP"}, dalPaises.GetInstance().Estados().Select(Function(e) e.Estado))
     End Sub
 
     <Fact>

@@ -17,10 +17,10 @@ Public Class ViaturasTests
         Recebeu("EliminarViatura", "Matricula", "AA-00-BB")
 
         Responder("getViaturasFilial", Tabela("Matricula:String", {"AA-00-BB"}, {"CC-11-DD"}))
-        Assert.Equal(2, Viaturas.GetInstance().Lista("").Count)
+        Assert.Equal({"AA-00-BB", "CC-11-DD"}, Viaturas.GetInstance().Lista("").Select(Function(v) v.Matricula))
         Recebeu("getViaturasFilial", "Filial", Nothing)
         Responder("getViaturas", Tabela("Matricula:String", {"AA-00-BB"}))
-        Assert.Single(Viaturas.GetInstance().Lista())
+        Assert.Equal("AA-00-BB", Assert.Single(Viaturas.GetInstance().Lista()).Matricula)
         Recebeu("getViaturas", "SoOperacionais", True)
 
         Responder("getViatura", Tabela("Matricula:String,Operacional:Boolean", {"AA-00-BB", True}))

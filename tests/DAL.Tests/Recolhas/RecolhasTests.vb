@@ -88,6 +88,7 @@ Public Class RecolhasTests
         Assert.Equal(Of Integer?)(3, r.NCaixasMarcadas)
         Assert.Equal("Ana", r.MoradaEntrega.Nome)
         Assert.Equal(RecolhaEstados.Anulada, r.Estados(1).Estado)
+        Assert.Equal("PL", r.Volumes(1).TipoVolume)
         Assert.Null(Recolhas.GetInstance().Ficha("N9"))
     End Sub
 
@@ -193,6 +194,7 @@ Public Class RecolhasTests
         Recebeu("verRecolhasEstafeta", "Estafeta", "E1", "Data", #2026-04-01#, "MarcarLido", True, "Operador", "op")
         Moradas(lista)
         Assert.Equal({1, 2}, lista.Select(Function(r) r.Volumes.Count))
+        Assert.Equal("PL", lista(1).Volumes(1).TipoVolume)
 
         Responder("verRecolhasDados", Linhas(), Volumes())
         lista = Recolhas.GetInstance().Lista(New List(Of String) From {"R-1", "R-2"}, "op")
@@ -200,6 +202,7 @@ Public Class RecolhasTests
         Assert.Contains("<string>R-2</string>", xml)
         Moradas(lista)
         Assert.Equal({1, 2}, lista.Select(Function(r) r.Volumes.Count))
+        Assert.Equal("PL", lista(1).Volumes(1).TipoVolume)
     End Sub
 
     <Fact>

@@ -110,6 +110,7 @@ Public Class UtilizadoresTests
                 "Opcoes", "<OPCOES><OPCAO><OP>VOL</OP><VALOR>12.5</VALOR></OPCAO></OPCOES>",
                 "Permissoes", "<Permissoes><Permissao>3</Permissao><Permissao>7</Permissao></Permissoes>",
                 "Servicos", "<Servicos><Servico>24H</Servico><Servico>48H</Servico></Servicos>")
+        Assert.Contains("<Dia>2</Dia>", CStr(Chamada("Alterar_utilizador").Valor("DiasRecolha")))
 
         dalUtilizadores.GetInstance().Alterar(New clsUtilizadores With {.Username = "cli2"}, Nothing)
         Recebeu("Alterar_utilizador", "Permissoes", Nothing, "Operador", Nothing, "ContasTerceiros", Nothing)
