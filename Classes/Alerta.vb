@@ -1,5 +1,4 @@
 Public Class Alerta
-    Public Property Versao As String
+    Public Property Cliente As String
     Public Property Texto As String
-    Public Property Data As Date
 End Class

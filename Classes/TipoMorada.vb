@@ -1,4 +1,4 @@
 Public Class TipoMorada
-    Public Property Tipo As String
+    Public Property Tipo As TiposMorada
     Public Property Descricao As String
 End Class

@@ -127,7 +127,8 @@ Public Class EnderecosTests
         Assert.Equal("Ana", dal.Ficha(Id).Nome)
         Recebeu("ver_Morada", "Morada", Id)
 
-        Responder("getTiposMorada", Tabela("Tipo:String,Descricao:String", {"E", "Entrega"}, {"R", "Recolha"}))
+        Responder("getTiposMorada", Tabela("Tipo:Int32,Descricao:String", {1, "Entrega"}, {2, "Recolha"}))
         Assert.Equal({"Entrega", "Recolha"}, dal.TiposMorada().Select(Function(t) t.Descricao))
+        Assert.Equal(CType(2, TiposMorada), dal.TiposMorada()(1).Tipo)
     End Sub
 End Class
