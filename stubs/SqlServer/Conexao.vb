@@ -140,11 +140,13 @@ Friend Class Conexao
             Dim tipos As New List(Of TipoTds)
             Do While r.BaseStream.Position < d.Length AndAlso Not {&HFF, &HFE, &H80}.Contains(d(CInt(r.BaseStream.Position)))
                 Dim p As New Parametro With {.Nome = r.LerBVarchar()}
-                p.Saida = (r.ReadByte() And 1) <> 0                   ' fByRefValue
+                Dim estado = r.ReadByte()
+                p.Saida = (estado And 1) <> 0                         ' fByRefValue
                 Dim t = TipoTds.Ler(r)
                 p.Valor = t.LerValor(r)
                 p.Linhas = TryCast(p.Valor, DataTable)
-                c.Parametros.Add(p) : tipos.Add(t)
+                ' fDefaultValue, sent for a value of Nothing: SQL Server takes the parameter as not supplied
+                If (estado And 2) = 0 OrElse p.Saida Then c.Parametros.Add(p) : tipos.Add(t)
             Loop
             servidor.Registrar(c)
             Dim mais = r.BaseStream.Position < d.Length
