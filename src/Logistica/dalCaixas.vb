@@ -501,7 +501,7 @@ Namespace Logistica
                         ' "<PACKINGLISTS><PACKINGLIST>PL1</PACKINGLIST><PACKINGLIST>PL2</PACKINGLIST></PACKINGLISTS>".
                         ' An empty list still sends one empty PACKINGLIST element, and a Nothing
                         ' list throws on ToArray.
-                        da.SelectCommand.Parameters.AddWithValue("@PackingLists", "<PACKINGLISTS><PACKINGLIST>" & String.Join("</PACKINGLIST><PACKINGLIST>", PackingList.ToArray()) & "</PACKINGLIST></PACKINGLISTS>")
+                        da.SelectCommand.Parameters.AddWithValue("@PackingLists", "<PACKINGLISTS><PACKINGLIST>" & String.Join("</PACKINGLIST><PACKINGLIST>", PackingList.Select(Function(p) System.Security.SecurityElement.Escape(p)).ToArray()) & "</PACKINGLIST></PACKINGLISTS>")
 
                         da.Fill(dt)
                         conn.Close()
@@ -773,7 +773,7 @@ Namespace Logistica
                     cmd.Parameters.AddWithValue("@Cliente", Cliente)
                     ' This uses the same XML shape as the packing-list query, but the procedure
                     ' parameter here is @PackingList, not @PackingLists.
-                    cmd.Parameters.AddWithValue("@PackingList", "<PACKINGLISTS><PACKINGLIST>" & String.Join("</PACKINGLIST><PACKINGLIST>", PackingLists.ToArray()) & "</PACKINGLIST></PACKINGLISTS>")
+                    cmd.Parameters.AddWithValue("@PackingList", "<PACKINGLISTS><PACKINGLIST>" & String.Join("</PACKINGLIST><PACKINGLIST>", PackingLists.Select(Function(p) System.Security.SecurityElement.Escape(p)).ToArray()) & "</PACKINGLIST></PACKINGLISTS>")
 
                     cmd.ExecuteNonQuery()
 
@@ -798,7 +798,7 @@ Namespace Logistica
                     ' "P1" gives
                     ' "<BarcodesPedidoCliente><BarcodePedidoCliente><Barcode>B1</Barcode><PedidoCliente>P1</PedidoCliente></BarcodePedidoCliente></BarcodesPedidoCliente>".
                     ' An empty list sends one empty BarcodePedidoCliente element.
-                    cmd.Parameters.AddWithValue("@BarCodesPedidosCliente", "<BarcodesPedidoCliente><BarcodePedidoCliente>" & String.Join("</BarcodePedidoCliente><BarcodePedidoCliente>", BarCodesPedidosCliente.Select(Function(x As BarCodePedidoCliente) $"<Barcode>{x.Barcode}</Barcode><PedidoCliente>{x.PedidoCliente}</PedidoCliente>").ToArray()) & "</BarcodePedidoCliente></BarcodesPedidoCliente>")
+                    cmd.Parameters.AddWithValue("@BarCodesPedidosCliente", "<BarcodesPedidoCliente><BarcodePedidoCliente>" & String.Join("</BarcodePedidoCliente><BarcodePedidoCliente>", BarCodesPedidosCliente.Select(Function(x As BarCodePedidoCliente) $"<Barcode>{System.Security.SecurityElement.Escape(x.Barcode)}</Barcode><PedidoCliente>{System.Security.SecurityElement.Escape(x.PedidoCliente)}</PedidoCliente>").ToArray()) & "</BarcodePedidoCliente></BarcodesPedidoCliente>")
 
                     cmd.ExecuteNonQuery()
 

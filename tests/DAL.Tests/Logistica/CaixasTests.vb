@@ -103,6 +103,8 @@ Public Class LogisticaCaixasTests
         Assert.Equal({"PL1", "PL9"}, r.Select(Function(x) x.PackingList))
         Assert.Equal({3, 1}, r(0).Localizadores.Select(Function(x) x.NCaixas))
         Assert.Empty(r(1).Localizadores)
+        Dal.Lista("C1", New List(Of String) From {"A&B <1>"})
+        Assert.Equal("A&B <1>", System.Xml.Linq.XElement.Parse(CStr(Chamada("verClientePackingListsCaixas").Valor("PackingLists"))).Value)
 
         Responder("verPedidoClienteCaixas", t())
         Dim p = Dal.PedidoClienteCaixas("C1", "P1")
@@ -158,6 +160,10 @@ Public Class LogisticaCaixasTests
         Recebeu("saveBarcodePedidoCliente", "Cliente", "C1", "BarCodesPedidosCliente",
                 "<BarcodesPedidoCliente><BarcodePedidoCliente><Barcode>B1</Barcode><PedidoCliente>P1</PedidoCliente></BarcodePedidoCliente>" &
                 "<BarcodePedidoCliente><Barcode>B2</Barcode><PedidoCliente>P2</PedidoCliente></BarcodePedidoCliente></BarcodesPedidoCliente>")
+        Dal.setPackingListsSendData("C1", New List(Of String) From {"A&B <1>"})
+        Assert.Equal("A&B <1>", System.Xml.Linq.XElement.Parse(CStr(Chamada("setPackingListsSendData").Valor("PackingList"))).Value)
+        Dal.saveBarcodePedidoCliente("C1", New List(Of BarCodePedidoCliente) From {New BarCodePedidoCliente With {.Barcode = "B&1", .PedidoCliente = "P<1>"}})
+        Assert.Equal("B&1P<1>", System.Xml.Linq.XElement.Parse(CStr(Chamada("saveBarcodePedidoCliente").Valor("BarCodesPedidosCliente"))).Value)
     End Sub
 
     <Fact>
