@@ -625,7 +625,8 @@ Public Class dalPedidos_Expedicao
                                         ' The Guid is quoted inside the filter expression. Its
                                         ' string form contains no quote characters, so the
                                         ' expression stays well formed.
-                                        Pedido.Caixas = getLista(Of clsCaixa)(ds.Tables(1).Select($"Pedido_Expedicao = '{Pedido.Pedido_Expedicao}'").CopyToDataTable)
+                                        Dim rowsCaixas As DataRow() = ds.Tables(1).Select($"Pedido_Expedicao = '{Pedido.Pedido_Expedicao}'")
+                                        Pedido.Caixas = getLista(Of clsCaixa)(If(rowsCaixas.Length > 0, rowsCaixas.CopyToDataTable, ds.Tables(1).Clone))
                                     End Sub)
                     Return pedidos
                 End If

@@ -139,13 +139,14 @@ Public Class LogisticaPedidosExpedicaoTests
         Assert.Equal(2, ds.Tables.Count)
         Assert.Equal(41L, ds.Tables(0).Rows(0)("Numero"))
 
-        Responder("PedidosExpedicaoClienteHistorico", Tabela("Pedido_Expedicao:Guid", {G1}, {G2}),
+        Responder("PedidosExpedicaoClienteHistorico", Tabela("Pedido_Expedicao:Guid", {G1}, {G2}, {G3}),
                   Tabela("Pedido_Expedicao:Guid,Caixa:Guid,BarCode:String", {G1, G1, "B1"}, {G2, G2, "B2"}, {G2, G3, "B3"}))
         Dim h = Dal.Historico("C1", #2026-01-01#, #2026-01-31#, "", New List(Of String) From {"24H", "48H"})
         Recebeu("PedidosExpedicaoClienteHistorico", "Cliente", "C1", "Inicio", #2026-01-01#, "Fim", #2026-01-31#, "Empresa", Nothing,
                 "Servico", "<Servicos><Servico>24H</Servico><Servico>48H</Servico></Servicos>")
         Assert.Equal({G2, G3}, h(1).Caixas.Select(Function(x) x.Caixa))
         Assert.Equal("B1", h(0).Caixas.Single().BarCode)
+        Assert.Empty(h(2).Caixas)
         Dal.Historico("C1", #2026-01-01#, #2026-01-31#, "E", Nothing)
         Recebeu("PedidosExpedicaoClienteHistorico", "Empresa", "E", "Servico", Nothing)
     End Sub
