@@ -183,7 +183,7 @@ Public Class PedidosCartaPorte
                 ' An empty list still sends one empty PEDIDO element.
                 cmd.Parameters.AddWithValue(
                                              "@Erros",
-                                             "<PEDIDOS><PEDIDO>" + String.Join("</PEDIDO><PEDIDO>", (From x In Lista Select String.Format("<ID>{0}</ID><ERRO>{1}</ERRO>", x.ID, x.ErroExportacao)).ToArray()) + "</PEDIDO></PEDIDOS>"
+                                             "<PEDIDOS><PEDIDO>" + String.Join("</PEDIDO><PEDIDO>", (From x In Lista Select String.Format("<ID>{0}</ID><ERRO>{1}</ERRO>", x.ID, System.Security.SecurityElement.Escape(x.ErroExportacao))).ToArray()) + "</PEDIDO></PEDIDOS>"
                                             )
                 cmd.ExecuteNonQuery()
             End Using

@@ -73,5 +73,7 @@ Public Class PedidosCartaPorteTests
     Public Sub RegistarErros_UmXmlComTodos()
         PedidosCartaPorte.GetInstance().RegistarErros(New List(Of PedidoCartaPorte) From {New PedidoCartaPorte With {.ID = 5, .ErroExportacao = "X"}, New PedidoCartaPorte With {.ID = 7, .ErroExportacao = "Y"}})
         Recebeu("RegistarErrosConvercaoPedidosCartaPorte", "Erros", "<PEDIDOS><PEDIDO><ID>5</ID><ERRO>X</ERRO></PEDIDO><PEDIDO><ID>7</ID><ERRO>Y</ERRO></PEDIDO></PEDIDOS>")
+        PedidosCartaPorte.GetInstance().RegistarErros(New List(Of PedidoCartaPorte) From {New PedidoCartaPorte With {.ID = 5, .ErroExportacao = "Peso <= 0 & sem morada"}})
+        Assert.Equal("Peso <= 0 & sem morada", System.Xml.Linq.XElement.Parse(CStr(Chamada("RegistarErrosConvercaoPedidosCartaPorte").Valor("Erros"))).Descendants("ERRO").Single().Value)
     End Sub
 End Class
