@@ -125,10 +125,10 @@ Public Class Reclamacoes
 
                     cm.CommandType = CommandType.StoredProcedure
                     cm.Parameters.AddWithValue("@ID", umaReclamacao.Id)
-                    ' ObservacoesFecho and Operador go in raw. A Nothing value is sent as a
-                    ' missing parameter, not as NULL.
-                    cm.Parameters.AddWithValue("@ObservacoesFecho", umaReclamacao.ObservacoesFecho)
-                    cm.Parameters.AddWithValue("@Operador", umaReclamacao.Operador)
+                    ' ObservacoesFecho and Operador are sent as they are. A Nothing value is
+                    ' sent as NULL.
+                    cm.Parameters.AddWithValue("@ObservacoesFecho", If(umaReclamacao.ObservacoesFecho, CObj(DBNull.Value)))
+                    cm.Parameters.AddWithValue("@Operador", If(umaReclamacao.Operador, CObj(DBNull.Value)))
 
                     cm.ExecuteNonQuery()
 

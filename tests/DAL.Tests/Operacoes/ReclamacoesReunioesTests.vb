@@ -36,6 +36,8 @@ Public Class ReclamacoesReunioesTests
         Reclamacoes.GetInstance().Alterar(r)
         Assert.False(r.Novo)
         Assert.Equal({"GravarReclamacao", "FecharReclamacao", "ReabrirReclamacao"}, Procedimentos())
+        Reclamacoes.GetInstance().Fechar(New Reclamacao With {.Id = G1})
+        Recebeu("FecharReclamacao", "ObservacoesFecho", Nothing, "Operador", Nothing)
     End Sub
 
     <Fact>
