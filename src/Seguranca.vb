@@ -31,7 +31,7 @@ Public NotInheritable Class Seguranca
             cs.FlushFinalBlock()
             Return Convert.ToBase64String(ms.ToArray)
         Catch ex As Exception
-            Return ex.Message
+            Throw
         End Try
     End Function
     Public Shared Function Desencriptar(Texto As String) As String
@@ -52,7 +52,7 @@ Public NotInheritable Class Seguranca
             cs.FlushFinalBlock()
             Return Encoding.UTF8.GetString(ms.ToArray)
         Catch ex As Exception
-            Return ex.Message
+            Throw
         End Try
     End Function
 

@@ -14,7 +14,8 @@ Public Class SegurancaTests
         Dim cifrado As String = DAL.Seguranca.Encriptar("chave-de-teste", "Olá, mundo")
         Assert.NotEqual("Olá, mundo", cifrado)
         Assert.Equal("Olá, mundo", DAL.Seguranca.Desencriptar("chave-de-teste", cifrado))
-        Assert.NotEqual("Olá, mundo", DAL.Seguranca.Desencriptar("outra-ch", cifrado))
+        Assert.Throws(Of CryptographicException)(Function() DAL.Seguranca.Desencriptar("outra-ch", cifrado))
+        Assert.ThrowsAny(Of ArgumentException)(Function() DAL.Seguranca.Encriptar("curta", "Olá, mundo"))
         Assert.Equal("smtp", DAL.Seguranca.Desencriptar(DAL.Seguranca.Encriptar("smtp")))
     End Sub
 End Class
