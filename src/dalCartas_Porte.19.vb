@@ -112,9 +112,9 @@ Partial Public Class dalCartas_Porte
                     ' For Referencias {"A","B"} this sends
                     ' "<REFERENCIAS><REFERENCIA>A</REFERENCIA><REFERENCIA>B</REFERENCIA></REFERENCIAS>".
                     ' An empty list still sends one empty REFERENCIA element,
-                    ' "<REFERENCIAS><REFERENCIA></REFERENCIA></REFERENCIAS>". The values go in as
-                    ' raw text.
-                    da.SelectCommand.Parameters.AddWithValue("@Referencias", $"<REFERENCIAS><REFERENCIA>{String.Join("</REFERENCIA><REFERENCIA>", Referencias)}</REFERENCIA></REFERENCIAS>")
+                    ' "<REFERENCIAS><REFERENCIA></REFERENCIA></REFERENCIAS>". Each value is
+                    ' XML-escaped as element text.
+                    da.SelectCommand.Parameters.AddWithValue("@Referencias", $"<REFERENCIAS><REFERENCIA>{String.Join("</REFERENCIA><REFERENCIA>", Referencias.Select(Function(r) System.Security.SecurityElement.Escape(r)))}</REFERENCIA></REFERENCIAS>")
 
                     da.Fill(dt)
                     conn.Close()

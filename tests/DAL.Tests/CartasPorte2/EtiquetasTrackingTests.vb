@@ -108,6 +108,8 @@ Public Class EtiquetasTrackingTests
         Responder("verificaCartasPorteEstado", Tabela("CartaPorte:String,Estado:String", {"A5", "ENT"}))
         Assert.Equal("ENT", Assert.Single(Cp().verificaCartasPorteEstado(New List(Of String) From {"A5", "A6"})).Estado)
         Recebeu("verificaCartasPorteEstado", "Cartas_Porte", "<CARTAS_PORTE><CARTA_PORTE>A5</CARTA_PORTE><CARTA_PORTE>A6</CARTA_PORTE></CARTAS_PORTE>")
+        Cp().getClienteReferenciaCartasPorte("c1", New List(Of String) From {"R&D <3>"})
+        Assert.Equal("R&D <3>", System.Xml.Linq.XElement.Parse(CStr(Chamada("getClienteReferenciaCartasPorte").Valor("Referencias"))).Value)
     End Sub
 
     <Fact>
