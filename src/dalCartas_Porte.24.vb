@@ -22,13 +22,13 @@ Partial Public Class dalCartas_Porte
                 ' and Nothing makes it throw ArgumentNullException. Both happen after the
                 ' connection is open, and the Using blocks still dispose it.
                 cmd.Parameters.AddWithValue("@ID", New Guid(ID))
-                ' If Observacoes or Operador is Nothing, the parameter is not sent as SQL NULL.
+                ' If Observacoes or Operador is Nothing, DBNull.Value is sent instead.
                 ' DBNull.Value is needed for NULL to reach the procedure.
-                cmd.Parameters.AddWithValue("@Seguimento_Observacoes", Observacoes)
+                cmd.Parameters.AddWithValue("@Seguimento_Observacoes", If(CObj(Observacoes), DBNull.Value))
                 cmd.Parameters.AddWithValue("@Erro_Faturacao", Erro_Faturacao)
                 cmd.Parameters.AddWithValue("@AcompanhamentoManual", AcompanhamentoManual)
                 cmd.Parameters.AddWithValue("@EnvioUrgente", EnvioUrgente)
-                cmd.Parameters.AddWithValue("@Operador", Operador)
+                cmd.Parameters.AddWithValue("@Operador", If(CObj(Operador), DBNull.Value))
                 cmd.ExecuteNonQuery()
             End Using
             cnn.Close()

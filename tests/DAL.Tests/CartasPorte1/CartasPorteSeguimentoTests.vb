@@ -137,6 +137,8 @@ Public Class CartasPorteSeguimentoTests
         Dal.AlterarSeguimentoObservacoes(G.ToString(), "seg", False, True, False, "op")
         Recebeu("Alterar_CP_Seguimento_ObservacoesXPTO", "ID", G, "Seguimento_Observacoes", "seg", "Erro_Faturacao", False, "AcompanhamentoManual", True,
                 "EnvioUrgente", False, "Operador", "op")
+        Dal.AlterarSeguimentoObservacoes(G.ToString(), Nothing, False, True, False, Nothing)
+        Recebeu("Alterar_CP_Seguimento_ObservacoesXPTO", "Seguimento_Observacoes", Nothing, "Operador", Nothing)
         Assert.Throws(Of FormatException)(Sub() Dal.AlterarObservacoes("A-7", "obs", True, False, "", True, "op"))
     End Sub
 End Class
