@@ -87,7 +87,7 @@ Partial Public Class dalCartas_Porte
                 For Each item In Lista
                     ' Both sides are lowered, so usernames that differ only in case fall into the
                     ' same client.
-                    If item.Username.ToLower = If(row.Item("Username") Is DBNull.Value, Nothing, row.Item("Username").ToString.ToLower) Then
+                    If If(item.Username Is Nothing, Nothing, item.Username.ToLower) = If(row.Item("Username") Is DBNull.Value, Nothing, row.Item("Username").ToString.ToLower) Then
                         Cliente_Carta_Porte_DAC = item
                         Exit For
                     End If
