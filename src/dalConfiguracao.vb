@@ -47,7 +47,7 @@ Public Class dalConfiguracao
     ''' Replaces the whole configuration in one transaction. It deletes every setting and then
     ''' inserts each key again. If any insert throws, the transaction is disposed without Commit and
     ''' rolls back, so the previous settings remain. ImpressaoEspLevDireto, PastaTabelas,
-    ''' PastaAnexos and AprovacaoFreteClienteContas are read by Parametros but are not written here.
+    ''' PastaAnexos and AprovacaoFreteClienteContas are written only when they are not Nothing.
     ''' </summary>
     Public Sub Inserir(Parametros As clsParametros)
         Using cnn As New SqlClient.SqlConnection(DALConn.StringCnn)
@@ -179,6 +179,11 @@ Public Class dalConfiguracao
                 InserirParametro(cnn, trans, "EmpresaCodigoPostal", Parametros.EmpresaCodigoPostal)
                 InserirParametro(cnn, trans, "EmpresaLocalidade", Parametros.EmpresaLocalidade)
                 InserirParametro(cnn, trans, "EmpresaPais", Parametros.EmpresaPais)
+
+                If Parametros.ImpressaoEspLevDireto IsNot Nothing Then InserirParametro(cnn, trans, "ImpressaoEspLevDireto", String.Join(";", Parametros.ImpressaoEspLevDireto.ToArray))
+                If Parametros.PastaTabelas IsNot Nothing Then InserirParametro(cnn, trans, "PastaTabelas", Parametros.PastaTabelas)
+                If Parametros.PastaAnexos IsNot Nothing Then InserirParametro(cnn, trans, "PastaAnexos", Parametros.PastaAnexos)
+                If Parametros.AprovacaoFreteClienteContas IsNot Nothing Then InserirParametro(cnn, trans, "AprovacaoFreteClienteContas", String.Join(";", Parametros.AprovacaoFreteClienteContas.ToArray))
 
                 ' Nothing is saved until this Commit. Returning early before it would discard the
                 ' whole batch.

@@ -24,7 +24,7 @@ Public Class ConfiguracaoTests
         dalConfiguracao.GetInstance().Inserir(Parametros())
         Dim procs = Procedimentos()
         Assert.Equal("Eliminar_Configuracoes", procs(0))
-        Assert.Equal(61, procs.Skip(1).Count(Function(x) x = "Inserir_Configuracao"))
+        Assert.Equal(63, procs.Skip(1).Count(Function(x) x = "Inserir_Configuracao"))
         Dim valores = Servidor.Chamadas.Skip(1).ToDictionary(Function(c) CStr(c.Valor("Propriedade")), Function(c) CStr(c.Valor("Valor")))
         Assert.Equal("1", valores("SMTP_SSL"))
         Assert.Equal("587", valores("SMTP_Port"))
@@ -43,6 +43,8 @@ Public Class ConfiguracaoTests
     Public Sub ParametrosGravados_LidosDeVoltaDaoOsMesmosValores()
         Dim gravado = Parametros()
         gravado.SMTP_SSL = False
+        gravado.ImpressaoEspLevDireto = New List(Of String) From {"zebra", "hp"}
+        gravado.AprovacaoFreteClienteContas = New List(Of String) From {"c1"}
         dalConfiguracao.GetInstance().Inserir(gravado)
         Dim t = Tabela("Propriedade:String,Valor:String")
         For Each c In Servidor.Chamadas.Where(Function(x) x.Procedimento = "Inserir_Configuracao")
@@ -52,8 +54,7 @@ Public Class ConfiguracaoTests
 
         Dim lido = dalConfiguracao.GetInstance().Parametros()
         Assert.Equal("ver_Configuracoes", Procedimentos().Last())
-        Dim naoGravados = {"ImpressaoEspLevDireto", "PastaTabelas", "PastaAnexos", "AprovacaoFreteClienteContas"}
-        For Each prop In GetType(clsParametros).GetProperties().Where(Function(x) Not naoGravados.Contains(x.Name))
+        For Each prop In GetType(clsParametros).GetProperties()
             Dim esperado = prop.GetValue(gravado), obtido = prop.GetValue(lido)
             If TypeOf esperado Is List(Of String) Then
                 Assert.True(CType(esperado, List(Of String)).SequenceEqual(CType(obtido, List(Of String))), prop.Name)
@@ -61,8 +62,6 @@ Public Class ConfiguracaoTests
                 Assert.True(Equals(esperado, obtido), $"{prop.Name}: {esperado} <> {obtido}")
             End If
         Next
-        Assert.Empty(lido.ImpressaoEspLevDireto)
-        Assert.Null(lido.AprovacaoFreteClienteContas)
     End Sub
 
     <Fact>
