@@ -90,6 +90,8 @@ Public Class EnderecosTests
         Assert.Equal("C9", e.Codigo)
         Assert.Null(e.Pais)
         Assert.Null(dalEnderecos.Load(Nothing, ""))
+        t.Rows.Add(Id, Nothing, "Rui", "PT")
+        Assert.Null(dalEnderecos.Load(t.Rows(1), "").Codigo)
     End Sub
 
     <Fact>
