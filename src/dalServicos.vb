@@ -529,9 +529,9 @@ Public Class dalServicos
 
             Dim returnObject = DALConn.defaultDB.ExecuteScalar(cmd)
 
-            ' A NULL in the first cell comes back as DBNull, not Nothing, so it does not reach the
-            ' 0 branch.
-            If Not returnObject Is Nothing Then
+            ' A NULL in the first cell comes back as DBNull, not Nothing, and also takes the 0
+            ' branch.
+            If Not returnObject Is Nothing AndAlso Not returnObject Is DBNull.Value Then
                 Return CType(returnObject, Decimal)
             Else
                 Return 0

@@ -285,10 +285,11 @@ Public Class ServicosTests
 
     <Fact>
     Public Sub VerPreco_ZeroSemLinha_VerPrecos()
-        Responder("ver_Servico_Preco", Tabela("Preco:Decimal,Cliente:String", {12.5D, "C1"}))
+        Responder("ver_Servico_Preco", Tabela("Preco:Decimal,Cliente:String", {12.5D, "C1"}, {Nothing, "C3"}))
         Assert.Equal(12.5D, dalServicos.GetInstance().Ver_Preco("C1", "24H", "PT", "CX", 2.5D, "N"))
         Recebeu("ver_Servico_Preco", "Cliente", "C1", "Servico", "24H", "Pais", "PT", "Pacote", "CX", "Peso", 2.5D, "Tipo", "N")
         Assert.Equal(0D, dalServicos.GetInstance().Ver_Preco("C2", "24H", "PT", "CX", 2.5D, "N"))
+        Assert.Equal(0D, dalServicos.GetInstance().Ver_Preco("C3", "24H", "PT", "CX", 2.5D, "N"))
 
         Responder("getPaisPrecoCliente", Tabela("Pais:String,Preco:Decimal", {"PT", 5D}, {"ES", 7D}))
         Dim precos = dalServicos.GetInstance().ver_Precos("C1", "ES", "CX", 1.5D, 10D, 20D, 30D, 2)
