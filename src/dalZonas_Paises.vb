@@ -93,11 +93,11 @@ Public Class dalZonas_Paises
     Public Function Ficha(ByVal Servico As String, ByVal Pais As String, ByVal Cliente As String) As clsZonas_Paises
         Dim umZona_Pais As clsZonas_Paises = Nothing
         Using oScope As DbCommand = defaultDB.GetStoredProcCommand("ver_Zona_Pais")
-            ' Unlike Eliminar, these values go through unchanged. An empty Cliente is sent as an
-            ' empty string, not as the NULL that Inserir sends for it.
-            defaultDB.AddInParameter(oScope, "Servico", DbType.String, Servico)
-            defaultDB.AddInParameter(oScope, "Pais", DbType.String, Pais)
-            defaultDB.AddInParameter(oScope, "Cliente", DbType.String, Cliente)
+            ' Like Eliminar, these values use the same NULL conversion as Inserir. An empty Cliente is
+            ' sent as the NULL that Inserir sends for it.
+            defaultDB.AddInParameter(oScope, "Servico", DbType.String, If(Not String.IsNullOrEmpty(Servico), Servico, DBNull.Value))
+            defaultDB.AddInParameter(oScope, "Pais", DbType.String, If(Not String.IsNullOrEmpty(Pais), Pais, DBNull.Value))
+            defaultDB.AddInParameter(oScope, "Cliente", DbType.String, If(Not String.IsNullOrEmpty(Cliente), Cliente, DBNull.Value))
             Using iDR As IDataReader = defaultDB.ExecuteReader(oScope)
                 If Not iDR Is Nothing Then
                     ' Only the first row is read. Nothing is returned when no row comes back.

@@ -49,6 +49,7 @@ Public Class ZonasTests
         Responder("ver_Zona_Pais", linhas.Copy())
         Assert.Equal("Z1", dal.Ficha("24H", "ES", "C1").Zona)
         Assert.Null(dal.Ficha("24H", "ES", "C2"))
+        Assert.Equal("Z2", dal.Ficha("24H", "FR", "").Zona)
     End Sub
 
     Private Shared Function Precos() As DataTable
