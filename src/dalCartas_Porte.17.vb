@@ -12,7 +12,7 @@ Partial Public Class dalCartas_Porte
     ''' <summary>
     ''' Updates a note's remarks and billing flags through AlterarCartaPorteObservacoesXPTO.
     ''' CartaPorte must be a GUID string. Only ServicoFaturacao and EnvioUrgente pass through
-    ''' NullValueDB; the other values are sent as given.
+    ''' NullValueDB, and a Nothing Observacoes is sent as NULL; the other values are sent as given.
     ''' </summary>
     Public Sub AlterarObservacoes(ByVal CartaPorte As String, ByVal Observacoes As String, ByVal ErroFaturacao As Boolean, ByVal AcompanhamentoManual As Boolean, ByVal ServicoFaturacao As String, ByVal EnvioUrgente As Boolean, ByVal Operador As String)
         Using cn As New SqlConnection(DALConn.StringCnn)
@@ -22,7 +22,7 @@ Partial Public Class dalCartas_Porte
                 ' New Guid throws on a value that is not GUID-formatted, or on Nothing. The
                 ' connection is already open by then, but the procedure is never called.
                 cmd.Parameters.AddWithValue("@CartaPorte", New Guid(CartaPorte))
-                cmd.Parameters.AddWithValue("@Observacoes", Observacoes)
+                cmd.Parameters.AddWithValue("@Observacoes", If(CObj(Observacoes), DBNull.Value))
                 cmd.Parameters.AddWithValue("@ErroFaturacao", ErroFaturacao)
                 cmd.Parameters.AddWithValue("@AcompanhamentoManual", AcompanhamentoManual)
                 cmd.Parameters.AddWithValue("@ServicoFaturacao", DALConn.NullValueDB(ServicoFaturacao))

@@ -221,13 +221,13 @@ Partial Public Class dalCartas_Porte
             Using cmd As New SqlCommand("gravarCartaPorteAlerta", conn)
                 cmd.CommandType = CommandType.StoredProcedure
 
-                ' Values are passed as they are, without NullValueDB. A property that is Nothing
-                ' leaves its parameter unsent, so the procedure either uses its default or fails
-                ' with a missing-parameter error.
+                ' A Nothing Observacoes is sent as NULL. The other values are passed as they are,
+                ' so a Nothing among them leaves its parameter unsent, and the procedure either
+                ' uses its default or fails with a missing-parameter error.
                 cmd.Parameters.AddWithValue("@CartaPorte", umAlerta.CartaPorte)
                 cmd.Parameters.AddWithValue("@Alerta", umAlerta.Alerta)
                 cmd.Parameters.AddWithValue("@Operador", umAlerta.Operador)
-                cmd.Parameters.AddWithValue("@Observacoes", umAlerta.Observacoes)
+                cmd.Parameters.AddWithValue("@Observacoes", If(CObj(umAlerta.Observacoes), DBNull.Value))
 
                 cmd.ExecuteNonQuery()
 

@@ -26,10 +26,9 @@ Partial Public Class dalCartas_Porte
                 doCmd.Parameters.AddWithValue("@Carta_Porte", Carta_Porte)
                 doCmd.Parameters.AddWithValue("@Serie", Serie)
                 doCmd.Parameters.AddWithValue("@Estado", Estado)
-                ' A Nothing string leaves this parameter without a value, and SqlClient then does
-                ' not send it at all. Unlike the NullValueDB calls in AnularCPCliente, these
-                ' strings are passed as given.
-                doCmd.Parameters.AddWithValue("@Observacoes", Observacoes)
+                ' A Nothing Observacoes is sent as NULL. Unlike the NullValueDB calls in
+                ' AnularCPCliente, an empty string is passed as given, and so is Operador.
+                doCmd.Parameters.AddWithValue("@Observacoes", If(CObj(Observacoes), DBNull.Value))
                 doCmd.Parameters.AddWithValue("@Operador", Operador)
                 ' AddWithValue maps a DateTime to SQL datetime, so a value before 1753, such as
                 ' DateTime.MinValue, fails when the command executes.
@@ -55,7 +54,7 @@ Partial Public Class dalCartas_Porte
                 doCmd.Parameters.AddWithValue("@Carta_Porte", Carta_Porte)
                 doCmd.Parameters.AddWithValue("@Serie", Serie)
                 doCmd.Parameters.AddWithValue("@Estado", Estado)
-                doCmd.Parameters.AddWithValue("@Observacoes", Observacoes)
+                doCmd.Parameters.AddWithValue("@Observacoes", If(CObj(Observacoes), DBNull.Value))
                 doCmd.Parameters.AddWithValue("@Operador", Operador)
                 doCmd.ExecuteNonQuery()
 
@@ -79,7 +78,7 @@ Partial Public Class dalCartas_Porte
                 doCmd.Parameters.AddWithValue("@Carta_Porte", Carta_Porte)
                 doCmd.Parameters.AddWithValue("@Serie", Serie)
                 doCmd.Parameters.AddWithValue("@Estado", Estado)
-                doCmd.Parameters.AddWithValue("@Observacoes", Observacoes)
+                doCmd.Parameters.AddWithValue("@Observacoes", If(CObj(Observacoes), DBNull.Value))
                 doCmd.ExecuteNonQuery()
 
             End Using

@@ -96,6 +96,8 @@ Public Class CartasPorteFaturacaoTests
         Dim alerta As New CartaPorteAlertaFaturacao With {.CartaPorte = G, .Alerta = 3, .Operador = "op", .Observacoes = "obs"}
         Dal.gravarAlerta(alerta)
         Recebeu("gravarCartaPorteAlerta", "CartaPorte", G, "Alerta", CByte(3), "Operador", "op", "Observacoes", "obs")
+        Dal.gravarAlerta(New CartaPorteAlertaFaturacao With {.CartaPorte = G, .Alerta = 3, .Operador = "op"})
+        Recebeu("gravarCartaPorteAlerta", "Observacoes", Nothing)
         Dal.EliminarCartaPorteAlerta(alerta, "")
         Recebeu("EliminarCartaPorteAlerta", "CartaPorte", G, "Alerta", CByte(3), "Operador", Nothing)
 

@@ -147,6 +147,8 @@ Public Class CartasPorteLeituraTests
         Recebeu("Alterar_Carta_Porte_Estado_Operador", "Carta_Porte", 7, "Estado", "ENT", "Operador", "op")
         Dal.AlterarEstado(7, "A", "TRA", "x")
         Recebeu("Alterar_Carta_Porte_Estado", "Carta_Porte", 7, "Serie", "A", "Estado", "TRA", "Observacoes", "x")
+        Dal.AlterarEstado(7, "A", "TRA", Nothing)
+        Recebeu("Alterar_Carta_Porte_Estado", "Carta_Porte", 7, "Observacoes", Nothing)
         Dal.Alterar_Estado(8, "B", "ENT", Nothing)
         Recebeu("Alterar_Carta_Porte_Estado", "Carta_Porte", 8, "Serie", "B", "Estado", "ENT", "Observacoes", Nothing)
         Dal.Alterar_Estado(7, "A", "V", "ENT", "ok")

@@ -140,5 +140,7 @@ Public Class CartasPorteSeguimentoTests
         Dal.AlterarSeguimentoObservacoes(G.ToString(), Nothing, False, True, False, Nothing)
         Recebeu("Alterar_CP_Seguimento_ObservacoesXPTO", "Seguimento_Observacoes", Nothing, "Operador", Nothing)
         Assert.Throws(Of FormatException)(Sub() Dal.AlterarObservacoes("A-7", "obs", True, False, "", True, "op"))
+        Dal.AlterarObservacoes(G.ToString(), Nothing, True, False, "", True, "op")
+        Recebeu("AlterarCartaPorteObservacoesXPTO", "Observacoes", Nothing)
     End Sub
 End Class
