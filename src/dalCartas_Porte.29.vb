@@ -156,7 +156,7 @@ Partial Public Class dalCartas_Porte
                         For Each item In Lista
                             ' Both sides are lowered, so usernames that differ only in case fall
                             ' into the same client.
-                            If item.Username.ToLower = If(row.Item("Username") Is DBNull.Value, Nothing, row.Item("Username").ToString.ToLower) Then
+                            If If(item.Username Is Nothing, Nothing, item.Username.ToLower) = If(row.Item("Username") Is DBNull.Value, Nothing, row.Item("Username").ToString.ToLower) Then
                                 Cliente_Carta_Porte_DAC = item
                                 Exit For
                             End If
@@ -333,7 +333,7 @@ Partial Public Class dalCartas_Porte
                 ' The whole list is searched for every row, so rows need not arrive sorted by
                 ' client.
                 For Each item In Lista
-                    If item.Username.ToLower = If(row.Item("Username") Is DBNull.Value, Nothing, row.Item("Username").ToString.ToLower) Then
+                    If If(item.Username Is Nothing, Nothing, item.Username.ToLower) = If(row.Item("Username") Is DBNull.Value, Nothing, row.Item("Username").ToString.ToLower) Then
                         Cliente_Carta_Porte_COD = item
                         Exit For
                     End If

@@ -38,7 +38,7 @@ Partial Public Class dalCartas_Porte : Inherits dalBase
                     ' Customers are grouped by lower-cased Username, so the match ignores case.
                     ' Each row scans the customer list, and customers keep the order of their
                     ' first row in the result.
-                    If c.Username.ToLower = If(r("Username") Is DBNull.Value, Nothing, r("Username").ToString.ToLower) Then
+                    If If(c.Username Is Nothing, Nothing, c.Username.ToLower) = If(r("Username") Is DBNull.Value, Nothing, r("Username").ToString.ToLower) Then
                         Cliente = c
                         Exit For
                     End If

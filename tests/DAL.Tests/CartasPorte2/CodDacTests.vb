@@ -15,6 +15,11 @@ Public Class CodDacTests
             {"Username", "c2", "Carta_Porte", 6}, {"Username", "c1", "Carta_Porte", 7})
     End Function
 
+    ''' <summary>A note of no customer (NULL Username) before a customer's note.</summary>
+    Private Shared Function SemCliente() As DataTable
+        Return Larga(ColunasCOD, {"Carta_Porte", 8}, {"Username", "c1", "Carta_Porte", 9})
+    End Function
+
     ''' <summary>Customers with these notes; odd numbers are selected.</summary>
     Private Shared Function CODs(ParamArray grupos()() As Integer) As List(Of clsCliente_Carta_Porte_CODs)
         Return grupos.Select(Function(g) New clsCliente_Carta_Porte_CODs With {.Cartas_Porte = g.Select(Function(n) New clsCarta_Porte_CODs With {.Carta_Porte = n, .Serie = "S" & n, .Selecionada = n Mod 2 = 1}).ToList()}).ToList()
@@ -57,6 +62,8 @@ Public Class CodDacTests
         Assert.Equal("LIS", n.FilialDestino)
         Assert.Equal(3, Cp().Ver_Cartas_Portes_CODs_Abertas_Exportar("E1").Rows.Count)
         Recebeu("Ver_Cartas_Porte_CODs_Abertas", "Empresa", "E1")
+        Responder("Ver_Cartas_Porte_CODs_Abertas", SemCliente())
+        Assert.Equal({Nothing, "c1"}, Cp().Ver_Cartas_Portes_CODs_Abertas("").Select(Function(c) c.Username))
     End Sub
 
     <Fact>
@@ -68,6 +75,8 @@ Public Class CodDacTests
         Assert.Equal(12.5D, l(0).Cartas_Porte(0).Valor)
         Assert.Equal(3, Cp().Ver_Cartas_Portes_CODs_Falta_Assinatura_Exportar(Nothing).Rows.Count)
         Recebeu("Ver_Cartas_Porte_CODs_Falta_Assinatura", "Empresa", Nothing)
+        Responder("Ver_Cartas_Porte_CODs_Falta_Assinatura", SemCliente())
+        Assert.Equal({Nothing, "c1"}, Cp().Ver_Cartas_Portes_CODs_Falta_Assinatura("").Select(Function(c) c.Username))
     End Sub
 
     <Fact>
@@ -87,6 +96,10 @@ Public Class CodDacTests
         Assert.Equal({7}, l(0).Cartas_Porte.Skip(1).Select(Function(c) c.Carta_Porte))
         Assert.Null(l(0).Cartas_Porte(0).DAC)
         Assert.Equal("obs", l(0).Cartas_Porte(0).Observacoes_Pagamento)
+        Responder("Ver_Cartas_Porte_DACs_Abertas", SemCliente())
+        Responder("Ver_Cartas_Porte_DACs_Falta_Assinatura", SemCliente())
+        Assert.Equal({Nothing, "c1"}, Cp().Ver_Cartas_Portes_DACs_Abertas("").Select(Function(c) c.Username))
+        Assert.Equal({Nothing, "c1"}, Cp().Ver_Cartas_Portes_DACs_Falta_Assinatura("").Select(Function(c) c.Username))
     End Sub
 
     <Fact>
