@@ -111,12 +111,12 @@ Public Class dalZona_Preco_KG
         Dim umZona_Preco_KG As clsZona_Preco_KG = Nothing
 
         Using oCmd As DbCommand = defaultDB.GetStoredProcCommand("ver_Zona_Preco_KG")
-            ' Unlike Inserir and Eliminar, empty strings are passed as they are here and are not
-            ' turned into DBNull.
-            defaultDB.AddInParameter(oCmd, "Servico", DbType.String, Servico)
-            defaultDB.AddInParameter(oCmd, "Zona", DbType.String, Zona)
-            defaultDB.AddInParameter(oCmd, "Cliente", DbType.String, Cliente)
-            defaultDB.AddInParameter(oCmd, "Pacote", DbType.String, Pacote)
+            ' Like Inserir and Eliminar, empty strings are turned into DBNull, so a row saved with
+            ' blank parts is found.
+            defaultDB.AddInParameter(oCmd, "Servico", DbType.String, If(Not String.IsNullOrEmpty(Servico), Servico, DBNull.Value))
+            defaultDB.AddInParameter(oCmd, "Zona", DbType.String, If(Not String.IsNullOrEmpty(Zona), Zona, DBNull.Value))
+            defaultDB.AddInParameter(oCmd, "Cliente", DbType.String, If(Not String.IsNullOrEmpty(Cliente), Cliente, DBNull.Value))
+            defaultDB.AddInParameter(oCmd, "Pacote", DbType.String, If(Not String.IsNullOrEmpty(Pacote), Pacote, DBNull.Value))
 
             Using registos As IDataReader = defaultDB.ExecuteReader(oCmd)
 

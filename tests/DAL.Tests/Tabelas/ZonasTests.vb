@@ -96,6 +96,8 @@ Public Class ZonasTests
         Assert.Equal({0D, 1.2D}, dal.Lista().Select(Function(p) p.Preco_R))
         Assert.Equal(1.1D, dal.Ficha("24H", "Z2", "C1", "CX").Preco_E)
         Recebeu("ver_Zona_Preco_KG", "Zona", "Z2", "Cliente", "C1")
+        Responder("ver_Zona_Preco_KG", Tabela("Servico:String,Zona:String,Cliente:String,Pacote:String,Preco_E:Decimal,Preco_R:Decimal", {"24H", "Z3", Nothing, "CX", 2D, 2D}))
+        Assert.Equal(2D, dal.Ficha("24H", "Z3", "", "CX").Preco_E)
     End Sub
 
     <Fact>
