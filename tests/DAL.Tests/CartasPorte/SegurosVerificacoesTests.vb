@@ -3,7 +3,7 @@ Imports Classes
 
 ''' <summary>Insurance of waybills, and the booking checks and warnings.</summary>
 Public Class SegurosVerificacoesTests
-    Inherits TesteCartasPorte2
+    Inherits CartasPorteColunasBase
 
     <Fact>
     Public Sub AceitarCartaPorteSeguro_EValorManual_SoComSerieENumero()

@@ -3,7 +3,7 @@ Imports Classes
 
 ''' <summary>Cash-on-delivery notes (COD) and signed delivery documents (DAC).</summary>
 Public Class CodDacTests
-    Inherits TesteCartasPorte2
+    Inherits CartasPorteColunasBase
 
     Private Shared ReadOnly Dia As Date = #2024-05-06#
     Private Shared ReadOnly G1 As Guid = Guid.NewGuid()

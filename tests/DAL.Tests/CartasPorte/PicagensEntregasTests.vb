@@ -3,7 +3,7 @@ Imports Classes
 
 ''' <summary>Scans, collected notes, volume audits and couriers' deliveries.</summary>
 Public Class PicagensEntregasTests
-    Inherits TesteCartasPorte2
+    Inherits CartasPorteColunasBase
 
     Private Shared ReadOnly G1 As Guid = Guid.NewGuid(), G2 As Guid = Guid.NewGuid()
 

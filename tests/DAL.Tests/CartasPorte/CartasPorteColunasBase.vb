@@ -1,8 +1,8 @@
 Imports DAL
 Imports Classes
 
-''' <summary>Base of this folder's tests: the waybill class and the wide table shapes its mappings read.</summary>
-Public MustInherit Class TesteCartasPorte2
+''' <summary>Base of the COD, DAC, label, external-number, delivery and insurance tests: the waybill class and the wide table shapes its mappings read.</summary>
+Public MustInherit Class CartasPorteColunasBase
     Inherits TesteServidor
 
     Protected Shared Function Cp() As dalCartas_Porte

@@ -3,7 +3,7 @@ Imports Classes
 
 ''' <summary>Labels and guides; tracking for customers and their notifications.</summary>
 Public Class EtiquetasTrackingTests
-    Inherits TesteCartasPorte2
+    Inherits CartasPorteColunasBase
 
     Private Shared ReadOnly G1 As Guid = Guid.NewGuid(), G2 As Guid = Guid.NewGuid()
 

@@ -3,7 +3,7 @@ Imports Classes
 
 ''' <summary>Waybills handed to external carriers, proofs of delivery and export to the accounting system.</summary>
 Public Class ExternasTests
-    Inherits TesteCartasPorte2
+    Inherits CartasPorteColunasBase
 
     Private Shared ReadOnly G1 As Guid = Guid.NewGuid(), G2 As Guid = Guid.NewGuid()
 
