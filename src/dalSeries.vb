@@ -47,7 +47,7 @@ Public Class dalSeries
     ''' When there are no series this returns an empty list, never Nothing.
     ''' </summary>
     Public Function Lista() As List(Of clsSeries)
-        Dim SillyList As New List(Of clsSeries)
+        Dim listaSeries As New List(Of clsSeries)
 
         Using rdr As IDataReader = defaultDB.ExecuteReader("ver_Series")
             If rdr IsNot Nothing Then
@@ -59,12 +59,12 @@ Public Class dalSeries
                     ' NULL becomes Nothing, which for a value-type property means its default
                     ' value.
                     novoSerie.Por_Defeito = IIf(rdr("Por_Defeito") Is DBNull.Value, Nothing, rdr("Por_Defeito"))
-                    SillyList.Add(novoSerie)
+                    listaSeries.Add(novoSerie)
                 Loop
             End If
         End Using
 
-        Return SillyList
+        Return listaSeries
     End Function
 
     Public Function Ficha(ByVal Serie As String) As clsSeries
