@@ -12,7 +12,7 @@ Public Class dalUtilizadores
     Private TotalUtilizadores As Integer
     ''' <summary>
     ''' Cache behind Lista, shared by every caller of the single instance. It is created on first
-    ''' use and then cleared and refilled in place, never replaced.
+    ''' use and then replaced by each reload, never changed in place.
     ''' </summary>
     Private ListaUtilizadores As List(Of clsUtilizadores)
     ''' <summary>
@@ -461,9 +461,9 @@ Public Class dalUtilizadores
     End Sub
 
     ''' <summary>
-    ''' Returns every account, from the cache while it is still considered current. The returned
-    ''' list is the cached instance itself, so a later reload clears and refills the list that
-    ''' callers already hold.
+    ''' Returns every account, from the cache while it is still considered current. A reload fills
+    ''' a new list and only then puts it in the cache, so a list that callers already hold never
+    ''' changes, and calls that reload at the same time each return a whole list.
     ''' </summary>
     Public Function Lista() As List(Of clsUtilizadores)
         If ListaUtilizadores Is Nothing Then
@@ -486,9 +486,9 @@ Public Class dalUtilizadores
             ' database 121 means a reload. Cached 120, database 120 and loaded 61 minutes ago also
             ' means a reload. Loaded 30 minutes ago returns the cached list.
             If ListaUtilizadores.Count <> TotalUsers OrElse DataUpdate.AddMinutes(60) < Now Then
-                ' The list is cleared before the fill. If Fill throws, the cache stays empty, its
-                ' count no longer matches, and the next call tries again.
-                ListaUtilizadores.Clear()
+                ' The cache is replaced only after the fill. If Fill throws, the cache and DataUpdate
+                ' keep their old values, and the next call tries again.
+                Dim novaLista As New List(Of clsUtilizadores)
                 Using table As DataTable = New DataTable()
                     ' This also runs as a text batch holding only the procedure name, on the
                     ' connection already opened for the count.
@@ -503,8 +503,9 @@ Public Class dalUtilizadores
                         For Each dr As DataRow In table.Rows
                             ' Each row goes through carregar_Ficha, so ver_Utilizadores must
                             ' return every column that method reads.
-                            ListaUtilizadores.Add(carregar_Ficha(dr))
+                            novaLista.Add(carregar_Ficha(dr))
                         Next
+                        ListaUtilizadores = novaLista
                     End If
                 End Using
             End If

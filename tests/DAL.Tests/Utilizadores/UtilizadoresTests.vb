@@ -209,6 +209,16 @@ Public Class UtilizadoresTests
         GetType(dalUtilizadores).GetField("DataUpdate", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(dal, Now.AddMinutes(-61))
         Assert.Equal(2, dal.Lista().Count)
         Assert.Equal(3, cargas())
+
+        Dim vista = dal.Lista()
+        GetType(dalUtilizadores).GetField("DataUpdate", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(dal, Now.AddMinutes(-61))
+        Dim lidos As New List(Of String)
+        For Each u In vista
+            lidos.Add(u.Username)
+            dal.Lista()
+        Next
+        Assert.Equal({"a", "b"}, lidos)
+        Assert.Equal(4, cargas())
     End Sub
 
     <Fact>
