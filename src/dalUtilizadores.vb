@@ -204,10 +204,10 @@ Public Class dalUtilizadores
                     Dim ldcSXMLEmailsQW = ""
                     If Not umUtilizador.EmailQuantumView Is Nothing AndAlso umUtilizador.EmailQuantumView.Count > 0 Then
                         ' One Email element per entry, with Endereco, Entregue, Envio and Erro
-                        ' children. Each value appears in its ToString form. The address goes
-                        ' under Endereco even though the property is Email.
+                        ' children. The flags appear in their ToString form, the address escaped
+                        ' for XML under Endereco even though the property is Email.
                         ldcSXMLEmailsQW = "<Emails><Email>" &
-                                                String.Join("</Email><Email>", umUtilizador.EmailQuantumView.Select(Function(x) $"<Endereco>{x.Email}</Endereco><Entregue>{x.Entregue}</Entregue><Envio>{x.Envio}</Envio><Erro>{x.Erro}</Erro>").ToArray) &
+                                                String.Join("</Email><Email>", umUtilizador.EmailQuantumView.Select(Function(x) $"<Endereco>{System.Security.SecurityElement.Escape(x.Email)}</Endereco><Entregue>{x.Entregue}</Entregue><Envio>{x.Envio}</Envio><Erro>{x.Erro}</Erro>").ToArray) &
                                             "</Email></Emails>"
                     End If
                     cm.Parameters.AddWithValue("@EmailsQW", DAL.DALConn.NullValueDB(ldcSXMLEmailsQW))
@@ -237,7 +237,7 @@ Public Class dalUtilizadores
                         ' Same pattern for contacts: FUNCAO, NOME, EMAIL, TELEFONE and ATIVO
                         ' inside each CONTACTO.
                         ldcSXMLContactos = "<CONTACTOS><CONTACTO>" &
-                                                String.Join("</CONTACTO><CONTACTO>", umUtilizador.Contactos.Select(Function(x) $"<FUNCAO>{x.Funcao}</FUNCAO><NOME>{x.Nome}</NOME><EMAIL>{x.Email}</EMAIL><TELEFONE>{x.Telefone}</TELEFONE><ATIVO>{x.Ativo}</ATIVO>").ToArray) &
+                                                String.Join("</CONTACTO><CONTACTO>", umUtilizador.Contactos.Select(Function(x) $"<FUNCAO>{System.Security.SecurityElement.Escape(x.Funcao)}</FUNCAO><NOME>{System.Security.SecurityElement.Escape(x.Nome)}</NOME><EMAIL>{System.Security.SecurityElement.Escape(x.Email)}</EMAIL><TELEFONE>{System.Security.SecurityElement.Escape(x.Telefone)}</TELEFONE><ATIVO>{x.Ativo}</ATIVO>").ToArray) &
                                             "</CONTACTO></CONTACTOS>"
                     End If
                     cm.Parameters.AddWithValue("@Contactos", DAL.DALConn.NullValueDB(ldcSXMLContactos))
@@ -343,7 +343,7 @@ Public Class dalUtilizadores
                     Dim ldcSXMLEmailsQW = ""
                     If Not umUtilizador.EmailQuantumView Is Nothing AndAlso umUtilizador.EmailQuantumView.Count > 0 Then
                         ldcSXMLEmailsQW = "<Emails><Email>" &
-                                                String.Join("</Email><Email>", umUtilizador.EmailQuantumView.Select(Function(x) $"<Endereco>{x.Email}</Endereco><Entregue>{x.Entregue}</Entregue><Envio>{x.Envio}</Envio><Erro>{x.Erro}</Erro>").ToArray) &
+                                                String.Join("</Email><Email>", umUtilizador.EmailQuantumView.Select(Function(x) $"<Endereco>{System.Security.SecurityElement.Escape(x.Email)}</Endereco><Entregue>{x.Entregue}</Entregue><Envio>{x.Envio}</Envio><Erro>{x.Erro}</Erro>").ToArray) &
                                             "</Email></Emails>"
                     End If
                     cm.Parameters.AddWithValue("@EmailsQW", DAL.DALConn.NullValueDB(ldcSXMLEmailsQW))
@@ -374,7 +374,7 @@ Public Class dalUtilizadores
                     Dim ldcSXMLContactos = ""
                     If Not umUtilizador.Contactos Is Nothing AndAlso umUtilizador.Contactos.Count > 0 Then
                         ldcSXMLContactos = "<CONTACTOS><CONTACTO>" &
-                                                String.Join("</CONTACTO><CONTACTO>", umUtilizador.Contactos.Select(Function(x) $"<FUNCAO>{x.Funcao}</FUNCAO><NOME>{x.Nome}</NOME><EMAIL>{x.Email}</EMAIL><TELEFONE>{x.Telefone}</TELEFONE><ATIVO>{x.Ativo}</ATIVO>").ToArray) &
+                                                String.Join("</CONTACTO><CONTACTO>", umUtilizador.Contactos.Select(Function(x) $"<FUNCAO>{System.Security.SecurityElement.Escape(x.Funcao)}</FUNCAO><NOME>{System.Security.SecurityElement.Escape(x.Nome)}</NOME><EMAIL>{System.Security.SecurityElement.Escape(x.Email)}</EMAIL><TELEFONE>{System.Security.SecurityElement.Escape(x.Telefone)}</TELEFONE><ATIVO>{x.Ativo}</ATIVO>").ToArray) &
                                             "</CONTACTO></CONTACTOS>"
                     End If
                     cm.Parameters.AddWithValue("@Contactos", DAL.DALConn.NullValueDB(ldcSXMLContactos))

@@ -93,6 +93,16 @@ Public Class UtilizadoresTests
 
         dalUtilizadores.GetInstance().Inserir(New clsUtilizadores With {.Username = "cli2", .Servicos = New List(Of clsClienteServico)})
         Recebeu("Inserir_Utilizadores", "Username", "cli2", "Servicos", Nothing, "Opcoes", Nothing, "PagamentoPortes", 0)
+
+        Dim conta = ContaCompleta()
+        conta.Contactos(0).Nome = "Ana & Rui <loja>"
+        conta.EmailQuantumView(0).Email = "a&b@c.pt"
+        dalUtilizadores.GetInstance().Inserir(conta)
+        dalUtilizadores.GetInstance().Alterar(conta, "op1")
+        For Each chamadaXML In {Chamada("Inserir_Utilizadores"), Chamada("Alterar_utilizador")}
+            Assert.Equal("Ana & Rui <loja>", XElement.Parse(CStr(chamadaXML.Valor("Contactos"))).<CONTACTO>.<NOME>.Value)
+            Assert.Equal("a&b@c.pt", XElement.Parse(CStr(chamadaXML.Valor("EmailsQW"))).<Email>.<Endereco>.Value)
+        Next
     End Sub
 
     <Fact>
