@@ -80,7 +80,6 @@ Public Class SessoesPicagem
                                          CMD.Parameters.AddWithValue("@Localizacao", If(String.IsNullOrEmpty(umaPicagem.Localizacao), DBNull.Value, umaPicagem.Localizacao))
                                          CMD.Parameters.AddWithValue("@SessaoPicagem", If(String.IsNullOrEmpty(umaPicagem.SessaoPicagem), DBNull.Value, umaPicagem.SessaoPicagem))
                                          CMD.ExecuteNonQuery()
-                                         lstErros.Add(New Classes.ErroPicagem() With {.Erro = umaPicagem.Barcode, .BarCode = umaPicagem.Barcode})
                                      End Using
                                  Catch ex As Exception
                                      lstErros.Add(New Classes.ErroPicagem() With {.Erro = ex.Message, .BarCode = umaPicagem.Barcode})

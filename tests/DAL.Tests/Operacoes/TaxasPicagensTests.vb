@@ -66,7 +66,7 @@ Public Class TaxasPicagensTests
     End Sub
 
     <Fact>
-    Public Sub Sessao_Leituras_VaziosNulos_ErroPorLeitura()
+    Public Sub Sessao_Leituras_VaziosNulos_ErroSoDasQueFalham()
         Dim p As New Picagem With {.Barcode = "X1", .Operador = "ana", .Estado = "", .Data = #2026-06-01 09:00:00#}
         SessoesPicagem.GetInstance().InserirLeitura(p)
         Recebeu("RegistarSessaoPicagemLeitura", "Barcode", "X1", "Estado", Nothing, "Data", #2026-06-01 09:00:00#, "Localizacao", Nothing, "SessaoPicagem", Nothing)
@@ -75,7 +75,7 @@ Public Class TaxasPicagensTests
         Dim falha As New Picagem With {.Barcode = "X2", .Data = Date.MinValue}
         Dim ultima As New Picagem With {.Barcode = "X3", .Estado = "OK", .SessaoPicagem = "S-9", .Data = #2026-06-01#}
         Dim erros = SessoesPicagem.GetInstance().InserirLeituras({falha, ultima}.ToList())
-        Assert.Equal({"X2", "X3"}, erros.Select(Function(e) e.BarCode))
+        Assert.Equal("X2", Assert.Single(erros).BarCode)
         Assert.NotEqual("X2", erros(0).Erro)
         Recebeu("RegistarSessaoPicagemLeitura", "Barcode", "X3", "Estado", "OK", "SessaoPicagem", "S-9")
     End Sub
