@@ -216,12 +216,13 @@ Public Class UtilizadoresTests
         Responder("getTotalUtilizadores", Tabela("Total:Int32", {2}))
         dal.Lista()
         Assert.Equal(2, cargas())
-        GetType(dalUtilizadores).GetField("DataUpdate", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(dal, Now.AddMinutes(-61))
+        Dim envelhecer = Sub() GetType(dalUtilizadores).GetField("DataUpdate", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(dal, Now.AddMinutes(-61))
+        envelhecer()
         Assert.Equal(2, dal.Lista().Count)
         Assert.Equal(3, cargas())
 
         Dim vista = dal.Lista()
-        GetType(dalUtilizadores).GetField("DataUpdate", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(dal, Now.AddMinutes(-61))
+        envelhecer()
         Dim lidos As New List(Of String)
         For Each u In vista
             lidos.Add(u.Username)
